@@ -1,0 +1,4 @@
+Public Enum EScriptOutputType
+    WriteLine
+    Application
+End Enum

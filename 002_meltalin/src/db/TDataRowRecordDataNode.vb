@@ -1,0 +1,36 @@
+Namespace db
+Public Class TDataRowRecordDataNode
+    Implements IDataRowRecord
+
+    Private list As TDataNodeList
+
+    Public Sub New(ByVal list As TDataNodeList)
+        Me.list = list
+    End Sub
+
+    Public Sub Delete() Implements IDataRowRecord.Delete
+
+    End Sub
+
+    Public Function GetColumnIndex(ByVal Column As String) As Integer Implements IDataRowRecord.GetColumnIndex
+
+    End Function
+
+    Default Public Property Item(ByVal Column As String) As Object
+        Get
+            If list.ContainsKey(Column) Then
+                Return list(Column).Value
+            Else
+                Return Nothing
+            End If
+        End Get
+        Set(ByVal value As Object)
+            list.SetValue(Column, CStr(value), "", True)
+        End Set
+    End Property
+
+    Public Sub Update() Implements IDataRowRecord.Update
+
+    End Sub
+End Class
+End Namespace

@@ -1,0 +1,26 @@
+Imports meltalin.scripting.Expressions
+Imports System.IO
+Namespace Expressions
+''' <summary>
+''' "\" truncates toward zero, e.g. 7 \ 2 = 3 and -7 \ 2 = -3. Type reports Integer.
+''' </summary>
+Public Class TCodeExpressionOperatorDivInt
+	Inherits TCodeExpressionOperator
+	Sub New(ByVal Token As meltalin.scripting.Tokenizer.TCodeToken, ByVal Left As TCodeExpression, ByVal Right As TCodeExpression)
+		MyBase.new(Token, Left, Right)
+	End Sub
+	Public Overrides Function [Get](ByVal Context As TScriptContext) As Object
+		Return Left.Get(Context) \ Right.Get(Context)
+	End Function
+	Public Overrides ReadOnly Property Type() As TScriptObjectClass
+		Get
+			Return Token.Script.GetScriptObjectClass(GetType(Integer))
+		End Get
+	End Property
+	Public Overrides Sub ToString(ByVal writer As System.IO.TextWriter)
+		Left.ToString(writer)
+		writer.WriteLine("\")
+		Right.ToString(writer)
+	End Sub
+End Class
+End Namespace

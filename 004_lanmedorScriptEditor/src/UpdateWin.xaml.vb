@@ -1,0 +1,3 @@
+Partial Public Class UpdateWin
+
+End Class
