@@ -341,15 +341,19 @@ Public Class CVert
         End Try
     End Function
 
-    Public Shared Function ToDBValue(ByVal Value As Object, ByVal VarType As ESQLVarType) As String
-        Return ToDBValue(Value, VarType, True)
-    End Function
-
-    Public Shared Function ToDBValue(ByVal Value As Object, ByVal VarType As ESQLVarType, ByVal PrepareForUnicode As Boolean) As String
+    ''' <summary>
+    ''' SQLWildcards False: a string is a pattern for LIKE whose wildcards are * and ?; SQL's own
+    ''' wildcard characters in it are escaped, and * and ? become % and _.
+    ''' </summary>
+    Public Shared Function ToDBValue(ByVal Value As Object, ByVal VarType As ESQLVarType, Optional ByVal PrepareForUnicode As Boolean = True, Optional ByVal SQLWildcards As Boolean = True) As String
         Try
             Select Case VarType
                 Case ESQLVarType.vtUnknown : Return CStr(Value)
                 Case ESQLVarType.vtString
+                    If Not SQLWildcards Then
+                        Value = Replace(Replace(Replace(CStr(Value), "[", "[[]"), "%", "[%]"), "_", "[_]")
+                        Value = Replace(Replace(CStr(Value), "*", "%"), "?", "_")
+                    End If
                     ' Single quotes are doubled inside the literal, and the N prefix marks it
                     ' as Unicode text. O'Neil gives N'O''Neil'.
                     Value = Replace(Value, "'", "''")

@@ -121,6 +121,8 @@ Public Class TTemplateLineList : Inherits TCollectionBase
 End Class
 
 Partial Public Class TTemplateLineListHash : Inherits TDictionaryBase
+    Private _ParentLine As TTemplateLine
+
     Public ReadOnly Property ParentLine() As TTemplateLine
         Get
             Return _ParentLine

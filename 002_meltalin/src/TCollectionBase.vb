@@ -135,6 +135,27 @@ Public MustInherit Class TCollectionBase
     End Property
 
 
+    Protected Property Item(ByVal Index As Integer) As Object
+        Get
+            Return InnerList.Item(Index)
+        End Get
+        Set(ByVal Value As Object)
+            InnerList.Item(Index) = Value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The overridable access to an item by index; by default the same as Item.
+    ''' </summary>
+    Protected Overridable Property BaseItem(ByVal Index As Integer) As Object
+        Get
+            Return Item(Index)
+        End Get
+        Set(ByVal Value As Object)
+            Item(Index) = Value
+        End Set
+    End Property
+
     ''' <summary>
     ''' On an empty list the index is -1, so both get and set throw ArgumentOutOfRangeException.
     ''' </summary>

@@ -97,6 +97,27 @@ Public MustInherit Class TDictionaryBase
     End Set
   End Property
 
+  Protected Property Item(ByVal key As Object) As Object
+    Get
+      Return InnerList.Item(key)
+    End Get
+    Set(ByVal Value As Object)
+      InnerList.Item(key) = Value
+    End Set
+  End Property
+
+  ''' <summary>
+  ''' The overridable access to an item by key; by default the same as Item.
+  ''' </summary>
+  Protected Overridable Property BaseItem(ByVal key As Object) As Object
+    Get
+      Return Item(key)
+    End Get
+    Set(ByVal Value As Object)
+      Item(key) = Value
+    End Set
+  End Property
+
   Public Overridable ReadOnly Property Keys() As System.Collections.ICollection Implements System.Collections.IDictionary.Keys
     Get
       Return InnerList.Keys

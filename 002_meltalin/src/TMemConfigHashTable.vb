@@ -343,6 +343,13 @@ Public Class TMemConfigHashTable
             Me.en.Reset()
         End Sub
 
+        Public ReadOnly Property Entry() As DictionaryEntry Implements System.Collections.IDictionaryEnumerator.Entry
+            Get
+                _Entry = New DictionaryEntry(Key, Value)
+                Return _Entry
+            End Get
+        End Property
+
         Public ReadOnly Property Current() As Object Implements System.Collections.IEnumerator.Current
             Get
                 Return Me.Entry

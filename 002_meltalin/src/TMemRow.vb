@@ -43,7 +43,7 @@ Public Class TMemRow
 		End Get
 	End Property
 
-	Default Public Overloads Property Item(ByVal columnName As String) As Object
+	Default Public Overloads Property Item(ByVal columnName As String) As Object Implements meltalin.db.IDataRowRecord.Item
 		Get
 			Return Me(columnName, DataRowVersion.Default)
 		End Get
@@ -64,7 +64,7 @@ Public Class TMemRow
 		End Set
 	End Property
 
-	Default Public Overloads Property Item(ByVal columnIndex As Integer) As Object
+	Default Public Overloads Property Item(ByVal columnIndex As Integer) As Object Implements meltalin.db.IDataRowRecord.Item
 		Get
 			Return Me(columnIndex, DataRowVersion.Default)
 		End Get

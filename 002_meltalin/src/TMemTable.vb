@@ -411,7 +411,7 @@ Public Class TMemTable
     End Function
 
     Public Function ImportRow(ByVal row As TMemRow) As TMemRow
-        Dim newRow As TMemRow = NewRow()
+        Dim newRow As TMemRow = Me.NewRow()
         row.CopyValuesToRow(newRow)
         Rows.Add(newRow)
         Return row
@@ -526,9 +526,9 @@ Public Class TMemTable
         ' A Nothing filter counts as empty, and an empty filter builds no expression, so every row
         ' that passes the state filter is returned.
         If filterExpression Is Nothing Then filterExpression = String.Empty
-        Dim element As ExpressionElement = Nothing
+        Dim element As DataExpression.TExpressionElement = Nothing
         If Not (filterExpression Is Nothing) And Not (filterExpression.Length = 0) Then
-            element = New ExpressionMainElement(filterExpression)
+            element = New DataExpression.TExpressionMainElement(filterExpression)
         End If
         Dim selectedRows As New ArrayList()
         Dim rowstateFilter As Integer = GetRowStateFilter(recordStates)

@@ -123,7 +123,7 @@ Imports System.Collections
     ''' Unlike Add, Contains and Remove, this goes straight to the SortedList without passing
     ''' through an overridable Base member.
     ''' </summary>
-    Private Property Item(key As Object) As Object Implements IDictionary.Item
+    Protected Property Item(key As Object) As Object Implements IDictionary.Item
         Get
             Return _InnerList.Item(key)
             ' Gets or sets the value associated with a specific key in the SortedList.

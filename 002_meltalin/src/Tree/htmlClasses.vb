@@ -1,4 +1,11 @@
 Namespace Tree
+''' <summary>
+''' The HTML that THTMLNodeParser writes: Version1RC3 leaves out the open/close links of the nodes.
+''' </summary>
+Public Enum TAllowedCompatibility
+    Version1RC3
+End Enum
+
 
 #Region "THTML"
 Public Class THTMLTree

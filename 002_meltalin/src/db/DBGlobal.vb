@@ -444,7 +444,7 @@ Public Class DBGlobal
         End Try
     End Function
 
-    Public Shared Function InsertRecordReturnIdent(ByVal DataBase As TDataBase, ByVal AddToDatatable As meltalin.db.TMemTable, ByVal InsertParams As meltalin.db.TDBParamList,
+    Public Shared Function InsertRecordReturnIdent(ByVal DataBase As TDataBase, ByVal AddToDatatable As meltalin.TMemTable, ByVal InsertParams As meltalin.db.TDBParamList,
                     ByVal AutowertFieldName As String, ByVal AutowertFieldType As ESQLVarType, _
                     ByVal TempFieldName As String, ByVal TempFieldType As ESQLVarType,
                     Optional ByVal TableName As String = "") As TMemRow

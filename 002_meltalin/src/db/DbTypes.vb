@@ -10,6 +10,7 @@ End Enum
 Public Enum EDataBaseProvider As Integer
     OleDb = 0
     MSSql = 1
+    SqlClient = MSSql
 End Enum
 
 ''' <summary>
@@ -26,6 +27,14 @@ Public Enum ESQLVarType As Byte
     vtBinary = 7
     vtDBNull = 8
     vtLong = 9
+    ''' <summary>Bytes written as text by CVert.ToAlphaNumeric.</summary>
+    vtAlphaNumeric = 10
+    ''' <summary>The value is passed on as it is.</summary>
+    vtUnknown = 11
+    SQL_VARCHAR = vtString
+    SQL_INTEGER = vtInteger
+    SQL_DATE = vtDateTime
+    SQL_BINARY = vtBinary
 End Enum
 
 ''' <summary>
@@ -34,10 +43,10 @@ End Enum
 Public Interface IDataRow
     Inherits IDataRowRecord
 
-    Default Property Item(ByVal Column As DataColumn) As Object
-    Default ReadOnly Property Item(ByVal Column As String, ByVal Version As DataRowVersion) As Object
-    Default ReadOnly Property Item(ByVal Index As Integer, ByVal Version As DataRowVersion) As Object
-    Default ReadOnly Property Item(ByVal Column As DataColumn, ByVal Version As DataRowVersion) As Object
+    Overloads Default Property Item(ByVal Column As DataColumn) As Object
+    Overloads Default ReadOnly Property Item(ByVal Column As String, ByVal Version As DataRowVersion) As Object
+    Overloads Default ReadOnly Property Item(ByVal Index As Integer, ByVal Version As DataRowVersion) As Object
+    Overloads Default ReadOnly Property Item(ByVal Column As DataColumn, ByVal Version As DataRowVersion) As Object
     Sub BeginEdit()
     Sub EndEdit()
     Sub AcceptChanges()
@@ -55,6 +64,8 @@ Public Interface IDataRow
 End Interface
 
 Public Interface IDataRowRecord
+    Default Property Item(ByVal Column As String) As Object
+    Default Property Item(ByVal Index As Integer) As Object
     Function GetColumnIndex(ByVal Column As String) As Integer
     Sub Update()
     Sub Delete()

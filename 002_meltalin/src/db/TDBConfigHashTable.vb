@@ -225,6 +225,12 @@ Namespace db
             Public Sub Reset() Implements System.Collections.IEnumerator.Reset
                 en.Reset()
             End Sub
+            Public ReadOnly Property Entry As System.Collections.DictionaryEntry Implements System.Collections.IDictionaryEnumerator.Entry
+                Get
+                    _Entry = New System.Collections.DictionaryEntry(Key, Value)
+                    Return _Entry
+                End Get
+            End Property
             Public ReadOnly Property Current As Object Implements System.Collections.IEnumerator.Current
                 Get
                     Return Entry

@@ -27,7 +27,7 @@ Public Class TDataRowRecord
         Return KeyHash(Column)
     End Function
 
-    Default Property Item(ByVal Index As Integer) As Object
+    Default Property Item(ByVal Index As Integer) As Object Implements IDataRowRecord.Item
         Get
             Return Values(Index)
         End Get
@@ -36,7 +36,7 @@ Public Class TDataRowRecord
         End Set
     End Property
 
-    Default Property Item(ByVal Column As String) As Object
+    Default Property Item(ByVal Column As String) As Object Implements IDataRowRecord.Item
         Get
             Return Item(GetColumnIndex(Column))
         End Get

@@ -16,7 +16,16 @@ Public Class TDataRowRecordDataNode
 
     End Function
 
-    Default Public Property Item(ByVal Column As String) As Object
+    Default Public Property Item(ByVal Index As Integer) As Object Implements IDataRowRecord.Item
+        Get
+            Return list.ItemByIndex(Index).Value
+        End Get
+        Set(ByVal value As Object)
+            list.ItemByIndex(Index).Value = CStr(value)
+        End Set
+    End Property
+
+    Default Public Property Item(ByVal Column As String) As Object Implements IDataRowRecord.Item
         Get
             If list.ContainsKey(Column) Then
                 Return list(Column).Value

@@ -25,7 +25,7 @@ Public Class TDataRowRecordDynamic
         Return List.IndexOfKey(Column)
     End Function
 
-    Default Property Item(ByVal Index As Integer) As Object
+    Default Property Item(ByVal Index As Integer) As Object Implements IDataRowRecord.Item
         Get
             Return List.ItemByIndex(Index)
         End Get
@@ -34,7 +34,7 @@ Public Class TDataRowRecordDynamic
         End Set
     End Property
 
-    Default Property Item(ByVal Column As String) As Object
+    Default Property Item(ByVal Column As String) As Object Implements IDataRowRecord.Item
         Get
             Return List.Item(Column)
         End Get

@@ -34,6 +34,11 @@ Namespace db
         ''' Konstruktor
         ''' </summary>
         ''' <param name="DataBase">Datenbank die Geöffnet werden soll</param>
+        ''' <summary>
+        ''' The statement, one line an item; Open joins the lines.
+        ''' </summary>
+        Public ReadOnly Property SQL As TStringList
+
         Public Sub New(ByVal DataBase As TDataBase)
             SQL = New TStringList
             _DataBase = DataBase

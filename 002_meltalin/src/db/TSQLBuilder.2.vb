@@ -1,8 +1,8 @@
 Imports System.Data.SqlClient
 
 Namespace db
-Public Class TSQLBuilder
-    Public Class _TWhereList : Inherits TStringList
+Partial Public Class TSQLBuilder
+    Partial Public Class _TWhereList : Inherits TStringList
         Public Overloads Function Add(ByVal ExpressionLeft As String, _
                            ByVal ExpressionRight As String) As Integer
             ' ExpressionRight goes in unchanged. The other overload formats the value through
@@ -15,7 +15,7 @@ Public Class TSQLBuilder
         End Function
     End Class
 
-    Public Class _TOrderByList : Inherits TStringList
+    Partial Public Class _TOrderByList : Inherits TStringList
         Overloads Function Add(ByVal Column As String, ByVal Ascending As EDBAscending) As Integer
             Dim e As String
 

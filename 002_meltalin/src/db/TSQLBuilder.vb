@@ -1,5 +1,5 @@
 Namespace db
-Public Class TSQLBuilder
+Partial Public Class TSQLBuilder
 
 #Region "Select"
     Public ReadOnly Property SelectExpressions As New TStringList
@@ -125,7 +125,7 @@ Public Class TSQLBuilder
         End Get
     End Property
     Private _Where As New _TWhereList
-    Public Class _TWhereList
+    Partial Public Class _TWhereList
         Inherits TStringList
     End Class
 
@@ -167,7 +167,7 @@ Public Class TSQLBuilder
         End Get
     End Property
     Private _OrderBy As New _TOrderByList
-    Public Class _TOrderByList
+    Partial Public Class _TOrderByList
         Inherits TStringList
     End Class
 

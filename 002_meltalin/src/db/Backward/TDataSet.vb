@@ -221,6 +221,16 @@ Public Class TDataSet
             Return getItem(Index)
         End Get
     End Property
+    Public ReadOnly Property Item(ByVal Name As String) As Object
+        Get
+            Return FieldValues(Name)
+        End Get
+    End Property
+    Public ReadOnly Property Item(ByVal Index As Integer) As Object
+        Get
+            Return FieldValues(Index)
+        End Get
+    End Property
     'ScheißNamen
     'Falls DataRow eine Referenz ist, darf sie nicht verändert werden! (Setter)
     Public ReadOnly Property DataTable() As System.Data.DataTable

@@ -24,7 +24,7 @@ Public Class TOldQuery
         End Function
 
         ''' <summary>
-        ''' Lets the caller choose the SQL type, e.g. Query("ID")(ESQLVarType.SQL_INTEGER) = 5.
+        ''' Lets the caller choose the SQL type, e.g. Query.ParamByName("ID")(ESQLVarType.SQL_INTEGER) = 5.
         ''' </summary>
         Default Public Property asSQLVarType(ByVal SQLVarType As ESQLVarType) As Object
             Get
@@ -381,7 +381,7 @@ Public Class TOldQuery
     ''' Each access builds a new wrapper. The values live in the parser's parameter list and stay
     ''' there until ClearParams.
     ''' </summary>
-    Default Public ReadOnly Property ParamByName(ByVal param As Object) As TOldQuery_ParamByName
+    Public ReadOnly Property ParamByName(ByVal param As Object) As TOldQuery_ParamByName
         Get
             Return New TOldQuery_ParamByName(param, Me.SQLParser.ParamList)
         End Get
