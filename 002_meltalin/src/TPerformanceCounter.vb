@@ -3,8 +3,17 @@
 ''' stopwatch.
 ''' </summary>
 Public Class TPerformanceCounter
-    Public Declare Auto Function QueryPerformanceCounter Lib "KERNEL32" (ByRef nPfCt As Long) As Boolean
-    Public Declare Auto Function QueryPerformanceFrequency Lib "KERNEL32" (ByRef nPfFreq As Long) As Boolean
+    ''' <summary>
+    ''' The system's high-resolution counter, read through Stopwatch so that it runs on every platform.
+    ''' </summary>
+    Public Shared Function QueryPerformanceCounter(ByRef nPfCt As Long) As Boolean
+        nPfCt = Stopwatch.GetTimestamp()
+        Return True
+    End Function
+    Public Shared Function QueryPerformanceFrequency(ByRef nPfFreq As Long) As Boolean
+        nPfFreq = Stopwatch.Frequency
+        Return True
+    End Function
 
     ''' <summary>
     ''' -1 means not queried yet. Both values are cached on first use and shared by all instances.
