@@ -26,13 +26,14 @@ Partial Public Class TDataTable
     Private CurrentRowID As Integer = 0
 
     ''' <summary>
-    ''' These reach non-public members of DataTable and DataRow by name. If the framework lacks a
-    ''' member, the field is Nothing and its first use throws.
+    ''' These reach non-public members of DataTable and DataRow by name (.NET Framework: indexes,
+    ''' tempRecord; Mono: _indexes, _tempRecord). If the framework lacks a member, the field is
+    ''' Nothing and its first use throws.
     ''' </summary>
-    Private Shared Field_indexes As FieldInfo = GetType(System.Data.DataTable).GetField("indexes", BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
+    Private Shared Field_indexes As FieldInfo = If(GetType(System.Data.DataTable).GetField("indexes", BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic), GetType(System.Data.DataTable).GetField("_indexes", BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic))
     Public Shared IDList As New ArrayList
     Private Shared Method_FreeRecord As MethodInfo = GetType(System.Data.DataTable).GetMethod("FreeRecord", BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
-    Private Shared Field_tempRecord As FieldInfo = GetType(System.Data.DataRow).GetField("tempRecord", BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
+    Private Shared Field_tempRecord As FieldInfo = If(GetType(System.Data.DataRow).GetField("tempRecord", BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic), GetType(System.Data.DataRow).GetField("_tempRecord", BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic))
 
     ''' <summary>
     ''' MyBase.Clone builds the copy through CreateInstance, so the cast holds. Only the schema and

@@ -31,14 +31,14 @@ Namespace db
         Private _Reader As IDataReader
 
         ''' <summary>
-        ''' Konstruktor
-        ''' </summary>
-        ''' <param name="DataBase">Datenbank die Geöffnet werden soll</param>
-        ''' <summary>
         ''' The statement, one line an item; Open joins the lines.
         ''' </summary>
         Public ReadOnly Property SQL As TStringList
 
+        ''' <summary>
+        ''' Konstruktor
+        ''' </summary>
+        ''' <param name="DataBase">Datenbank die Geöffnet werden soll</param>
         Public Sub New(ByVal DataBase As TDataBase)
             SQL = New TStringList
             _DataBase = DataBase

@@ -97,7 +97,7 @@ Public Class TSqlParser
     End Function
 
     Function ReplaceKey(ByVal sql As String, ByVal Key As String, ByVal Replacement As String, ByVal Start As Integer)
-        Return Left(sql, Start - 1) & Replace(sql, ":" & Key, Replacement, Start, Len(Key))
+        Return Left(sql, Start - 1) & Replace(sql, ":" & Key, Replacement, Start, 1)
     End Function
 
 End Class

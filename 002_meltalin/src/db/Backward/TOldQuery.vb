@@ -10,7 +10,7 @@ Public Class TOldQuery
     Inherits TDataSet
 
     ''' <summary>
-    ''' Returned by the default indexer for one parameter name. Each setter adds the value to the
+    ''' Returned by ParamByName for one parameter name. Each setter adds the value to the
     ''' shared parameter list under that name with the matching SQL type, so the next Open or
     ''' ExecSQL binds it.
     ''' </summary>
@@ -179,7 +179,7 @@ Public Class TOldQuery
             ' The PRIMARY_KEY_ prefix keeps the key's WHERE parameter apart from a SET parameter
             ' for the same column. Key values are bound as integers.
             SQLBuilder.Where.Add(PrimaryKey(i).FieldName & "=:PRIMARY_KEY_" & PrimaryKey(i).FieldName)
-            Query("PRIMARY_KEY_" & PrimaryKey(i).FieldName).asInteger = PrimaryKey(i).Value
+            Query.ParamByName("PRIMARY_KEY_" & PrimaryKey(i).FieldName).asInteger = PrimaryKey(i).Value
         Next
         For i = 0 To RowDic.Count - 1
             f = (FieldByName(RowDic.KeyByIndex(i)))
@@ -188,9 +188,9 @@ Public Class TOldQuery
                 ValueList.Add(RowDic.KeyByIndex(i), ":" & f.FieldName)
                 Select Case f.VarType.Name.ToLower
                     Case "int32"
-                        Query(f.FieldName).asInteger = RowDic.ItemByIndex(i)
+                        Query.ParamByName(f.FieldName).asInteger = RowDic.ItemByIndex(i)
                     Case "string"
-                        Query(f.FieldName).asString = RowDic.ItemByIndex(i)
+                        Query.ParamByName(f.FieldName).asString = RowDic.ItemByIndex(i)
                 End Select
             End If
         Next
@@ -215,16 +215,16 @@ Public Class TOldQuery
         Dim Query As New TOldQuery(DataBase)
         SQLBuilder.Tables.Add(TableName)
         SQLBuilder.Where.Add(PrimaryKeyName & "=:PRIMARY_KEY_" & PrimaryKeyName)
-        Query("PRIMARY_KEY_" & PrimaryKeyName).asInteger = FieldByName(PrimaryKeyName).Value
+        Query.ParamByName("PRIMARY_KEY_" & PrimaryKeyName).asInteger = FieldByName(PrimaryKeyName).Value
         For i = 0 To RowDic.Count - 1
             f = (FieldByName(RowDic.KeyByIndex(i)))
             If PrimaryKeyName <> f.FieldName Then
                 ValueList.Add(RowDic.KeyByIndex(i), ":" & f.FieldName)
                 Select Case f.VarType.Name.ToLower
                     Case "int32"
-                        Query(f.FieldName).asInteger = RowDic.ItemByIndex(i)
+                        Query.ParamByName(f.FieldName).asInteger = RowDic.ItemByIndex(i)
                     Case "string"
-                        Query(f.FieldName).asString = RowDic.ItemByIndex(i)
+                        Query.ParamByName(f.FieldName).asString = RowDic.ItemByIndex(i)
                 End Select
             End If
         Next
@@ -247,6 +247,7 @@ Public Class TOldQuery
         SQLBuilder.Tables.Add(TableName)
         SQLBuilder.Where.Add(PrimaryKeyName, NewPrimaryKey)
         Query.SQL.Clear()
+        Query.SQL.Add(SQLBuilder.Select(FieldnameList.Text(", ")))
         Query.Open()
         ' RowDic is refilled from the query result so the base class receives the values read from
         ' the database.

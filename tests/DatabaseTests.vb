@@ -1,0 +1,103 @@
+Imports System.Data
+Imports meltalin
+Imports meltalin.db
+
+Public Class DatabaseTests
+    <Fact>
+    Public Sub SqlBuilderParserAndLiteralsGiveTSql()
+        Dim b As New TSQLBuilder("Kunden")
+        b.Where.Add("Name", "O'Neil", ESQLVarType.vtString)
+        b.Where.Add("Alter", "30")
+        b.OrderBy.Add("Name", EDBAscending.ASC)
+        b.OrderBy.Add("ID", EDBAscending.DESC)
+        Dim w As String = " WHERE Name=N'O''Neil' AND Alter=30"
+        Assert.Equal("SELECT ID, Name FROM [Kunden]" & w & " ORDER BY Name ASC, ID DESC", b.Select("ID, Name"))
+        Assert.Equal("DELETE FROM [Kunden]" & w, b.Delete())
+        Dim p As New TDBParamList
+        p.Add("Name", "Ann", ESQLVarType.vtString)
+        p.Add("Aktiv", True, ESQLVarType.vtBoolean)
+        p.Add("Wert", 1.5, ESQLVarType.vtDouble)
+        Assert.Equal("UPDATE [Kunden] SET Aktiv=1, Name=N'Ann', Wert=1.5" & w, b.Update(p))
+        b.Where.Clear()
+        Assert.Equal("INSERT INTO [Kunden] (Aktiv, Name, Wert) VALUES (1, N'Ann', 1.5)", b.Insert(p))
+
+        ' :ID must not touch :IDX, nor ':ID' inside a string literal
+        Dim sp As New TSqlParser
+        sp("ID").asInteger = 5
+        sp("IDX").asInteger = 7
+        sp("Name").asString = "O'Neil"
+        Assert.Equal("SELECT * FROM T WHERE ID=5 OR (IDX=7 AND Name=N'O''Neil' AND Note=':ID')",
+                     sp.Parse("SELECT * FROM T WHERE ID=:ID OR (IDX=:IDX AND Name=:Name AND Note=':ID')"))
+
+        Assert.Equal("Name LIKE N'M%er[_]_[%]'", DBGlobal.GetLikeExpression("Name", "M*er_?%"))
+        Assert.Equal("1", CVert.ToDBValue(True, DBGlobal.DataTypeToSQLVarType(GetType(Boolean))))
+    End Sub
+
+    <Fact>
+    Public Sub DataTableFindsRowsByKeyThroughHashIndex()
+        Dim t As New TDataTable(Nothing, "Kunden")
+        t.Columns.Add("ID", GetType(Integer))
+        t.Columns.Add("Name", GetType(String))
+        t.PrimaryKey = New DataColumn() {t.Columns("ID")}
+        Dim r As DataRow = t.NewRow()
+        r("ID") = 1 : r("Name") = "Ann"
+        t.AddRow(r)
+        t.LoadDataRow(New Object() {2, "Bob"}, True)
+        Assert.Same(r, t.Find(1))
+        Assert.Equal("Bob", t.Find(2)("Name"))
+        Assert.True(t.Exists(2))
+        Assert.False(t.Exists(3))
+        Dim id As Integer = CType(r, DataRowWrapper).RowID
+        Assert.Same(r, t.GetRow(id))
+
+        CType(r, IDataRow).Delete()
+        Assert.False(t.Exists(1))
+        Assert.Null(t.GetRow(id))
+
+        ' Find by key array takes the writer lock: another thread waits until it is released
+        t.AcquireWriterLock()
+        Dim f = Threading.Tasks.Task.Run(Function() t.Find(New Object() {2}))
+        Assert.False(f.Wait(300))
+        t.ReleaseWriterLock()
+        Assert.True(f.Wait(5000))
+        Assert.Equal("Bob", f.Result("Name"))
+
+        ' a detached row hands its temp record back (reflection on DataRow's private field)
+        CType(t.NewRow(), IDataRow).Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub RecordsReadAndWriteByNameAndIndex()
+        Dim dt As New DataTable
+        dt.Columns.Add("ID", GetType(Integer))
+        dt.Columns.Add("Name", GetType(String))
+        Dim r As IDataRowRecord = TDataRowRecord.Create(dt)
+        r("Name") = "Ann"
+        r(0) = 5
+        Assert.Equal(5, r("ID"))
+        Assert.Equal("Ann", r(1))
+
+        Dim d As New Hashtable From {{"b", 2}, {"a", 1}}
+        r = TDataRowRecordDynamic.Create(d)
+        r("b") = 3
+        Assert.Equal(1, r(0))
+        Assert.Equal(3, r(1))
+        Assert.Null(r("c"))
+
+        Dim l As New TDataNodeList
+        l.Add("Name", "Ann")
+        r = New TDataRowRecordDataNode(l)
+        r(0) = "Bob"
+        r("Ort") = "Bonn"
+        Assert.Equal("Bob", r("Name"))
+        Assert.Equal("Bonn", r(1))
+        Assert.Null(r("Land"))
+    End Sub
+
+    <Fact>
+    Public Sub SqlClientToClosedPortFailsWithConnectionError()
+        Dim db As New TDataBase("Data Source=127.0.0.1,1;Initial Catalog=x;User ID=u;Password=p;Connect Timeout=2", EDataBaseProvider.SqlClient)
+        Assert.Throws(Of SqlClient.SqlException)(Function() db.ExecSQL("SELECT 1"))
+        Assert.Throws(Of SqlClient.SqlException)(Function() DBGlobal.LoadDataTable(db, "SELECT * FROM Kunden", "Kunden"))
+    End Sub
+End Class
