@@ -64,6 +64,17 @@ Public Class DatabaseTests
 
         ' a detached row hands its temp record back (reflection on DataRow's private field)
         CType(t.NewRow(), IDataRow).Dispose()
+
+        ' the config table over a TDataTable stores doubles with "." and reads them back
+        Dim c As New TDataTable(Nothing, "Cfg")
+        c.Columns.Add("K", GetType(String))
+        c.Columns.Add("V", GetType(String))
+        c.PrimaryKey = New DataColumn() {c.Columns("K")}
+        Dim h As New TDBConfigHashTable(c)
+        h.Add("Faktor", "0")
+        h.asDouble("Faktor") = 1.5
+        Assert.Equal("1.5", h("Faktor"))
+        Assert.Equal(1.5, h.asDouble("Faktor"))
     End Sub
 
     <Fact>
@@ -96,8 +107,25 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub SqlClientToClosedPortFailsWithConnectionError()
+        Dim log As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".log")
         Dim db As New TDataBase("Data Source=127.0.0.1,1;Initial Catalog=x;User ID=u;Password=p;Connect Timeout=2", EDataBaseProvider.SqlClient)
+        db.LogFile = New TLogFile(log)
         Assert.Throws(Of SqlClient.SqlException)(Function() db.ExecSQL("SELECT 1"))
         Assert.Throws(Of SqlClient.SqlException)(Function() DBGlobal.LoadDataTable(db, "SELECT * FROM Kunden", "Kunden"))
+        Assert.Throws(Of SqlClient.SqlException)(Sub() Call New Backward.TOldQuery(db, "SELECT * FROM Kunden").Open())
+
+        ' the updater builds the statements of all changed rows before it connects; none may fail
+        Dim t As New TDataTable(db, "Kunden")
+        t.Columns.Add("ID", GetType(Integer))
+        t.Columns.Add("Name", GetType(String))
+        t.PrimaryKey = New DataColumn() {t.Columns("ID")}
+        t.LoadDataRow(New Object() {1, DBNull.Value}, True)
+        CType(t.Find(1), IDataRow)("Name") = "Ann"
+        t.LoadDataRow(New Object() {2, "Bob"}, False)
+        Assert.Throws(Of SqlClient.SqlException)(Function() t.Update())
+        db.LogFile.Close()
+        Assert.Equal("", IO.File.ReadAllText(log))
+        Assert.Equal(DataRowState.Unchanged, t.Find(1).RowState)
+        IO.File.Delete(log)
     End Sub
 End Class

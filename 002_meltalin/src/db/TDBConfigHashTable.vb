@@ -315,9 +315,8 @@ Namespace db
         End Property
         Public Property [asDouble](ByVal Key As String) As Double
             Get
-                ' Reading swaps "." back to "," before CDbl, which parses with the current
-                ' culture.
-                Return CDbl(Replace(Item(Key), ".", ","))
+                ' The stored text always has "." as decimal separator, whatever the culture.
+                Return Double.Parse(Item(Key), Globalization.CultureInfo.InvariantCulture)
             End Get
             Set(ByVal Value As Double)
                 ' The stored text always uses "." as decimal separator, e.g. 1.5 is written as

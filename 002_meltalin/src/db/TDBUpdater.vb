@@ -232,7 +232,7 @@ Public Class TDBUpdater
             ' A column whose current value is DBNull is left out, so an update never sets a column
             ' to NULL.
             If Row.Item(Ordinal, DataRowVersion.Current) Is DBNull.Value Then Continue For
-            If Row.Item(Ordinal, DataRowVersion.Original) <> Row.Item(Ordinal, DataRowVersion.Current) Then
+            If Not Object.Equals(Row.Item(Ordinal, DataRowVersion.Original), Row.Item(Ordinal, DataRowVersion.Current)) Then
                 Params.Add(column.ColumnName, CVert.ToDBValue(Row.Item(Ordinal), DBGlobal.DataTypeToSQLVarType(column.DataType)))
             End If
         Next

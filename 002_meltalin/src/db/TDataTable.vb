@@ -173,15 +173,16 @@ Partial Public Class TDataTable
     ''' </summary>
     Public Function LoadRow(ByVal Command As String, ByVal Import As Boolean) As System.Data.DataRow
         Dim Reader As New TQuery(DataBase)
+        Reader.Open(Command)
         Try
-            Reader.Open(Command)
             If Reader.Next Then
                 Dim r As System.Data.DataRow = NewRow()
                 For Each Column As System.Data.DataColumn In Me.Columns
                     r.Item(Column.ColumnName) = Reader.Item(Column.ColumnName)
                 Next
                 If Import Then
-                    Return ImportRow(r, True)
+                    ' ImportRow skips a detached row, so the new row is added and accepted.
+                    AddRow(r) : r.AcceptChanges() : Return r
                 Else
                     Return r
                 End If

@@ -389,11 +389,11 @@ Public Class TOldQuery
     End Property
 
     Public Sub New(ByVal Database As TDataBase)
-        DataBase = Database
+        Me.DataBase = Database
     End Sub
 
     Public Sub New(ByVal Database As TDataBase, ByVal SQLStatement As String)
-        DataBase = Database
+        Me.DataBase = Database
         Me.SQL.Add(SQLStatement)
     End Sub
 
