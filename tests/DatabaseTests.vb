@@ -102,6 +102,7 @@ Public Class DatabaseTests
         r("Ort") = "Bonn"
         Assert.Equal("Bob", r("Name"))
         Assert.Equal("Bonn", r(1))
+        Assert.Equal(1, r.GetColumnIndex("Ort"))
         Assert.Null(r("Land"))
     End Sub
 

@@ -13,7 +13,7 @@ Public Class TDataRowRecordDataNode
     End Sub
 
     Public Function GetColumnIndex(ByVal Column As String) As Integer Implements IDataRowRecord.GetColumnIndex
-
+        Return If(list.ContainsKey(Column), list.IndexOfValue(list(Column)), -1)
     End Function
 
     Default Public Property Item(ByVal Index As Integer) As Object Implements IDataRowRecord.Item

@@ -292,7 +292,7 @@ Partial Public Class TDataTable
                 UseHashIndex = False
             End If
             If Not NoFill Then
-                adapter.Fill(Me)
+                NewRows = adapter.Fill(Me)
             End If
             InitHashIndex()
         Finally
