@@ -21,13 +21,13 @@ Public Class DatabaseTests
         b.Where.Clear()
         Assert.Equal("INSERT INTO [Kunden] (Aktiv, Name, Wert) VALUES (1, N'Ann', 1.5)", b.Insert(p))
 
-        ' :ID must not touch :IDX, nor ':ID' inside a string literal
+        ' :ID must not touch :IDX, nor ':ID' inside a string literal; a line break ends a name
         Dim sp As New TSqlParser
         sp("ID").asInteger = 5
         sp("IDX").asInteger = 7
         sp("Name").asString = "O'Neil"
-        Assert.Equal("SELECT * FROM T WHERE ID=5 OR (IDX=7 AND Name=N'O''Neil' AND Note=':ID')",
-                     sp.Parse("SELECT * FROM T WHERE ID=:ID OR (IDX=:IDX AND Name=:Name AND Note=':ID')"))
+        Assert.Equal("SELECT * FROM T WHERE ID=5" & vbCrLf & "OR (IDX=7 AND Name=N'O''Neil' AND Note=':ID')",
+                     sp.Parse("SELECT * FROM T WHERE ID=:ID" & vbCrLf & "OR (IDX=:IDX AND Name=:Name AND Note=':ID')"))
 
         Assert.Equal("Name LIKE N'M%er[_]_[%]'", DBGlobal.GetLikeExpression("Name", "M*er_?%"))
         Assert.Equal("1", CVert.ToDBValue(True, DBGlobal.DataTypeToSQLVarType(GetType(Boolean))))

@@ -86,7 +86,7 @@ Public Class TSqlParser
     Function CheckLastChar(ByVal Str As String, ByVal Key As String, ByVal KeyPosition As Integer) As Boolean
         If KeyPosition + Len(Key) + 1 > Len(Str) Then Return True
         Dim LastChar As Char = Mid(Str, KeyPosition + Len(Key) + 1, 1)
-        If KeyPosition <> 0 AndAlso LastChar <> " " Then
+        If KeyPosition <> 0 AndAlso Not Char.IsWhiteSpace(LastChar) Then
             If Not (LastChar = ")" OrElse LastChar = ",") Then Return False
         End If
         Return True
