@@ -156,7 +156,7 @@ Public Class TMemConfigHashTable
         If Table.Columns.Count <> 2 Then Throw New Exception("TDBConfigHashTable.New(): Die DataTable muss genau zwei Spalten beihalten")
         If Table.PrimaryKey.Length <> 1 Then Throw New Exception("TDBConfigHashTable.New(): Die DataTable muss genau einen PrimaryKey beihalten")
         Me._KeyColumn = Table.PrimaryKey(0).ColumnName
-        For Each column As DataColumn In Table.Columns
+        For Each column As TMemColumn In Table.Columns
             If column.ColumnName <> Me._KeyColumn Then
                 Me._ValueColumn = column.ColumnName
                 Exit Sub

@@ -1,6 +1,6 @@
 <Serializable()>
 Public Class TMemRow
-	Implements meltalin.db.IDataRowRecord
+	Implements meltalin.db.IDataRowRecord, DataExpression.IFilterRow
 
 	Private _table As TMemTable
 
@@ -43,7 +43,7 @@ Public Class TMemRow
 		End Get
 	End Property
 
-	Default Public Overloads Property Item(ByVal columnName As String) As Object Implements meltalin.db.IDataRowRecord.Item
+	Default Public Overloads Property Item(ByVal columnName As String) As Object Implements meltalin.db.IDataRowRecord.Item, DataExpression.IFilterRow.Item
 		Get
 			Return Me(columnName, DataRowVersion.Default)
 		End Get
@@ -306,6 +306,21 @@ Public Class TMemRow
 		_hasParentCollection = False
 		_rowState = DataRowState.Detached
 	End Sub
+
+	Private ReadOnly Property FilterCaseSensitive() As Boolean Implements DataExpression.IFilterRow.CaseSensitive
+		Get
+			Return _table.CaseSensitive
+		End Get
+	End Property
+
+	''' <summary>
+	''' The rows an aggregate in a filter runs over: the table's current rows.
+	''' </summary>
+	Private ReadOnly Property FilterRows() As IList Implements DataExpression.IFilterRow.Rows
+		Get
+			Return _table.Select()
+		End Get
+	End Property
 
 	Public ReadOnly Property Table() As TMemTable
 		Get

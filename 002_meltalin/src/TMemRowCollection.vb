@@ -37,13 +37,14 @@ Public Class TMemRowCollection
     End Property
 
     ''' <summary>
-    ''' Only a detached row of this table can be added; a primary key that is there already throws
+    ''' Only a row of this table that is not in the collection can be added (ImportRow adds one that
+    ''' carries the state copied from its source); a primary key that is there already throws
     ''' ConstraintException.
     ''' </summary>
     Public Sub Add(ByVal Row As TMemRow)
         If Row Is Nothing Then Throw New ArgumentNullException("Row")
         If Row.Table IsNot _table Then Throw New ArgumentException("This row already belongs to another table.")
-        If Row.RowState <> DataRowState.Detached Then Throw New ArgumentException("This row already belongs to this table.")
+        If _list.Contains(Row) Then Throw New ArgumentException("This row already belongs to this table.")
         If _table.PrimaryKey.Length > 0 Then
             Dim Keys(_table.PrimaryKey.Length - 1) As Object
             For i As Integer = 0 To Keys.Length - 1

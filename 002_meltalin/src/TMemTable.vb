@@ -63,7 +63,7 @@ Public Class TMemTable
         _nameSpace = Nothing
         _caseSensitive = False
         _displayExpression = Nothing
-        _primaryKey = Nothing
+        _primaryKey = New TMemColumn() {}
         _site = Nothing
         _rows = New TMemRowCollection(Me)
         _minimumCapacity = 50
@@ -916,7 +916,7 @@ Public Class TMemTable
                 ' column of this table must appear in the query result.
                 If .Next Then
                     Dim Row As TMemRow = Me.NewRow
-                    For Each C As DataColumn In Me.Columns
+                    For Each C As TMemColumn In Me.Columns
                         Row(C.ColumnName) = .Item(C.ColumnName)
                     Next
                     If Import Then

@@ -598,14 +598,12 @@ Namespace DataExpression
 
         ''' <summary>
         ''' On a single row, the aggregate runs over that row's Rows collection. The collection is
-        ''' copied into an array and handed to the aggregate held in Elements(0).
+        ''' copied into an array and handed to Result(rows).
         ''' </summary>
         Public Overrides Function Result(Row As IFilterRow) As Object
             Dim val(Row.Rows.Count - 1) As IFilterRow
             Row.Rows.CopyTo(val, 0)
-            Dim TempElement As TExpressionAggregate
-            TempElement = CType(Elements(0), TExpressionAggregate)
-            Return TempElement.Result(val)
+            Return Me.Result(val)
         End Function
 
 

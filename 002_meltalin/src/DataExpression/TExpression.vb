@@ -52,9 +52,10 @@ Namespace DataExpression
             Dim d As Double = 0
             Dim value As Object
 
-            ' The average is used only when it comes back as an Integer. Otherwise it stays 0.
-            If data.GetType Is GetType(Integer) Then
-                average = CInt(data)
+            ' The average is used only when it comes back as a Double, as Avg gives it for the
+            ' integer types. Otherwise it stays 0.
+            If data.GetType Is GetType(Double) Then
+                average = CDbl(data)
             End If
 
             If TypeOf exp Is TExpressionSingleElement Then
@@ -110,8 +111,8 @@ Namespace DataExpression
             Dim d As Double = 0
             Dim value As Object
 
-            If data.GetType Is GetType(Integer) Then
-                average = CInt(data)
+            If data.GetType Is GetType(Double) Then
+                average = CDbl(data)
             End If
 
             If TypeOf exp Is TExpressionSingleElement Then
@@ -271,6 +272,7 @@ Namespace DataExpression
             c = 0
 
             For i As Integer = 0 To s.Length - 1
+                If i >= s.Length Then Exit For
                 If s(i) = "'"c Then
                     word = Not word
                 ElseIf s(i) = "("c Then
@@ -288,15 +290,15 @@ Namespace DataExpression
                     If exp1 Is Nothing Then
                         exp1 = s.Substring(0, i)
                         s = s.Substring(i + 1)
-                        i = 0
+                        i = -1
                     ElseIf exp2 Is Nothing Then
                         exp2 = s.Substring(0, i)
                         s = s.Substring(i + 1)
-                        i = 0
+                        i = -1
                     ElseIf exp3 Is Nothing Then
                         exp3 = s.Substring(0, i)
                         s = s.Substring(i + 1)
-                        i = 0
+                        i = -1
                     Else
                         Throw New Exception
                     End If
@@ -374,6 +376,7 @@ Namespace DataExpression
             c = 0
 
             For i As Integer = 0 To s.Length - 1
+                If i >= s.Length Then Exit For
                 If s(i) = "'"c Then
                     word = Not word
                 ElseIf s(i) = "("c Then
@@ -389,11 +392,11 @@ Namespace DataExpression
                     If exp1 Is Nothing Then
                         exp1 = s.Substring(0, i)
                         s = s.Substring(i + 1)
-                        i = 0
+                        i = -1
                     ElseIf exp2 Is Nothing Then
                         exp2 = s.Substring(0, i)
                         s = s.Substring(i + 1)
-                        i = 0
+                        i = -1
                     Else
                         Throw New Exception
                     End If
@@ -505,6 +508,7 @@ Namespace DataExpression
             c = 0
 
             For i As Integer = 0 To s.Length - 1
+                If i >= s.Length Then Exit For
                 If s(i) = "'"c Then
                     word = Not word
                 ElseIf s(i) = "("c Then
@@ -519,15 +523,15 @@ Namespace DataExpression
                     If exp1 Is Nothing Then
                         exp1 = s.Substring(0, i)
                         s = s.Substring(i + 1)
-                        i = 0
+                        i = -1
                     ElseIf exp2 Is Nothing Then
                         exp2 = s.Substring(0, i)
                         s = s.Substring(i + 1)
-                        i = 0
+                        i = -1
                     ElseIf exp3 Is Nothing Then
                         exp3 = s.Substring(0, i)
                         s = s.Substring(i + 1)
-                        i = 0
+                        i = -1
                     Else
                         Throw New Exception
                     End If
@@ -590,6 +594,7 @@ Namespace DataExpression
             ' Splits the list on top-level commas outside quotes, so any number of entries is
             ' accepted.
             For i As Integer = 0 To s.Length - 1
+                If i >= s.Length Then Exit For
                 If s(i) = "'"c Then
                     word = Not word
                 ElseIf s(i) = "("c Then
@@ -602,7 +607,7 @@ Namespace DataExpression
                    (s(i) = ")"c AndAlso i = s.Length - 1) Then
                     params.Add(s.Substring(0, i))
                     s = s.Substring(i + 1)
-                    i = 0
+                    i = -1
                 End If
             Next
 
@@ -646,9 +651,7 @@ Namespace DataExpression
                     MyBase._ResultType = GetType(Integer)
                 Catch
                     If IsDouble(s) Then
-                        ' Double.Parse uses the current culture, so how the comma is read depends
-                        ' on that culture's separators.
-                        Element = Double.Parse(Replace(s, ".", ","))
+                        Element = Double.Parse(s, Globalization.CultureInfo.InvariantCulture)
                         MyBase._ResultType = GetType(Double)
                     Else
                         Element = Decimal.Parse(s)

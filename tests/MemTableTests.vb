@@ -1,0 +1,109 @@
+Imports System.Data
+Imports meltalin
+Imports meltalin.DataExpression
+
+Public Class MemTableTests
+    ' id (key), name, age, city; Clive's city is null.
+    Private Shared Function People() As TMemTable
+        Dim t As New TMemTable("people")
+        t.Columns.Add(New TMemColumn("id", GetType(Integer)))
+        t.Columns.Add(New TMemColumn("name", GetType(String)))
+        t.Columns.Add(New TMemColumn("age", GetType(Integer)))
+        t.Columns.Add(New TMemColumn("city", GetType(String)))
+        t.PrimaryKey = New TMemColumn() {t.Columns("id")}
+        t.Rows.Add(1, "Anna", 20, "Bonn")
+        t.Rows.Add(2, "Albert", 15, "Köln")
+        t.Rows.Add(3, "Bob", 40, "Bonn")
+        t.Rows.Add(4, "Andreas", 30, "Ulm")
+        t.Rows.Add(5, "Clive", 18, DBNull.Value)
+        t.AcceptChanges()
+        Return t
+    End Function
+
+    Private Shared Function Ids(rows As TMemRow()) As Integer()
+        Return rows.Select(Function(r) CInt(r("id"))).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub RowsAreAddedFoundChangedAndRemovedWithEvents()
+        Dim t = People()
+        Dim log As New List(Of String)
+        AddHandler t.RowChanged, Sub(s, e) log.Add(e.Action.ToString & CStr(e.Row("id")))
+        AddHandler t.RowDeleted, Sub(s, e) log.Add("Deleted" & CStr(e.Row("id", DataRowVersion.Original)))
+
+        t.Rows.Add(6, "Eve", 25, "Bonn")
+        Assert.Equal("Eve", t.Rows.Find(6)("name"))
+        Assert.Throws(Of ConstraintException)(Sub() t.Rows.Add(6, "Eve2", 26, "Ulm"))
+
+        t.Rows.Find(3)("age") = 41
+        Assert.Equal(41, t.Rows.Find(3)("age"))
+        Assert.Equal(DataRowState.Modified, t.Rows.Find(3).RowState)
+
+        t.Rows.Remove(t.Rows.Find(2))
+        Assert.Null(t.Rows.Find(2))
+        Assert.Equal(5, t.Rows.Count)
+        Assert.Equal(New String() {"Add6", "Change3", "Deleted2"}, log.ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub SelectFiltersAndSorts()
+        Dim t = People()
+        Assert.Equal(New Integer() {4, 1}, Ids(t.Select("age >= 18 AND name LIKE 'A%'", "age DESC")))
+        Assert.Equal(New Integer() {4, 1, 3, 5}, Ids(t.Select("age >= 18", "name")))
+
+        Assert.Throws(Of SyntaxErrorException)(Function() TExpressionElement.ValidateExpression("(age >= 18"))
+        Assert.Throws(Of SyntaxErrorException)(Function() TExpressionElement.ValidateExpression("name = 'A"))
+        Assert.Throws(Of SyntaxErrorException)(Function() t.Select("age >= "))
+    End Sub
+
+    <Fact>
+    Public Sub ExpressionsGiveTheirValues()
+        Dim t = People()
+        Assert.Equal(New Integer() {1}, Ids(t.Select("age * 2 - 10 = 30")))
+        Assert.Equal(New Integer() {1}, Ids(t.Select("age * 1.5 = 30")))
+        Assert.Equal(New Integer() {2}, Ids(t.Select("age % 15 = 0 AND id IN (2, 5,1)")))
+        Assert.Equal(New Integer() {1, 2, 4, 5}, Ids(t.Select("Iif(age < 35,'young','old') = 'young'")))
+        Assert.Equal(New Integer() {5}, Ids(t.Select("IsNull(city, 'none') = 'none'")))
+        Assert.Equal(New Integer() {1, 4}, Ids(t.Select("Substring(name, 2, 2) = 'nd' OR Substring(name,1,3)='Ann'")))
+        ' the average age is 24.6
+        Assert.Equal(New Integer() {3, 4}, Ids(t.Select("age > Avg(age)")))
+        Assert.Equal(New Integer() {2, 5}, Ids(t.Select("age < Sum(age) / Count(id) - 5")))
+    End Sub
+
+    <Fact>
+    Public Sub StdevUsesTheAverage()
+        Dim t As New TMemTable
+        t.Columns.Add(New TMemColumn("v", GetType(Integer)))
+        t.Rows.Add(2) : t.Rows.Add(4) : t.Rows.Add(6)
+        ' standard deviation and variance of 2, 4, 6 are 2 and 4
+        Assert.Equal(3, t.Select("Stdev(v) = 2 AND Var(v) = 4").Length)
+    End Sub
+
+    <Fact>
+    Public Sub OperatorsBindByPrecedenceAndQuotesHideThem()
+        Dim t = People()
+        Assert.Equal(New Integer() {1}, Ids(t.Select("age + 2 * 3 = 26")))
+        Assert.Equal(New Integer() {3}, Ids(t.Select("age - 10 - 10 = 20")))
+        Assert.Equal(New Integer() {1, 3}, Ids(t.Select("id = 3 OR id = 1 AND age = 20")))
+        Assert.Equal(New Integer() {4}, Ids(t.Select("(id = 3 OR id = 4) AND age = 30")))
+        t.Rows.Find(3)("city") = "a = b AND (c OR d"
+        Assert.Equal(New Integer() {3}, Ids(t.Select("city = 'a = b AND (c OR d'")))
+    End Sub
+
+    <Fact>
+    Public Sub ConfigHashTableReadsAndWritesThroughItsTable()
+        Dim t As New TMemTable("config")
+        t.Columns.Add(New TMemColumn("key", GetType(String)))
+        t.Columns.Add(New TMemColumn("value", GetType(String)))
+        t.PrimaryKey = New TMemColumn() {t.Columns("key")}
+        Dim c As New TMemConfigHashTable(t)
+        c.Add("port", "8080")
+        c.asBoolean("port") = True
+        c.Add("name", "x")
+        c("name") = "y"
+        Assert.Equal("y", t.Rows.Find("name")("value"))
+        Assert.True(c.asBoolean("port"))
+        Assert.Equal(2, c.Count)
+        Assert.False(c.Contains("nope"))
+    End Sub
+End Class
