@@ -1,14 +1,131 @@
+Imports System.IO
 Imports meltalin
 
 Public Class MeltalinCollectionsTests
+    Private Shared Function TempFile(ByVal Name As String) As String
+        Dim Dir As String = Path.Combine(Path.GetTempPath(), "meltalin-tests-" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(Dir)
+        Return Path.Combine(Dir, Name)
+    End Function
+
     <Fact>
-    Public Sub StringListTextRoundTrip()
+    Public Sub DataNodeTextRoundTrip()
+        Dim Text As String = "// server list" & vbCrLf &
+                             "servers {" & vbCrLf &
+                             "  main { host='example host'; port=2#8080; } " & vbCrLf &
+                             "  backup { host=backup; port=2#8081 }" & vbCrLf &
+                             "}" & vbCrLf & "name='it''s'; flag;"
+        Dim List As TDataNodeList = TDataNodeList.FromString(Text)
+        Assert.Equal("example host", List.GetValue("servers.main.host"))
+        Assert.Equal("8081", List.FindNode("servers.backup.port").Value)
+        Assert.Equal("it's", List("name").Value)
+        Assert.True(List.ContainsKey("flag"))
+        Assert.Null(List.FindNode("servers.none"))
+        Assert.Equal("x", List.GetValue("servers.none", "x"))
+
+        List.SetValue("servers.backup.port", "9090")
+        List.CreateNode("servers.third.host").Value = "third"
+        List.FindNode("servers.main").Rename("primary")
+        List.Remove("flag")
+        Assert.Equal("servers.primary.host", List.FindNode("servers.primary.host").GetPath())
+
+        For Each Format As Boolean In {False, True}
+            Dim Again As TDataNodeList = TDataNodeList.FromString(List.ToString(Format))
+            Assert.Equal(List.ToString(False), Again.ToString(False))
+            Assert.Equal(New String() {"primary", "backup", "third"}, Again("servers").Items.Keys.Cast(Of String).ToArray())
+        Next
+
+        Dim File As String = TempFile("nodes.dnl")
+        meltalinFunctions.StringSaveToFileSecure(File, List.ToString(True))
+        Assert.Equal(List.ToString(False), TDataNodeList.FromFile(File).ToString(False))
+        Assert.Throws(Of Exception)(Sub() List.Add("name"))
+        Assert.Throws(Of Exception)(Sub() List("servers").Items.Rename("backup", "primary"))
+    End Sub
+
+    <Fact>
+    Public Sub StringListAndSortedListAndHashTables()
         Dim l As New TStringList
         l.Add("a")
         l.Add("b c")
-        Assert.Equal("a" & vbCrLf & "b c", l.Text)
+        l.Add("a")
+        Assert.Equal("a" & vbCrLf & "b c" & vbCrLf & "a", l.Text)
         Dim r As New TStringList
         r.FromString(l.Text(";"), ";")
-        Assert.Equal(New String() {"a", "b c"}, r.ToArray())
+        Assert.Equal(l.ToArray(), r.ToArray())
+        Dim File As String = TempFile("list.txt")
+        l.SaveToFile(File, True)
+        r.LoadFromFile(File)
+        Assert.Equal(l.ToArray(), r.ToArray())
+        r.DeleteItemsWhere("a")
+        Assert.Equal(New String() {"b c"}, r.ToArray())
+
+        Dim s As New TSortedList
+        s.Add("b", 2)
+        s.Add("c", 3)
+        s.Add("a", 1)
+        Assert.Equal("a", s.KeyByIndex(0))
+        Assert.Equal(3, s("c"))
+        Assert.Equal(2, s.IndexOfKey("c"))
+        Assert.Throws(Of Exception)(Function() s("x"))
+        s.ShowExceptionIfKeyNotExists = False
+        Assert.Null(s("x"))
+
+        Dim h As New THashTable
+        h.Add("k", 5)
+        Assert.Equal(5, h("k"))
+        Dim sh As TStringHashTable = TStringHashTable.FromString("a=1;b=2")
+        sh("c") = "3"
+        Assert.Equal("2", sh("b"))
+        Assert.Equal("3", sh("c"))
+        Dim ih As New TIntegerHashTable
+        ih.Add(3, 7)
+        ih(3) = 8
+        Assert.Equal(8, ih(3))
+        Assert.Equal(0, ih(4))
+    End Sub
+
+    <Fact>
+    Public Sub IniFileSaveAndLoad()
+        Dim Ini As New TIniFile
+        Ini.Add("main").Add("server").Value = "localhost"
+        Ini("main").Add("port").asInteger = 8080
+        Ini.Add("user").Add("name").Value = "anna"
+        Dim File As String = TempFile("settings.ini")
+        Ini.SaveToFile(File)
+
+        Dim Loaded As New TIniFile(File)
+        Assert.Equal("localhost", Loaded("main")("server").Value)
+        Assert.Equal(8080, Loaded("main")("port").asInteger)
+        Assert.Equal("anna", Loaded("user")("name").Value)
+    End Sub
+
+    <Fact>
+    Public Sub HtmlTemplateBlocksAndConstants()
+        Dim Template As New THtmlTemplate("<const>title='My list'</const><h1>{const:title}</h1><ul>" &
+                                          "<!-- BEGIN row --><li>{name}</li><!-- END row --></ul>" &
+                                          "<!-- BEGIN empty -->none<!-- END empty -->")
+        For Each Name As String In {"a", "b"}
+            Template.NewLine("row").SetVar("name", Name)
+        Next
+        Assert.Equal("<h1>My list</h1><ul><li>a</li><li>b</li></ul>", Template.ToString())
+    End Sub
+
+    <Fact>
+    Public Sub CVertConversionsAndRandomString()
+        Dim Bytes As Byte() = {0, 1, 2, 127, 128, 255}
+        Assert.Equal(Bytes, CVert.FromAlphaNumeric(CVert.ToAlphaNumeric(Bytes)))
+        Assert.Equal("N'O''Neil'", CVert.ToDBValue("O'Neil", db.ESQLVarType.vtString))
+        Assert.Equal("'a[%]b%'", CVert.ToDBValue("a%b*", db.ESQLVarType.vtString, False, False))
+        Assert.Equal("42", CVert.ToDBValue(42, db.ESQLVarType.vtInteger))
+
+        Dim s As String = TRandomString.Create(20)
+        Assert.Equal(20, s.Length)
+        Assert.Matches("^[A-Za-z0-9]+$", s)
+        Dim Lengths As New HashSet(Of Integer)
+        For i As Integer = 1 To 200
+            Lengths.Add(TRandomString.Create(1, 3, "xy").Length)
+        Next
+        Assert.Subset(New HashSet(Of Integer)({1, 2, 3}), Lengths)
+        Assert.Throws(Of Exception)(Function() TRandomString.Create(3, 1))
     End Sub
 End Class

@@ -83,8 +83,8 @@ Public Class TZipArchive
             DestFile = ArchiveFile
         End If
 
-        If DestDir.Length > 0 AndAlso DestDir.Last <> "\" Then
-            DestDir &= "\"
+        If DestDir.Length > 0 AndAlso DestDir.Last <> IO.Path.DirectorySeparatorChar Then
+            DestDir &= IO.Path.DirectorySeparatorChar
         End If
         DestFile = DestDir & DestFile
 

@@ -15,7 +15,7 @@ Public Module meltalinFunctions
         StringSaveToFileSecure(File, Text, meltalin.CVert.DefaultEncoding)
     End Sub
     Public Sub StringSaveToFileSecure(File As String, Text As String, Enc As System.Text.Encoding)
-        Dim Dir As String = Path.GetDirectoryName(File) & "\"
+        Dim Dir As String = AppendDirectorySeparator(Path.GetDirectoryName(File))
         Dim Name As String = Path.GetFileNameWithoutExtension(File)
         Dim NameWithExtension As String = Path.GetExtension(Name)
 
@@ -25,7 +25,7 @@ Public Module meltalinFunctions
         Dim FileTmp As String = Dir & Name & ".tmp"
 
         'Verzeichnis ggf. anlegen
-        If Not Directory.Exists(Dir) Then
+        If Dir <> "" AndAlso Not Directory.Exists(Dir) Then
             Directory.CreateDirectory(Dir)
         End If
 
@@ -271,10 +271,10 @@ Public Module meltalinFunctions
     ''' </summary>
     Public Function AppendDirectorySeparator(Path As String) As String
         If Path = "" Then Return ""
-        If Path.EndsWith("\") Then
+        If Path.EndsWith(IO.Path.DirectorySeparatorChar) Then
             Return Path
         Else
-            Return Path & "\"
+            Return Path & IO.Path.DirectorySeparatorChar
         End If
     End Function
 
