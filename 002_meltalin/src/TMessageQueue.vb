@@ -2,7 +2,6 @@ Imports System.Runtime.InteropServices
 Imports System.Runtime
 Imports System.Threading
 
-Public Delegate Sub OnMessageQueueMessageReceived(ByRef Msg As Api.MSG)
 
 
 ''' <summary>

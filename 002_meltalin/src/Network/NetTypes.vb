@@ -26,9 +26,9 @@ End Enum
 ''' </summary>
 Public Enum ENetMessageTyp As Byte
     Ping = 1
-    Pong = 2
-    Request = 3
-    Response = 4
+    PingResult = 2
+    CallFunctionRequest = 3
+    CallFunctionResponse = 4
 End Enum
 
 Public Interface INetChannel

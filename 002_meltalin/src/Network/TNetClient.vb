@@ -273,10 +273,10 @@ Namespace Network
         End Sub
 
 #Region "Synchronizing"
-        Dim Mutex As TMutex
+        Dim Mutex As Threading.Mutex
 
         Sub EnableBidirectionalRequests(ByVal Syncname As String)
-            Mutex = New TMutex(False, Syncname)
+            Mutex = New Threading.Mutex(False, Syncname)
         End Sub
 
         Private Sub BeginSync()
@@ -286,7 +286,7 @@ Namespace Network
 
         Private Sub EndSync()
             If Mutex Is Nothing Then Exit Sub
-            Mutex.Release()
+            Mutex.ReleaseMutex()
         End Sub
 #End Region
     End Class

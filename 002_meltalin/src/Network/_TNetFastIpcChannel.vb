@@ -419,7 +419,7 @@ Namespace Network
                 WaitForMessage()
             End If
 
-            View.Read(buffer, HeaderSize)
+            Read = View.Read(buffer, HeaderSize)
             Dim ret = User32.PostThreadMessage(RemoteThreadID, MsgDataReaded, AppDomain.GetCurrentThreadId, 0)
         End Function
 #End Region
