@@ -701,7 +701,7 @@ Public Class TCodeCompiler
         End Get
     End Property
     Public Function GetTokens(ByVal Source As String, Optional ByVal IncludeDelegate As DScriptTokenizerGetIncludeSource = Nothing) As TCodeTokenFile
-        Dim t As New TScriptTokenizer(Source, IncludeDelegate, Nothing)
+        Dim t As New TScriptTokenizer(Source, Nothing, IncludeDelegate)
         GetTokens = t.GetTokenFile
         If t.HasError Then _HasError = True
     End Function

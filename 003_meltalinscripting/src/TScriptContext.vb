@@ -427,10 +427,10 @@ Public Class TScriptContext
             _Position = StartLine
             ' Restarts the clock, overriding any earlier ResetExecutionTime.
             StartTickCount = TPerformanceCounter.GetTicks
-            __Lines = Script.Lines.ToArray(GetType(TCodeCommand))
+            __Lines = Script.Lines.ToArray()
             __LineCount = Script.Lines.Count
             ExecuteInternal()
-            _ExecutionTime = meltalin.scripting.TPerformanceCounter.GetMiliSeconds(StartTickCount, meltalin.scripting.TPerformanceCounter.GetTicks)
+            _ExecutionTime = TPerformanceCounter.GetMiliSeconds(StartTickCount, TPerformanceCounter.GetTicks)
         Finally
             _Current = Nothing
         End Try

@@ -278,17 +278,17 @@ Public Class CIntegerHashTable
     End Function
 
     ''' <summary>
-    ''' The text is parsed into a CEntryList first, and each entry goes through Add(Integer,
+    ''' The text is parsed into a TEntryList first, and each entry goes through Add(Integer,
     ''' Integer). Key and value are converted there: text "3" becomes 3, while non-numeric text
     ''' throws InvalidCastException.
     ''' </summary>
     Overloads Shared Function FromString(ByRef Expression As String, Optional ByVal SeperatorBetweenKeyItems As String = ";", _
                                          Optional ByVal SeperatorBetweenKeyAndItem As String = "=") As CIntegerHashTable
 
-        Dim l As New CEntryList
+        Dim l As New TEntryList
         Dim Entry As DictionaryEntry
 
-        CEntryList.EntryListFromString(l, Expression, SeperatorBetweenKeyItems, SeperatorBetweenKeyAndItem)
+        CVert.EntryListFromString(l, Expression, SeperatorBetweenKeyItems, SeperatorBetweenKeyAndItem)
 
         Dim d As New CIntegerHashTable
 

@@ -139,6 +139,25 @@ Public MustInherit Class CDictionaryBase
         End Set
     End Property
 
+    Protected Property Item(ByVal key As Object) As Object
+        Get
+            Return _InnerList(key)
+        End Get
+        Set(ByVal Value As Object)
+            _InnerList(key) = Value
+        End Set
+    End Property
+
+    '''<summary>The overridable access to an item by key; by default the same as Item.</summary>
+    Protected Overridable Property BaseItem(ByVal key As Object) As Object
+        Get
+            Return Item(key)
+        End Get
+        Set(ByVal Value As Object)
+            Item(key) = Value
+        End Set
+    End Property
+
     '''<summary>Implementation of System.Collections.IDictionary.Keys. 
     '''Returns the keys of the internal Hashtable.</summary>
     '''<seealso cref = "System.Collections.IDictionary.Keys">System.Collections.IDictionary.Keys</seealso>
