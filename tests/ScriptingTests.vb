@@ -12,11 +12,14 @@ Public Class ScriptingTests
         End Sub
     End Class
 
+    Public Sub New()
+        ScriptLib.Init()
+    End Sub
+
     ''' <summary>
-    ''' Tokenizes and compiles Source as a host does; the compiler is handed back for its errors.
+    ''' Tokenizes and compiles Source as a host does.
     ''' </summary>
     Private Shared Function Compile(Source As String, Output As TScriptOutput, Optional Compiler As TCodeCompiler = Nothing) As TScriptCode
-        ScriptLib.Init()
         If Compiler Is Nothing Then Compiler = New TCodeCompiler
         Return Compiler.CreateCode(Compiler.GetTokens(Source).IncludeTokens, Output)
     End Function
@@ -31,6 +34,86 @@ Public Class ScriptingTests
 
     <Fact>
     Public Sub RunsScript()
-        Assert.Equal("Hello universe!" & vbCrLf, Run("WriteLine('Hello universe!');"))
+        Dim src As String = String.Join(vbLf, {
+            "class Counter {",
+            "  var count as Integer = 0;",
+            "  function New(start as Integer) { count = start; }",
+            "  function Add(n as Integer) as Integer {",
+            "    count = count + n;",
+            "    return count;",
+            "  }",
+            "}",
+            "function Square(x as Integer) as Integer { return x * x; }",
+            "var i as Integer;",
+            "var n as Integer;",
+            "var total as Integer = 0;",
+            "var text as String = 'a' & ""b"";",
+            "var items[] as Integer = (2, 3);",
+            "for (i = 1 to 4) { total = total + i; }",
+            "for (each n in items) { total = total + n * 10; }",
+            "while (total < 100) { total = total + 30; }",
+            "if (total > 200) { WriteLine('big'); } else { WriteLine('total ' & total); }",
+            "var c as Counter = new Counter(5);",
+            "WriteLine(text & Square(3) & ' ' & c.Add(2) & ' ' & (7 - 4) / 2);"})
+        Assert.Equal("total 120" & vbCrLf & "ab9 7 1.5" & vbCrLf, Run(src))
+    End Sub
+
+    <Fact>
+    Public Sub SyntaxErrorIsReportedAndNotRun()
+        Dim o As New TTestOutput
+        Dim comp As New TCodeCompiler
+        Dim code As TScriptCode = Compile("WriteLine('first');" & vbCrLf & "var x as Integer = ;", o, comp)
+        Assert.True(comp.HasError)
+        Assert.Contains("(Line: 2, Column: 20,", o.Text.ToString)
+        Dim ctx As New TScriptContext(code, o)
+        ctx.Init()
+        Assert.ThrowsAny(Of Exception)(Sub() ctx.Execute())
+        Assert.DoesNotContain("first", o.Text.ToString)
+    End Sub
+
+    <Fact>
+    Public Sub FormatIndentsAndIsStable()
+        Dim f As New TFormatScriptSource
+        Dim src As String = String.Join(vbLf, {
+            "if (x>3) {",
+            "while (y<>x) {",
+            "   WriteLine( 'big' );",
+            "}",
+            "} else {",
+            "var  y as integer=2*x;",
+            "}"})
+        Dim expected As String = String.Join(vbLf, {
+            "If (x > 3) {",
+            "  While (y <> x) {",
+            "    WriteLine('big');",
+            "  }",
+            "} Else {",
+            "  Var y As integer = 2 * x;",
+            "}"})
+        Assert.Equal(expected, f.Format(src))
+        Assert.Equal(expected, f.Format(expected))
+    End Sub
+
+    <Fact>
+    Public Sub HostVariableAndHostCall()
+        Dim o As New TTestOutput
+        Dim comp As New TCodeCompiler
+        comp.DefinedVariables.Declare("Limit", 10, ScriptLib.GetScriptObjectClass(GetType(Integer)))
+        Dim code As TScriptCode = Compile("var doubled as Integer = Limit * 2;" & vbLf &
+            "function Scale(a as Integer, b as Integer) as Integer { return a * b + doubled; }", o, comp)
+        Dim ctx As New TScriptContext(code, o)
+        ctx.Init()
+        ctx.Execute()
+        Assert.Equal(32, ctx.CallMethod(code.GlobalScriptClass.GetMember("Scale"), New Object() {3, 4}))
+    End Sub
+
+    <Fact>
+    Public Sub LastLookupNamesTheVariableType()
+        Dim comp As New TCodeCompiler
+        Compile("var txt as String = 'x';" & vbLf & "txt.", New TTestOutput, comp)
+        Dim v As Expressions.TCodeExpressionVar = Assert.IsType(Of Expressions.TCodeExpressionVar)(comp.LastLookup)
+        Assert.Equal("txt", v.Name)
+        Assert.Equal("String", v.Type.Name)
+        Assert.Contains(v.Type.GetMembers().Cast(Of TScriptObjectMember), Function(m) m.Name = "Substring")
     End Sub
 End Class
