@@ -116,4 +116,36 @@ Public Class ScriptingTests
         Assert.Equal("String", v.Type.Name)
         Assert.Contains(v.Type.GetMembers().Cast(Of TScriptObjectMember), Function(m) m.Name = "Substring")
     End Sub
+
+    <Fact>
+    Public Sub TokensKeepTheSourceAndTheirPlace()
+        Dim src As String = "x = 'it''s' & ""a"";" & vbCrLf & vbTab & "if (x <> y) { z = 3.25; }"
+        Dim t As New Tokenizer.TScriptTokenizer(src, Nothing, Nothing)
+        Dim toks As Tokenizer.TCodeToken() = t.GetTokenFile().Tokens
+        Assert.False(t.HasError)
+        Assert.Equal(src, String.Concat(toks.Select(Function(k) k.Value)))
+        Assert.Equal("it's", toks(4).ValueUnquoted)
+        Dim ne As Tokenizer.TCodeToken = toks.First(Function(k) k.Value = "<>")
+        Assert.True(ne.IsOperator)
+        Assert.Equal({1, 7, src.IndexOf("<>")}, {ne.Line, ne.Column, ne.Index})
+        Assert.Equal(Tokenizer.ECodeToken.ltNumber, toks.First(Function(k) k.Value = "3.25").Token)
+        For Each bad As String In {"x = 'open;", "x = 1 ! 2;"}
+            Dim tb As New Tokenizer.TScriptTokenizer(bad, Nothing, Nothing)
+            tb.GetTokenFile()
+            Assert.True(tb.HasError, bad)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub IncludeAsksTheHost()
+        Dim o As New TTestOutput
+        Dim comp As New TCodeCompiler
+        Dim inc As Tokenizer.DScriptTokenizerGetIncludeSource =
+            Function(Name, File) If(Name = "lib", New Tokenizer.TScriptTokenizer("function Twice(a as Integer) as Integer { return a * 2; }", File.State, Nothing).GetTokenFile().Tokens, Nothing)
+        Dim code As TScriptCode = comp.CreateCode(comp.GetTokens("#include 'lib';" & vbLf & "WriteLine(Twice(4));", inc).IncludeTokens, o)
+        Dim ctx As New TScriptContext(code, o)
+        ctx.Init()
+        ctx.Execute()
+        Assert.Equal("8" & vbCrLf, o.Text.ToString)
+    End Sub
 End Class
