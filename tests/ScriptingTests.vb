@@ -39,7 +39,7 @@ Public Class ScriptingTests
             "  var count as Integer = 0;",
             "  function New(start as Integer) { count = start; }",
             "  function Add(n as Integer) as Integer {",
-            "    count = count + n;",
+            "    this.count = count + n;",
             "    return count;",
             "  }",
             "}",
