@@ -1,0 +1,95 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Threading.Tasks
+Imports meltalin.Network
+
+Public Class NetworkTests
+    Private Const PacketSize As Integer = 4096
+
+    ' The server side: function 1 joins its two arguments and answers with a cookie, any other throws.
+    Private Shared Function Serve(ByVal ClassID As Short, ByVal FunctionID As Short, ByVal Args As Object(), ByVal RequestCookie As Object, ByRef ResponseCookie As Object, ByVal ExtraRequestStream As Stream, ByVal ExtraResponseStream As Stream) As Object
+        If FunctionID <> 1 Then Throw New InvalidOperationException("no function " & FunctionID)
+        ResponseCookie = "served " & ClassID
+        Return CStr(Args(0)) & CStr(Args(1))
+    End Function
+
+    Private Shared Function FreePort() As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim p = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Return p
+    End Function
+
+    ' The server side answers one message per Receive, on the caller's thread.
+    Private Class TServer
+        Inherits TNetClient
+        Public Sub New(ByVal Channel As INetChannel)
+            MyBase.New(New TNetTransaction(Channel, PacketSize))
+            MethodCallRequested = AddressOf Serve
+        End Sub
+        Public Sub Receive()
+            TryReceive()
+        End Sub
+    End Class
+
+    ' Runs a client call while the server answers it; both with a time limit, so a lost message
+    ' fails the test instead of hanging it.
+    Private Shared Function Exchange(Of T)(ByVal Server As TServer, ByVal ClientCall As Func(Of T)) As T
+        Dim answer = Task.Run(ClientCall)
+        Assert.True(Task.Run(AddressOf Server.Receive).Wait(10000), "the server got no message within 10 s")
+        Assert.True(answer.Wait(10000), "the client got no answer within 10 s")
+        Return answer.Result
+    End Function
+
+    ' Pings and calls from a client to a server over the given pair of channels.
+    Private Shared Sub PingAndCall(ByVal ServerChannel As INetChannel, ByVal ClientChannel As INetChannel)
+        Dim server As New TServer(ServerChannel)
+        Dim client As New TNetClient(New TNetTransaction(ClientChannel, PacketSize))
+        Assert.True(Exchange(server, Function() client.Ping()) >= 0)
+        Dim cookie As Object = Nothing
+        ' The long argument and result take several packets each way.
+        Dim x As New String("x"c, 3 * PacketSize)
+        Assert.Equal("ab" & x, Exchange(server, Function() client.CallFunction(7, 1, New Object() {"ab", x}, Nothing, cookie, Nothing, Nothing)))
+        Assert.Equal("served 7", cookie)
+        ' An exception of the server's function comes back as the call's exception.
+        Dim ex = Assert.ThrowsAny(Of Exception)(Sub() Exchange(server, Function() client.CallFunction(7, 2, Nothing)))
+        Assert.Contains("no function 2", ex.ToString)
+        ClientChannel.Close()
+        ServerChannel.Close()
+    End Sub
+
+    <Fact>
+    Public Sub TcpPingAndCallFunction()
+        Dim ep As New IPEndPoint(IPAddress.Loopback, FreePort())
+        Dim serverChannel = TNetTcpChannel.Create(ep, PacketSize)
+        Dim clientChannel = TNetTcpChannel.Open(ep, PacketSize)
+        ' The server channel takes the connection on its own thread: wait until it has its stream.
+        Dim stream = GetType(TNetTcpChannel).GetField("Stream", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Dim until = Now.AddSeconds(10)
+        Do While stream.GetValue(serverChannel) Is Nothing AndAlso Now < until
+            Threading.Thread.Sleep(10)
+        Loop
+        PingAndCall(serverChannel, clientChannel)
+
+        ' Nothing listens on a fresh free port: opening it fails with the socket's error.
+        Assert.Throws(Of SocketException)(Sub() TNetTcpChannel.Open(New IPEndPoint(IPAddress.Loopback, FreePort()), PacketSize))
+    End Sub
+
+    <Fact>
+    Public Sub UdpPingAndCallFunction()
+        ' The UDP channels use the given port and the one above it.
+        Dim serverChannel As TNetUdpChannel = Nothing, clientChannel As TNetUdpChannel = Nothing
+        Do While clientChannel Is Nothing
+            Dim ep As New IPEndPoint(IPAddress.Loopback, FreePort())
+            Try
+                serverChannel = TNetUdpChannel.Create(ep, PacketSize)
+                clientChannel = TNetUdpChannel.Open(ep, PacketSize)
+            Catch ex As SocketException
+                If serverChannel IsNot Nothing Then serverChannel.Close()
+            End Try
+        Loop
+        PingAndCall(serverChannel, clientChannel)
+    End Sub
+End Class
