@@ -3,7 +3,7 @@ Namespace WMI
 Public Class TWMIComputerSystem
     Inherits TAbstractWMIObject
 
-    Public ReadOnly Property TotalPhysicalMemory() As Integer
+    Public ReadOnly Property TotalPhysicalMemory() As Long
         Get
             Return WMIObject.Item("TotalPhysicalMemory").ToString()
         End Get

@@ -1,0 +1,165 @@
+Imports System.IO
+Imports System.Threading
+Imports System.Xml
+Imports meltalin
+Imports meltalin.Reflect
+Imports meltalin.Tree
+
+' A plug-in class that TPlugIn loads from this test assembly's file.
+Public Class SamplePlugIn
+    Public Greeting As String = "Hello"
+    Public Function Main(ByVal Name As String) As String
+        Return Greeting & " " & Name & " from " & AppDomain.CurrentDomain.FriendlyName
+    End Function
+End Class
+
+Public Class SampleFields
+    Public Name As String = "n"
+    Public Count As Integer = 3
+    Private Hidden As Boolean = True
+    Public ReadOnly Property IsHidden As Boolean
+        Get
+            Return Hidden
+        End Get
+    End Property
+End Class
+
+Public Class MiscTests
+    <Fact>
+    Public Sub TimerFiresAndThreadRunsAndStops()
+        ' A one-shot timer fires once and reports itself stopped while its handler runs.
+        Dim fired As New ManualResetEvent(False)
+        Dim enabledInHandler As Boolean = True
+        Dim timer As New TTimer(20, False)
+        AddHandler timer.Elapsed, Sub(sender, e)
+                                      enabledInHandler = timer.Enabled
+                                      fired.Set()
+                                  End Sub
+        timer.Start()
+        Assert.True(fired.WaitOne(5000))
+        Assert.False(enabledInHandler)
+
+        ' A TThread runs its work until aborted, and Start builds a new thread once it has ended.
+        Dim counter As Integer = 0
+        Dim running As New AutoResetEvent(False)
+        Dim worker As New TThread(Sub()
+                                      Do
+                                          Interlocked.Increment(counter)
+                                          running.Set()
+                                          Thread.Sleep(5)
+                                      Loop
+                                  End Sub)
+        For round = 1 To 2
+            worker.Start()
+            Assert.True(running.WaitOne(5000))
+            Dim first = worker.Thread
+            worker.Abort()
+            Assert.True(first.Join(5000))
+        Next
+        Dim stopped = counter
+        Thread.Sleep(50)
+        Assert.Equal(stopped, counter)
+    End Sub
+
+    <Fact>
+    Public Sub TreesWriteTheirNodes()
+        ' XML menu tree: one level below the root; a node with children names its source.
+        Dim menu As New TXMLMenuTree
+        Dim a As New TXMLMenuNode(menu.RootNode)
+        a.Data.caption = "A" : a.Data.XMLSource = "a.xml" : a.Data.URL = "a.htm"
+        Dim a1 As New TXMLMenuNode(a)
+        a1.Data.caption = "A1"
+        Dim b As New TXMLMenuNode(menu.RootNode)
+        b.Data.caption = "B"
+        Dim doc As New XmlDocument
+        doc.LoadXml(New TXMLMenuNodeParser(menu.RootNode).ParseXMLLoadChilds(menu.RootNode, 1))
+        Assert.Equal("<tree><tree text=""A"" url=""a.htm"" src=""a.xml"" /><tree text=""B"" /></tree>", doc.DocumentElement.OuterXml)
+
+        ' XML load tree: the whole tree from the root, without a depth limit and so without sources.
+        Dim load As New TXMLLoadTree
+        load.RootNode.Data.Caption = "R"
+        Dim c As New TXMLLoadNode(load.RootNode)
+        c.Data.Caption = "C" : c.Data.canDrag = True : c.Data.XMLSource = "c.xml"
+        Dim c1 As New TXMLLoadNode(c)
+        c1.Data.Caption = "C1" : c1.Data.PopupMenuID = 4
+        doc.LoadXml(New TXMLLoadNodeParser(load.RootNode).ParseXMLLoad(load.RootNode, -1))
+        Assert.Equal("R", doc.SelectSingleNode("/tree/tree/@text").Value)
+        Assert.Equal("1", doc.SelectSingleNode("/tree/tree/tree[@text='C']/@canDrag").Value)
+        Assert.Equal("4", doc.SelectSingleNode("/tree/tree/tree/tree[@text='C1']/@PopupMenuID").Value)
+        Assert.Null(doc.SelectSingleNode("//@src"))
+
+        ' HTML tree menu: every node's caption, children inside their parent's DIV, open or closed.
+        Dim html As New THTMLTree
+        Dim h As New THTMLNode(html.RootNode)
+        h.Data.Caption = "Alpha" : h.Data.Open = True
+        Dim h1 As New THTMLNode(h)
+        h1.Data.Caption = "Alpha-1" : h1.Data.URL = "x.htm?a&b"
+        Dim h2 As New THTMLNode(html.RootNode)
+        h2.Data.Caption = "Beta"
+        Dim s = New THTMLNodeParser(html.RootNode).ParseHTML()
+        Dim openDiv = s.IndexOf("<DIV id=TRNA_div" & h.ID & " style=""DISPLAY: ''"">")
+        Assert.True(openDiv > s.IndexOf("Alpha<br>"))
+        Assert.True(s.IndexOf("Alpha-1</a>") > openDiv)
+        Assert.Contains("href=""x.htm?a&amp;b""", s)
+        Assert.True(s.IndexOf("Beta<br>") > s.IndexOf("Alpha-1</a>"))
+        Assert.Contains("<DIV id=TRNA_div" & h2.ID & " style=""DISPLAY: 'none'"">", s)
+    End Sub
+
+    <Fact>
+    Public Sub LogFileSplitsAndArgumentsAndTextWidth()
+        Dim dir = Path.Combine(Path.GetTempPath(), "meltalin-log-" & Guid.NewGuid.ToString("N"))
+        Try
+            Dim log As New TLogFile(Path.Combine(dir, "app.log"), 20)
+            log.EnableTimeStamp = False
+            log.WriteLine("first entry")
+            log.WriteLine("second entry")
+            log.WriteLine("third")
+            log.Close()
+            Dim files = Directory.GetFiles(dir)
+            Assert.Equal(2, files.Length)
+            Dim older = files.Single(Function(f) Path.GetFileName(f) <> "app.log")
+            Assert.Matches("^app_\d{4}_\d\d_\d\d__\d\d-\d\d-\d\d\.log$", Path.GetFileName(older))
+            Assert.Equal("first entry" & vbCrLf & "second entry" & vbCrLf, File.ReadAllText(older))
+            Assert.Equal("third" & vbCrLf, File.ReadAllText(Path.Combine(dir, "app.log")))
+        Finally
+            Directory.Delete(dir, True)
+        End Try
+
+        Dim args As New TCommandLineArguments(New String() {"-name=Bob", "/out", "file.txt", "--verbose", "-q:'a b'"})
+        Assert.Equal("Bob", args("name"))
+        Assert.Equal("file.txt", args("out"))
+        Assert.Equal(True, args("verbose"))
+        Assert.Equal("a b", args("q"))
+        Assert.Null(args("missing"))
+
+        Dim narrow = TTextWidth.GetWidth("ii", "DejaVu Sans", "12", 400)
+        Dim wide = TTextWidth.GetWidth("ii WWW ii", "DejaVu Sans", "12", 400)
+        Assert.True(narrow.X > 0)
+        Assert.True(wide.X > narrow.X)
+    End Sub
+
+    <Fact>
+    Public Sub PlugInAndFieldsByName()
+        ' Under Mono a domain created without a setup starts in the runner's folder, not in the one
+        ' of meltalin.dll, so the test gives TPlugIn a domain based there.
+        Dim setup As New AppDomainSetup With {.ApplicationBase = Path.GetDirectoryName(GetType(TPlugIn).Assembly.Location)}
+        Dim domain = AppDomain.CreateDomain("PlugInDomain", Nothing, setup)
+        Try
+            Dim instance As IPlugInInstance = New TPlugIn(domain).CreateInstance(GetType(SamplePlugIn).Assembly.Location, GetType(SamplePlugIn).FullName, Nothing)
+            Assert.Equal("Hello you from PlugInDomain", instance.ExecuteMain(New Object() {"you"}))
+            Assert.Equal("Hello", instance.GetValue("Greeting", Nothing))
+        Finally
+            AppDomain.Unload(domain)
+        End Try
+
+        Dim obj As New SampleFields
+        Dim values = ObjectConverter.ObjectToHashTable(obj)
+        Assert.Equal("n", values("Name"))
+        Assert.Equal(3, values("Count"))
+        Assert.Equal(True, values("Hidden"))
+        Assert.Equal(True, values("IsHidden"))
+        Dim field As New TMemberField(GetType(SampleFields), "Count")
+        field.SetValue(obj, 5)
+        Assert.Equal(5, obj.Count)
+    End Sub
+End Class
