@@ -52,21 +52,23 @@ Namespace Network
         End Sub
 
         ''' <summary>
-        ''' Reads one whole message into ms (cleared before) and sets its position to 0.
+        ''' Reads one whole message into ms (cleared first) and sets its position to 0. ms is touched
+        ''' only once the message is complete, as a receiving thread waits here with the stream that
+        ''' the calling thread may still be reading.
         ''' </summary>
         Public Sub Read(ByVal ms As MemoryStream)
+            Dim Frame As New MemoryStream
             Dim Length As Integer = -1
-            ms.Position = 0
-            ms.SetLength(0)
-            Do While Length < 0 OrElse ms.Length < Length + 4
-                Dim Wanted = If(Length < 0, 4, Length + 4) - CInt(ms.Length)
+            Do While Length < 0 OrElse Frame.Length < Length + 4
+                Dim Wanted = If(Length < 0, 4, Length + 4) - CInt(Frame.Length)
                 Dim Count = _Channel.Reader.Read(ReadBuffer, 0, Math.Min(ReadBuffer.Length, Wanted))
                 If Count <= 0 Then Throw New IOException("The channel was closed.")
-                ms.Write(ReadBuffer, 0, Count)
-                If Length < 0 AndAlso ms.Length >= 4 Then Length = BitConverter.ToInt32(ms.GetBuffer, 0)
+                Frame.Write(ReadBuffer, 0, Count)
+                If Length < 0 AndAlso Frame.Length >= 4 Then Length = BitConverter.ToInt32(Frame.GetBuffer, 0)
             Loop
-            Buffer.BlockCopy(ms.GetBuffer, 4, ms.GetBuffer, 0, Length)
-            ms.SetLength(Length)
+            ms.Position = 0
+            ms.SetLength(0)
+            ms.Write(Frame.GetBuffer, 4, Length)
             ms.Position = 0
         End Sub
     End Class
