@@ -22,6 +22,29 @@ Public Module GlobalModule
         End Get
     End Property
 
+    ''' <summary>
+    ''' Called by the main window before it loads: folders, stored settings, login, clients,
+    ''' the script library and the script lists.
+    ''' </summary>
+    Public Sub InitApplication()
+        For Each dir As String In New String() {"config", "cache", "cache\scripts", "temp"}
+            System.IO.Directory.CreateDirectory(dir)
+        Next
+        If System.IO.File.Exists("config\config.dnl") Then Storage = TDataNodeList.FromFile("config\config.dnl")
+        CommandLineArgs = New TCommandLineArguments(Environment.GetCommandLineArgs())
+        IsDebug = CommandLineArgs("debug") IsNot Nothing
+        Config = New TConfig
+        Config.Load()
+        Auth = New TAuthentification
+        Auth.ServerUrl = Config.ServerUrl
+        Auth.Username = Config.Username
+        Auth.Password = Config.Password
+        EditorClient = New TScriptClient(Auth)
+        EditorClient.OnOutputAvailable = AddressOf MainForm.OnOutPutAvailable
+        meltalin.scripting.ScriptLib.Init()
+        LoadScripts(True)
+    End Sub
+
     Public Sub LoadScripts(ByVal LoadFromCache As Boolean)
         ScriptDataObjectListLocal.Load(False)
         ScriptDataObjectListOnline.Load(True)

@@ -445,16 +445,17 @@ Public Class TMainWin
 
     Public Sub cmdGotoLine()
         Dim line As Integer
-        Dim s As String = InputBox("Line number (1 - " & curEditor.TextArea.Document.Lines.Count & "):", "Goto line", curTab.CurrentLine)
+        Dim s As String = InputBox("Line number (1 - " & curEditor.TextArea.Document.Lines.Count & "):", "Goto line", curTab.CurrentLine + 1)
 
         ' An empty string fails TryParse and is taken as Cancel; any other non-number asks again.
         While Not Integer.TryParse(s, line)
             If s = "" Then Return 'user canceled input dialog
             MsgBox("Not a valid number.")
-            s = InputBox("Line number (1 - " & curEditor.TextArea.Document.Lines.Count & "):", "Goto line", curTab.CurrentLine)
+            s = InputBox("Line number (1 - " & curEditor.TextArea.Document.Lines.Count & "):", "Goto line", curTab.CurrentLine + 1)
         End While
 
-        curTab.CurrentLine = line
+        ' The prompt asks for a 1-based line; CurrentLine is zero-based.
+        curTab.CurrentLine = line - 1
 
     End Sub
 

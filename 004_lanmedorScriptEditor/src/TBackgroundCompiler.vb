@@ -11,6 +11,9 @@ Imports meltalin.scripting.Args
 Public Class TBackgroundCompiler
 
     Public WorkerThread As Thread
+    ' Dispatcher.Invoke takes a Delegate: these give the lambdas below their types.
+    Public Delegate Function ValueProvider(Of T)() As T
+    Public Delegate Sub NoArgCallback()
     ''' <summary>
     ''' An AutoResetEvent releases one waiting pass per Set. Several requests made while a pass
     ''' is running collapse into a single later pass.

@@ -55,6 +55,17 @@ Class OpenScriptWindow
     ' Must run before the table below is filled from ScriptDataObjectList.
     LoadScripts(True)
 
+    FillGrid()
+    cmdOpen = New TcmdOpen(Me)
+    ' Nothing is selected yet, so Open starts disabled.
+    butOpen.Command = cmdOpen
+
+  End Sub
+
+  ''' <summary>
+  ''' Lists the online scripts of ScriptDataObjectList; Refresh calls it again after the download.
+  ''' </summary>
+  Private Sub FillGrid()
     Dim t As New DataTable
     t.Columns.Add("ID", GetType(Integer))
     t.Columns.Add("Name", GetType(String))
@@ -71,9 +82,6 @@ Class OpenScriptWindow
     Dim dv As New DataView(t)
     dv.Sort = "Name"
     DataGrid1.ItemsSource = dv
-    cmdOpen = New TcmdOpen(Me)
-    ' Nothing is selected yet, so Open starts disabled.
-    butOpen.Command = cmdOpen
 
   End Sub
 
@@ -84,6 +92,7 @@ Class OpenScriptWindow
 
   Private Sub Button1_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles Button1.Click
     LoadScripts(False)
+    FillGrid()
   End Sub
 
   Private Sub butOpen_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles butOpen.Click

@@ -69,7 +69,7 @@ Imports meltalin
             If IsOnline Then
                 Return "cache\scripts\" & Config.ServerAcronym.ToLower & "\"
             ElseIf IsLocal Then
-                Return System.IO.Path.GetDirectoryName(LocalPath) & "\"
+                Return System.IO.Path.GetDirectoryName(LocalPath) & System.IO.Path.DirectorySeparatorChar
             Else
                 Return ""
             End If

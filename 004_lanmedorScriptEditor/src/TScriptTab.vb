@@ -48,6 +48,27 @@ Public Class TScriptTab
     Public CorrectingEnabled As Boolean
     Public NeedCorrection As Boolean
 
+    Public Sub New(Script As TScriptDataObject)
+        ScriptObject = Script
+        LineChangeItems = New List(Of TCorrectLineItem)
+        Editor = New TextEditor
+        Using reader As New System.Xml.XmlTextReader(New System.IO.StringReader(My.Resources.highlighting))
+            Editor.SyntaxHighlighting = HighlightingLoader.Load(reader, HighlightingManager.Instance)
+        End Using
+        Tab = New TabItem
+        Tab.Content = Editor
+        Tab.Tag = Me
+        UpdateTab()
+        Client = New TScriptClient(Auth)
+        Client.OnOutputAvailable = AddressOf GlobalModule.MainForm.OnOutPutAvailable
+        StoredCarentLocation = Editor.TextArea.Caret.Location
+        AddHandler Editor.TextArea.Caret.PositionChanged, AddressOf OnCaretPositionChanged
+        AddHandler Editor.Document.Changed, AddressOf OnDocumentChanged
+        AddHandler Editor.TextArea.TextEntered, AddressOf OnTextEntered
+        AddHandler Editor.TextArea.TextCopied, AddressOf OnTextCopied
+        CorrectingEnabled = True
+    End Sub
+
     Public Sub OnCaretPositionChanged(sender As Object, e As EventArgs)
         Dim CurLocation As TextLocation = Editor.TextArea.Caret.Location
         If StoredCarentLocation.Line <> CurLocation.Line Then

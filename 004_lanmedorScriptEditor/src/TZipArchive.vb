@@ -40,8 +40,8 @@ Public Class TZipArchive
         If DestFile = "" Then
             DestFile = ArchiveFile
         End If
-        If DestDir.Length > 0 AndAlso Not DestDir.Last = "\"c Then
-            DestDir &= "\"
+        If DestDir.Length > 0 AndAlso Not DestDir.Last = Path.DirectorySeparatorChar Then
+            DestDir &= Path.DirectorySeparatorChar
         End If
 
         DestFile = DestDir & DestFile
