@@ -189,7 +189,7 @@ Public Class TVarStorage
 
     ''' <summary>
     ''' Strings over 10000 characters are not stored. The variable is cleared and a message is
-    ''' written instead of throwing. Entry.Type must be set here.
+    ''' written instead of throwing. An untyped entry (Type Nothing) takes any value as it is.
     ''' </summary>
     Private Sub [Set](Entry As TVarStorageEntry, Value As Object, Output As TScriptOutput)
         If Value IsNot Nothing AndAlso Value.GetType Is StringType Then
@@ -199,7 +199,7 @@ Public Class TVarStorage
                 Exit Sub
             End If
         End If
-        If Entry.Type.TypeNative Is ObjectType Then
+        If Entry.Type Is Nothing OrElse Entry.Type.TypeNative Is ObjectType Then
             Entry.Value = Value
         Else
             Entry.Value = meltalin.scripting.ScriptLib.ChangeType(Value, Entry.Type)

@@ -1,0 +1,46 @@
+Imports meltalin.scripting
+
+''' <summary>
+''' Faults that running scripts showed (issue 6): one test per rule.
+''' </summary>
+Public Class ScriptFaultTests
+    Private Class TTestOutput
+        Inherits TScriptOutput
+        Public Text As New System.Text.StringBuilder
+        Protected Overrides Sub InternalWrite(msg As String)
+            Text.Append(msg)
+        End Sub
+    End Class
+
+    Public Sub New()
+        ScriptLib.Init()
+    End Sub
+
+    ''' <summary>
+    ''' Compiles (which must succeed) and runs the lines; gives the output and the context.
+    ''' </summary>
+    Private Shared Function Run(Lines As String(), Optional ByRef Context As TScriptContext = Nothing) As String
+        Dim o As New TTestOutput
+        Dim comp As New TCodeCompiler
+        Dim code As TScriptCode = comp.CreateCode(comp.GetTokens(String.Join(vbLf, Lines)).IncludeTokens, o)
+        Assert.False(comp.HasError, o.Text.ToString)
+        Context = New TScriptContext(code, o)
+        Context.Init()
+        Context.Execute()
+        Return o.Text.ToString
+    End Function
+
+    Private Shared Function GlobalResult(ctx As TScriptContext) As Object
+        Return ctx.GlobalVarStorage.Get("GlobalResult", ctx.Output)
+    End Function
+
+    <Fact>
+    Public Sub UntypedParameterAndTopLevelReturnValue()
+        Dim ctx As TScriptContext = Nothing
+        Assert.Equal("42" & vbCrLf, Run({
+            "WriteLine(Twice(21));",
+            "return 5;",
+            "function Twice(a) as Integer { return a * 2; }"}, ctx))
+        Assert.Equal(5, GlobalResult(ctx))
+    End Sub
+End Class
