@@ -43,4 +43,13 @@ Public Class ScriptFaultTests
             "function Twice(a) as Integer { return a * 2; }"}, ctx))
         Assert.Equal(5, GlobalResult(ctx))
     End Sub
+
+    <Fact>
+    Public Sub ExitLeavesTheCall()
+        Assert.Equal("n=3" & vbCrLf, Run({
+            "var n as Integer = 0;",
+            "function Count() { while (true) { n = n + 1; if (n > 2) { exit function; } } WriteLine('skipped'); }",
+            "Count();",
+            "WriteLine('n=' & n);"}))
+    End Sub
 End Class

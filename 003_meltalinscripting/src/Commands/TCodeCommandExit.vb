@@ -14,8 +14,9 @@ Public Class TCodeCommandExit
 
 
     Public Overrides Sub Process(ByVal Context As TScriptContext)
-        ' Leaves any block implementing IEndOfBlock by continuing after its end line.
-        Context.JumpTo(_EndOfBlock.Position + 1)
+        ' Leaves a loop by continuing after its end line; a call is left on its CallEnd, which
+        ' returns from the call.
+        Context.JumpTo(_EndOfBlock.Position + If(TypeOf _EndOfBlock Is TCodeCommandCallBegin, 0, 1))
     End Sub
 End Class
 End Namespace
