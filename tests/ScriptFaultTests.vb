@@ -52,4 +52,13 @@ Public Class ScriptFaultTests
             "Count();",
             "WriteLine('n=' & n);"}))
     End Sub
+
+    <Fact>
+    Public Sub ByRefArgumentKeepsTheValueSetInTheCall()
+        Assert.Equal("7" & vbCrLf, Run({
+            "function SetIt(byref v as Integer) { v = 7; }",
+            "var a as Integer = 1;",
+            "SetIt(a);",
+            "WriteLine(a);"}))
+    End Sub
 End Class

@@ -72,14 +72,15 @@ Public Class TCodeExpressionObjectMember
 	End Function
 	''' <summary>
 	''' Writes a value back only for a ByRef parameter whose argument expression is writable.
-	''' Constants and operator nodes are skipped.
+	''' Constants and operator nodes are skipped. Script members are skipped
+	''' too: TScriptContext.CallMethod has already written their values back.
 	''' </summary>
 	Protected Sub SetParameters(ByVal Context As TScriptContext, ByVal Args() As Object, ByVal mem As TScriptObjectMember)
 		Dim c As Integer
 
 		If _Parameters IsNot Nothing Then
 			For c = 0 To _Parameters.Length() - 1
-				If mem.ScriptParameters(c).ByRef AndAlso _Parameters(c).IsReadonly = False Then
+				If mem.ScriptParameters(c).ByRef AndAlso _Parameters(c).IsReadonly = False AndAlso Not TypeOf mem Is TScriptObjectMemberCustom Then
 					_Parameters(c).Set(Context, Args(c))
 				End If
 			Next
