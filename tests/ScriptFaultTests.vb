@@ -61,4 +61,12 @@ Public Class ScriptFaultTests
             "SetIt(a);",
             "WriteLine(a);"}))
     End Sub
+
+    <Fact>
+    Public Sub CatchWithoutVariableAndTryWithoutCatch()
+        Assert.Equal("caught" & vbCrLf & "end" & vbCrLf, Run({
+            "try { WriteLine(CInt('x')); } catch { WriteLine('caught'); }",
+            "try { WriteLine(CInt('x')); }",
+            "WriteLine('end');"}))
+    End Sub
 End Class

@@ -350,7 +350,7 @@ Public Class TScriptContext
             _Position += 1
             ExecuteInternal()
             If HasScriptException Then
-                TryCommand.ExceptionExpression.Set(Me, Me.LastScriptException)
+                If TryCommand.ExceptionExpression IsNot Nothing Then TryCommand.ExceptionExpression.Set(Me, Me.LastScriptException)
                 LastScriptException = Nothing
                 CatchException = False
                 If TryCommand.NextPosition <> -1 Then

@@ -448,7 +448,7 @@ Public Class TScriptParser
     ''' Layout: TryBegin, try body, TryEnd, catch body, finally body. PositionCatch is the first
     ''' catch line, TryEnd.PositionEnd is the first line after the catch body, and Position is the
     ''' first finally line. Without a catch, PositionCatch is not set here; without a finally,
-    ''' Position is not set.
+    ''' Position is the first line after the catch body.
     ''' </summary>
     Private Sub CreateTry()
         'try {  }
@@ -479,13 +479,11 @@ Public Class TScriptParser
         End If
 
         ExpCatch.PositionEnd = Script.Lines.Count
+        ExpBegin.Position = Script.Lines.Count
 
         'Wir prüfen, ob ein finally vorhanden ist
         If (CurrentToken.NextTokenIs(ECodeToken.kwFinally)) Then
             GetNextToken()
-
-            'Position des Finally-Blocks eintragen.
-            ExpBegin.Position = Script.Lines.Count
 
             'Finally-Block an sich parsen
             ParseCodeBockWithBraces()
