@@ -69,4 +69,15 @@ Public Class ScriptFaultTests
             "try { WriteLine(CInt('x')); }",
             "WriteLine('end');"}))
     End Sub
+
+    <Fact>
+    Public Sub DecimalConstantIgnoresTheCulture()
+        Dim old As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        Try
+            Assert.Equal("7" & vbCrLf, Run({"WriteLine(3.5 * 2);"}))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = old
+        End Try
+    End Sub
 End Class

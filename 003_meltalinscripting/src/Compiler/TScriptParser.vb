@@ -1470,7 +1470,7 @@ Public Class TScriptParser
                     ex = New TCodeExpressionConst(Tok, v)
                 Else
                     'Double
-                    Dim v As Double = CDbl(sv)
+                    Dim v As Double = Double.Parse(Tok.Value, Globalization.CultureInfo.InvariantCulture)
                     If Negative Then v = -v : Negative = False
                     ex = New TCodeExpressionConst(Tok, v)
                 End If
