@@ -80,4 +80,15 @@ Public Class ScriptFaultTests
             Threading.Thread.CurrentThread.CurrentCulture = old
         End Try
     End Sub
+
+    <Fact>
+    Public Sub TopLevelReturnAfterAFunctionEndsTheScript()
+        Dim ctx As TScriptContext = Nothing
+        Assert.Equal("hello" & vbCrLf, Run({
+            "function Hello() { WriteLine('hello'); }",
+            "Hello();",
+            "return 9;",
+            "WriteLine('not reached');"}, ctx))
+        Assert.Equal(9, GlobalResult(ctx))
+    End Sub
 End Class

@@ -491,8 +491,9 @@ Public Class TScriptParser
     End Sub
 
     ''' <summary>
-    ''' Searches Script.Lines backwards for the nearest CallBegin rather than using the block stack.
-    ''' Without one, return ends the whole script through ExitApplication, with a value if one
+    ''' Inside a call, searches Script.Lines backwards for the nearest CallBegin rather than using
+    ''' the block stack. Outside a call (top-level code, even after a function definition) return
+    ''' ends the whole script through ExitApplication, with a value if one
     ''' follows. Inside a call with a result type the value is required; without a result type only
     ''' ";" or "}" may follow.
     ''' </summary>
@@ -502,7 +503,7 @@ Public Class TScriptParser
         Dim Exp As TCodeExpression = Nothing
         Dim StartIndex As Integer = -1
         For i As Integer = Script.Lines.Count - 1 To 0 Step -1
-            If (TypeOf Script.Lines(i) Is meltalin.scripting.Commands.TCodeCommandCallBegin) Then
+            If (CurrentFunction IsNot Nothing AndAlso TypeOf Script.Lines(i) Is meltalin.scripting.Commands.TCodeCommandCallBegin) Then
                 StartIndex = i
                 Exit For
             End If
