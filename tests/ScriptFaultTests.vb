@@ -91,4 +91,12 @@ Public Class ScriptFaultTests
             "WriteLine('not reached');"}, ctx))
         Assert.Equal(9, GlobalResult(ctx))
     End Sub
+
+    <Fact>
+    Public Sub NotAndMinusTakeAGroup()
+        Assert.Equal("-10" & vbCrLf, Run({
+            "var a as Integer = 2;",
+            "var b as Integer = 3;",
+            "if (not (a > b)) { WriteLine(-(a + b) * 2); }"}))
+    End Sub
 End Class

@@ -1382,7 +1382,7 @@ Public Class TScriptParser
     ''' <summary>
     ''' Prefix order: not may come before a minus, not the other way round. A minus before a number
     ''' literal is folded into the constant. Other operands are wrapped first in Negative and then
-    ''' in Not, giving Not(Negative(x)).
+    ''' in Not, giving Not(Negative(x)). The operand may be a group, as in not (a > b).
     ''' </summary>
     Public Function ParseSingleExpression() As TCodeExpression
         'Erster Durchlauf
@@ -1475,6 +1475,11 @@ Public Class TScriptParser
                     If Negative Then v = -v : Negative = False
                     ex = New TCodeExpressionConst(Tok, v)
                 End If
+
+            Case ECodeToken.brBraceBegin
+                ' A group as operand of not or minus; a leading group is taken by ParseExpression itself.
+                ex = ParseExpression()
+                Tok = GetNextToken()
 
             Case ECodeToken.kwNew
                 ex = CreateConstruktur(Tok)
