@@ -39,4 +39,39 @@ Public Class ScriptClientTests
         c.SetAuthServerUrl("Local")
         Assert.Equal("http://127.0.0.1:" & Port & "/ws/wsScriptClient.aspx", c.Authentification.ServerUrl)
     End Sub
+    Private Const Calc As String = "function Add(a As Integer, b As Integer) As Integer {" & vbCrLf & "return a + b;" & vbCrLf & "}"
+
+    <Fact>
+    Public Sub ExecuteStreamsOutputInOrder()
+        Dim Code = "if (true) {" & vbCrLf & "writeline('one');" & vbCrLf & "writeline('two');" & vbCrLf & "}"
+        Dim r = NewClient().Execute(Code, True)
+        Assert.Equal(New String() {"one" & vbCrLf, "two" & vbCrLf}, Output.ToArray)
+        Assert.True(r.CodeCheckResult.OK)
+        Assert.Equal("If (True) {" & vbCrLf & "  writeline('one');" & vbCrLf & "  writeline('two');" & vbCrLf & "}", r.CodeCheckResult.FormatedCode)
+    End Sub
+
+    <Fact>
+    Public Sub CheckCodeGoodAndBad()
+        Dim c = NewClient()
+        Dim r = c.CheckCode(Calc)
+        Assert.True(r.OK)
+        Assert.StartsWith("Function Add(a As Integer, b As Integer) As Integer {" & vbCrLf & "  Return a + b;", r.FormatedCode)
+        Assert.Empty(Output)
+        Assert.False(c.CheckCode("var x as Integer = ;").OK)
+        Assert.Contains("(Line: 1, Column: 20,", Assert.Single(Output))
+    End Sub
+
+    <Fact>
+    Public Sub InvokeMethodOfExecutedScript()
+        Dim c = NewClient()
+        c.Execute(Calc)
+        Assert.Equal(5, c.InvokeMethod("Add", Nothing, 2, 3).Result)
+        ' a cache name the server has no script for: the client executes ScriptCacheCode and retries
+        c.ScriptCacheName = "Calc"
+        c.DefaultCustomArguments("CacheName") = "Calc"
+        c.ScriptCacheCode = Calc
+        Dim r = c.InvokeMethod("Add", Nothing, 4, 5)
+        Assert.True(r.OK)
+        Assert.Equal(9, r.Result)
+    End Sub
 End Class
