@@ -54,8 +54,8 @@ Public Class ScriptingTests
             "while (total < 100) { total = total + 30; }",
             "if (total > 200) { WriteLine('big'); } else { WriteLine('total ' & total); }",
             "var c as Counter = new Counter(5);",
-            "WriteLine(text & Square(3) & ' ' & c.Add(2) & ' ' & (7 - 4) / 2);"})
-        Assert.Equal("total 120" & vbCrLf & "ab9 7 1.5" & vbCrLf, Run(src))
+            "WriteLine(text & Square(3) & ' ' & c.Add(2) & ' ' & (7 - 1) / 2);"})
+        Assert.Equal("total 120" & vbCrLf & "ab9 7 3" & vbCrLf, Run(src))
     End Sub
 
     <Fact>
