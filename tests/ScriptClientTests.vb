@@ -39,6 +39,7 @@ Public Class ScriptClientTests
         c.SetAuthServerUrl("Local")
         Assert.Equal("http://127.0.0.1:" & Port & "/ws/wsScriptClient.aspx", c.Authentification.ServerUrl)
     End Sub
+
     Private Const Calc As String = "function Add(a As Integer, b As Integer) As Integer {" & vbCrLf & "return a + b;" & vbCrLf & "}"
 
     <Fact>
