@@ -99,4 +99,12 @@ Public Class ScriptFaultTests
             "var b as Integer = 3;",
             "if (not (a > b)) { WriteLine(-(a + b) * 2); }"}))
     End Sub
+
+    <Fact>
+    Public Sub NewAsArgumentKeepsTheArgumentsAfterIt()
+        Assert.Equal("6" & vbCrLf, Run({
+            "class C { var f as Integer; function New(a as Integer) { f = a; } function Get() as Integer { return f; } }",
+            "function Sum(c as C, b as Integer) as Integer { return c.Get() + b; }",
+            "WriteLine(Sum(new C(4), 2));"}))
+    End Sub
 End Class

@@ -1999,6 +1999,7 @@ None:
         name = CurrentToken.Value
         GetNextToken()
         Dim cnst As TCodeExpression() = ParseArguments()
+        GetNextToken() ' onto the closing bracket, as after every argument list
         Dim cls As TScriptObjectClassCustom = Script.GetDeclaredClass(name, False)
 
         If cls Is Nothing Then
