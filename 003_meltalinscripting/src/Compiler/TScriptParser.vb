@@ -448,7 +448,7 @@ Public Class TScriptParser
     ''' Layout: TryBegin, try body, TryEnd, catch body, finally body. PositionCatch is the first
     ''' catch line, TryEnd.PositionEnd is the first line after the catch body, and Position is the
     ''' first finally line. Without a catch, PositionCatch is not set here; without a finally,
-    ''' Position is not set.
+    ''' Position is the first line after the catch body.
     ''' </summary>
     Private Sub CreateTry()
         'try {  }
@@ -479,13 +479,11 @@ Public Class TScriptParser
         End If
 
         ExpCatch.PositionEnd = Script.Lines.Count
+        ExpBegin.Position = Script.Lines.Count
 
         'Wir prüfen, ob ein finally vorhanden ist
         If (CurrentToken.NextTokenIs(ECodeToken.kwFinally)) Then
             GetNextToken()
-
-            'Position des Finally-Blocks eintragen.
-            ExpBegin.Position = Script.Lines.Count
 
             'Finally-Block an sich parsen
             ParseCodeBockWithBraces()
@@ -493,8 +491,9 @@ Public Class TScriptParser
     End Sub
 
     ''' <summary>
-    ''' Searches Script.Lines backwards for the nearest CallBegin rather than using the block stack.
-    ''' Without one, return ends the whole script through ExitApplication, with a value if one
+    ''' Inside a call, searches Script.Lines backwards for the nearest CallBegin rather than using
+    ''' the block stack. Outside a call (top-level code, even after a function definition) return
+    ''' ends the whole script through ExitApplication, with a value if one
     ''' follows. Inside a call with a result type the value is required; without a result type only
     ''' ";" or "}" may follow.
     ''' </summary>
@@ -504,7 +503,7 @@ Public Class TScriptParser
         Dim Exp As TCodeExpression = Nothing
         Dim StartIndex As Integer = -1
         For i As Integer = Script.Lines.Count - 1 To 0 Step -1
-            If (TypeOf Script.Lines(i) Is meltalin.scripting.Commands.TCodeCommandCallBegin) Then
+            If (CurrentFunction IsNot Nothing AndAlso TypeOf Script.Lines(i) Is meltalin.scripting.Commands.TCodeCommandCallBegin) Then
                 StartIndex = i
                 Exit For
             End If
@@ -1383,7 +1382,7 @@ Public Class TScriptParser
     ''' <summary>
     ''' Prefix order: not may come before a minus, not the other way round. A minus before a number
     ''' literal is folded into the constant. Other operands are wrapped first in Negative and then
-    ''' in Not, giving Not(Negative(x)).
+    ''' in Not, giving Not(Negative(x)). The operand may be a group, as in not (a > b).
     ''' </summary>
     Public Function ParseSingleExpression() As TCodeExpression
         'Erster Durchlauf
@@ -1472,10 +1471,15 @@ Public Class TScriptParser
                     ex = New TCodeExpressionConst(Tok, v)
                 Else
                     'Double
-                    Dim v As Double = CDbl(sv)
+                    Dim v As Double = Double.Parse(Tok.Value, Globalization.CultureInfo.InvariantCulture)
                     If Negative Then v = -v : Negative = False
                     ex = New TCodeExpressionConst(Tok, v)
                 End If
+
+            Case ECodeToken.brBraceBegin
+                ' A group as operand of not or minus; a leading group is taken by ParseExpression itself.
+                ex = ParseExpression()
+                Tok = GetNextToken()
 
             Case ECodeToken.kwNew
                 ex = CreateConstruktur(Tok)

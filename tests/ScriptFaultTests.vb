@@ -1,0 +1,102 @@
+Imports meltalin.scripting
+
+''' <summary>
+''' Faults that running scripts showed (issue 6): one test per rule.
+''' </summary>
+Public Class ScriptFaultTests
+    Private Class TTestOutput
+        Inherits TScriptOutput
+        Public Text As New System.Text.StringBuilder
+        Protected Overrides Sub InternalWrite(msg As String)
+            Text.Append(msg)
+        End Sub
+    End Class
+
+    Public Sub New()
+        ScriptLib.Init()
+    End Sub
+
+    ''' <summary>
+    ''' Compiles (which must succeed) and runs the lines; gives the output and the context.
+    ''' </summary>
+    Private Shared Function Run(Lines As String(), Optional ByRef Context As TScriptContext = Nothing) As String
+        Dim o As New TTestOutput
+        Dim comp As New TCodeCompiler
+        Dim code As TScriptCode = comp.CreateCode(comp.GetTokens(String.Join(vbLf, Lines)).IncludeTokens, o)
+        Assert.False(comp.HasError, o.Text.ToString)
+        Context = New TScriptContext(code, o)
+        Context.Init()
+        Context.Execute()
+        Return o.Text.ToString
+    End Function
+
+    Private Shared Function GlobalResult(ctx As TScriptContext) As Object
+        Return ctx.GlobalVarStorage.Get("GlobalResult", ctx.Output)
+    End Function
+
+    <Fact>
+    Public Sub UntypedParameterAndTopLevelReturnValue()
+        Dim ctx As TScriptContext = Nothing
+        Assert.Equal("42" & vbCrLf, Run({
+            "WriteLine(Twice(21));",
+            "return 5;",
+            "function Twice(a) as Integer { return a * 2; }"}, ctx))
+        Assert.Equal(5, GlobalResult(ctx))
+    End Sub
+
+    <Fact>
+    Public Sub ExitLeavesTheCall()
+        Assert.Equal("n=3" & vbCrLf, Run({
+            "var n as Integer = 0;",
+            "function Count() { while (true) { n = n + 1; if (n > 2) { exit function; } } WriteLine('skipped'); }",
+            "Count();",
+            "WriteLine('n=' & n);"}))
+    End Sub
+
+    <Fact>
+    Public Sub ByRefArgumentKeepsTheValueSetInTheCall()
+        Assert.Equal("7" & vbCrLf, Run({
+            "function SetIt(byref v as Integer) { v = 7; }",
+            "var a as Integer = 1;",
+            "SetIt(a);",
+            "WriteLine(a);"}))
+    End Sub
+
+    <Fact>
+    Public Sub CatchWithoutVariableAndTryWithoutCatch()
+        Assert.Equal("caught" & vbCrLf & "end" & vbCrLf, Run({
+            "try { WriteLine(CInt('x')); } catch { WriteLine('caught'); }",
+            "try { WriteLine(CInt('x')); }",
+            "WriteLine('end');"}))
+    End Sub
+
+    <Fact>
+    Public Sub DecimalConstantIgnoresTheCulture()
+        Dim old As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        Try
+            Assert.Equal("7" & vbCrLf, Run({"WriteLine(3.5 * 2);"}))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = old
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TopLevelReturnAfterAFunctionEndsTheScript()
+        Dim ctx As TScriptContext = Nothing
+        Assert.Equal("hello" & vbCrLf, Run({
+            "function Hello() { WriteLine('hello'); }",
+            "Hello();",
+            "return 9;",
+            "WriteLine('not reached');"}, ctx))
+        Assert.Equal(9, GlobalResult(ctx))
+    End Sub
+
+    <Fact>
+    Public Sub NotAndMinusTakeAGroup()
+        Assert.Equal("-10" & vbCrLf, Run({
+            "var a as Integer = 2;",
+            "var b as Integer = 3;",
+            "if (not (a > b)) { WriteLine(-(a + b) * 2); }"}))
+    End Sub
+End Class
