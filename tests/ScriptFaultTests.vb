@@ -106,5 +106,9 @@ Public Class ScriptFaultTests
             "class C { var f as Integer; function New(a as Integer) { f = a; } function Get() as Integer { return f; } }",
             "function Sum(c as C, b as Integer) as Integer { return c.Get() + b; }",
             "WriteLine(Sum(new C(4), 2));"}))
+        ' A member called on the object that new creates.
+        Assert.Equal("8" & vbCrLf, Run({
+            "class C { var f as Integer; function New(a as Integer) { f = a; } function Get() as Integer { return f; } }",
+            "WriteLine(new C(4).Get() * 2);"}))
     End Sub
 End Class

@@ -1674,7 +1674,7 @@ Public Class TScriptParser
 
     ''' <summary>
     ''' The instance expression decides the type name used to resolve the member: the member result
-    ''' type, the this type, the global type, the ctype target, the element type of an array
+    ''' type, the this type, the global type, the class that new creates, the ctype target, the element type of an array
     ''' variable, or the declared variable type. With none of these, an untyped ObjectMember is
     ''' built.
     ''' </summary>
@@ -1695,6 +1695,9 @@ Public Class TScriptParser
             ElseIf (TypeOf SubMember Is TCodeExpressionGlobal) Then
                 'Set result type
                 result = New TCodeExpressionTypedMember(Token, SubMember, MemberName, ArgExp, CType(SubMember, TCodeExpressionGlobal).Type.Name, False)
+            ElseIf (TypeOf SubMember Is TCodeExpressionCreateScriptObject) Then
+                'Set result type
+                result = New TCodeExpressionTypedMember(Token, SubMember, MemberName, ArgExp, SubMember.Type.Name, False)
             ElseIf (TypeOf SubMember Is TCodeExpressionCType) Then
                 'Set result type
                 result = New TCodeExpressionTypedMember(Token, SubMember, MemberName, ArgExp, CType(SubMember, TCodeExpressionCType).ScriptObjectClass.Name, False)
