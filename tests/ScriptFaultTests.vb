@@ -4,14 +4,6 @@ Imports meltalin.scripting
 ''' Faults that running scripts showed (issue 6): one test per rule.
 ''' </summary>
 Public Class ScriptFaultTests
-    Private Class TTestOutput
-        Inherits TScriptOutput
-        Public Text As New System.Text.StringBuilder
-        Protected Overrides Sub InternalWrite(msg As String)
-            Text.Append(msg)
-        End Sub
-    End Class
-
     Public Sub New()
         ScriptLib.Init()
     End Sub
@@ -20,7 +12,7 @@ Public Class ScriptFaultTests
     ''' Compiles (which must succeed) and runs the lines; gives the output and the context.
     ''' </summary>
     Private Shared Function Run(Lines As String(), Optional ByRef Context As TScriptContext = Nothing) As String
-        Dim o As New TTestOutput
+        Dim o As New ScriptingTests.TTestOutput
         Dim comp As New TCodeCompiler
         Dim code As TScriptCode = comp.CreateCode(comp.GetTokens(String.Join(vbLf, Lines)).IncludeTokens, o)
         Assert.False(comp.HasError, o.Text.ToString)

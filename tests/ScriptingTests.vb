@@ -4,7 +4,7 @@ Public Class ScriptingTests
     ''' <summary>
     ''' Collects everything a script writes, as a host's output does.
     ''' </summary>
-    Private Class TTestOutput
+    Friend Class TTestOutput
         Inherits TScriptOutput
         Public Text As New System.Text.StringBuilder
         Protected Overrides Sub InternalWrite(msg As String)

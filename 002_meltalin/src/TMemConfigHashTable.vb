@@ -345,8 +345,7 @@ Public Class TMemConfigHashTable
 
         Public ReadOnly Property Entry() As DictionaryEntry Implements System.Collections.IDictionaryEnumerator.Entry
             Get
-                _Entry = New DictionaryEntry(Key, Value)
-                Return _Entry
+                Return New DictionaryEntry(Key, Value)
             End Get
         End Property
 

@@ -91,20 +91,12 @@ Public Class TMemRowCollection
         Return Nothing
     End Function
 
-    Public Function Contains(ByVal Key As Object) As Boolean
-        Return Find(Key) IsNot Nothing
-    End Function
-
     ''' <summary>
     ''' Deletes the row and takes it out of the collection at once.
     ''' </summary>
     Public Sub Remove(ByVal Row As TMemRow)
         Row.Delete()
         If Row.RowState = DataRowState.Deleted Then Row.AcceptChanges()
-    End Sub
-
-    Public Sub RemoveAt(ByVal Index As Integer)
-        Remove(Item(Index))
     End Sub
 
     ''' <summary>
@@ -121,10 +113,6 @@ Public Class TMemRowCollection
         Next
         _list.Clear()
     End Sub
-
-    Public Function IndexOf(ByVal Row As TMemRow) As Integer
-        Return _list.IndexOf(Row)
-    End Function
 
     Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
         Return _list.GetEnumerator

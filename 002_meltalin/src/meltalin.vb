@@ -83,9 +83,7 @@ Public Class TZipArchive
             DestFile = ArchiveFile
         End If
 
-        If DestDir.Length > 0 AndAlso DestDir.Last <> IO.Path.DirectorySeparatorChar Then
-            DestDir &= IO.Path.DirectorySeparatorChar
-        End If
+        DestDir = meltalinFunctions.AppendDirectorySeparator(DestDir)
         DestFile = DestDir & DestFile
 
         ' The full destination must lie under DestDir, or under the current directory when the

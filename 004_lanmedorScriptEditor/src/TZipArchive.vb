@@ -40,9 +40,7 @@ Public Class TZipArchive
         If DestFile = "" Then
             DestFile = ArchiveFile
         End If
-        If DestDir.Length > 0 AndAlso Not DestDir.Last = Path.DirectorySeparatorChar Then
-            DestDir &= Path.DirectorySeparatorChar
-        End If
+        DestDir = meltalin.meltalinFunctions.AppendDirectorySeparator(DestDir)
 
         DestFile = DestDir & DestFile
 

@@ -96,18 +96,29 @@ Namespace DataExpression
         Private Shared Function FindClosing(ByVal s As String) As Integer
             Dim depth As Integer = 0, quote As Char = ChrW(0)
             For i As Integer = 0 To s.Length - 1
-                If quote <> ChrW(0) Then
-                    If s(i) = quote Then quote = ChrW(0)
-                ElseIf s(i) = "'"c OrElse s(i) = "#"c Then
-                    quote = s(i)
-                ElseIf s(i) = "("c Then
-                    depth += 1
-                ElseIf s(i) = ")"c Then
-                    depth -= 1
-                    If depth = 0 Then Return i
-                End If
+                ScanChar(s(i), quote, depth)
+                If s(i) = ")"c AndAlso quote = ChrW(0) AndAlso depth = 0 Then Return i
             Next
             Return -1
+        End Function
+
+        ''' <summary>
+        ''' Moves the scan state over c: quote is the open quote (' or # for dates) or ChrW(0),
+        ''' depth the open parentheses. True when c is plain text outside quotes.
+        ''' </summary>
+        Private Shared Function ScanChar(ByVal c As Char, ByRef quote As Char, ByRef depth As Integer) As Boolean
+            If quote <> ChrW(0) Then
+                If c = quote Then quote = ChrW(0)
+            ElseIf c = "'"c OrElse c = "#"c Then
+                quote = c
+            ElseIf c = "("c Then
+                depth += 1
+            ElseIf c = ")"c Then
+                depth -= 1
+            Else
+                Return True
+            End If
+            Return False
         End Function
 
         ''' <summary>
@@ -119,16 +130,7 @@ Namespace DataExpression
             Dim found As Integer = -1, depth As Integer = 0, quote As Char = ChrW(0)
             Dim i As Integer = 0
             While i < s.Length
-                Dim c As Char = s(i)
-                If quote <> ChrW(0) Then
-                    If c = quote Then quote = ChrW(0)
-                ElseIf c = "'"c OrElse c = "#"c Then
-                    quote = c
-                ElseIf c = "("c Then
-                    depth += 1
-                ElseIf c = ")"c Then
-                    depth -= 1
-                ElseIf depth = 0 Then
+                If ScanChar(s(i), quote, depth) AndAlso depth = 0 Then
                     For Each o As String In ops
                         If String.Compare(s, i, o, 0, o.Length, StringComparison.OrdinalIgnoreCase) <> 0 Then Continue For
                         If Char.IsLetter(o(0)) Then
@@ -216,16 +218,8 @@ Namespace DataExpression
         Public Shared Function ValidateExpression(ByVal s As String) As String
             Dim depth As Integer = 0, quote As Char = ChrW(0)
             For Each c As Char In s
-                If quote <> ChrW(0) Then
-                    If c = quote Then quote = ChrW(0)
-                ElseIf c = "'"c OrElse c = "#"c Then
-                    quote = c
-                ElseIf c = "("c Then
-                    depth += 1
-                ElseIf c = ")"c Then
-                    depth -= 1
-                    If depth < 0 Then Throw New SyntaxErrorException("Syntax error: ')' without '(' in " & s)
-                End If
+                ScanChar(c, quote, depth)
+                If depth < 0 Then Throw New SyntaxErrorException("Syntax error: ')' without '(' in " & s)
             Next
             If quote <> ChrW(0) Then Throw New SyntaxErrorException("Syntax error: " & quote & " not closed in " & s)
             If depth > 0 Then Throw New SyntaxErrorException("Syntax error: missing ')' in " & s)

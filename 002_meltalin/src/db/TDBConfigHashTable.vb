@@ -227,8 +227,7 @@ Namespace db
             End Sub
             Public ReadOnly Property Entry As System.Collections.DictionaryEntry Implements System.Collections.IDictionaryEnumerator.Entry
                 Get
-                    _Entry = New System.Collections.DictionaryEntry(Key, Value)
-                    Return _Entry
+                    Return New System.Collections.DictionaryEntry(Key, Value)
                 End Get
             End Property
             Public ReadOnly Property Current As Object Implements System.Collections.IEnumerator.Current

@@ -55,8 +55,7 @@ Public Class TScriptTokenizer
                 While pos + len < s.Length AndAlso (Char.IsLetterOrDigit(s(pos + len)) OrElse s(pos + len) = "_"c)
                     len += 1
                 End While
-                tok = ScriptLib.GetTokenConst(s.Substring(pos, len))
-                If tok = ECodeToken.Unkown Then tok = OwnToken(s.Substring(pos, len))
+                tok = SymbolToken(s.Substring(pos, len))
                 If tok = ECodeToken.Unkown Then tok = ECodeToken.ltString
             ElseIf Char.IsDigit(c) Then
                 While pos + len < s.Length AndAlso Char.IsDigit(s(pos + len))
@@ -128,7 +127,7 @@ Public Class TScriptTokenizer
     End Function
 
     ''' <summary>
-    ''' Symbols from ScriptLib's table, then the ones only the tokenizer knows.
+    ''' Words and symbols from ScriptLib's table, then the ones only the tokenizer knows.
     ''' </summary>
     Private Function SymbolToken(ByVal Text As String) As ECodeToken
         Dim tok As ECodeToken = ScriptLib.GetTokenConst(Text)
