@@ -185,7 +185,7 @@ Public Class TMainWin
         GlobalModule.ScriptDataObjectListLocal.TryAdd(obj)
         GlobalModule.UpdateScriptListCollection()
 
-        OpenScript(obj)
+        OpenScript(GlobalModule.ScriptDataObjectListLocal.FindItem(obj))
 
     End Sub
 

@@ -148,7 +148,7 @@ End Class
             itm.Name = ScriptNode("Name").Value
             itm.OpenIndex = ScriptNode("OpenIndex").Value
             itm.LocalPath = ScriptNode("FilePath").Value
-            If System.IO.File.Exists(itm.FullFileName) Then TryAdd(itm)
+            If System.IO.File.Exists(itm.FullFileName) AndAlso FindItem(itm) Is Nothing Then Add(itm)
         Next
     End Sub
 

@@ -154,6 +154,7 @@ Public Class TScriptTab
             ' last lookup is a variable expression; otherwise the window opens empty.
             Dim s As New TScript
 
+            s.SetOutput(New TBackgroundCompiler.TDummyScriptOutput())
             s.Source = Source
 
             s.Compile()
