@@ -103,4 +103,15 @@ Public Class ScriptFaultTests
             "class C { var f as Integer; function New(a as Integer) { f = a; } function Get() as Integer { return f; } }",
             "WriteLine(new C(4).Get() * 2);"}))
     End Sub
+
+    <Fact>
+    Public Sub UnknownTypeInADeclarationIsACompileErrorAtTheType()
+        For Each Lines In {({"WriteLine('x');", "var q as Nosuch;"}), ({"class K {", "  var f as Nosuch; }", "WriteLine('start');"})}
+            Dim o As New ScriptingTests.TTestOutput
+            Dim comp As New TCodeCompiler
+            comp.CreateCode(comp.GetTokens(String.Join(vbLf, Lines)).IncludeTokens, o)
+            Assert.True(comp.HasError)
+            Assert.Contains("Type 'Nosuch' not found (Line: 2, Column: " & (Lines(1).IndexOf("Nosuch") + 1) & ",", o.Text.ToString)
+        Next
+    End Sub
 End Class

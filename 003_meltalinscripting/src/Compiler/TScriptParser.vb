@@ -922,7 +922,7 @@ Public Class TScriptParser
 
             Type = Script.GetScriptObjectClass(mn)
             If Type Is Nothing Then
-                'Fehler Type nicht gefunden
+                WriteError("Type '" & mn & "' not found", TypeToken)
                 Return False
             End If
 
