@@ -74,5 +74,7 @@ Public Class ScriptClientTests
         Dim r = c.InvokeMethod("Add", Nothing, 4, 5)
         Assert.True(r.OK)
         Assert.Equal(9, r.Result)
+        ' a function the kept script lacks: still missing after the re-execute
+        Assert.False(c.InvokeMethod("Mul", Nothing, 4, 5).OK)
     End Sub
 End Class

@@ -56,6 +56,7 @@ Partial Public Class TScriptServer
                     Return
                 End If
                 Dim Member = DirectCast(ctx.Script.GlobalScriptClass.GetMember(r.Arguments("Method")), TScriptObjectMemberCustom)
+                If Member Is Nothing Then w.Arguments("ScriptNotAvailable") = True : Return
                 Dim Args As New List(Of Object)
                 Do While r.Arguments.Contains(CStr(Args.Count))
                     Args.Add(r.Arguments(CStr(Args.Count)))
