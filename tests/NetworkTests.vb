@@ -7,8 +7,10 @@ Imports meltalin.Network
 Public Class NetworkTests
     Private Const PacketSize As Integer = 4096
 
-    ' The server side: function 1 joins its two arguments and answers with a cookie, any other throws.
+    ' The server side: function 1 joins its two arguments and answers with a cookie, function 3 gives
+    ' back the request cookie and extra request stream, any other throws.
     Private Shared Function Serve(ByVal ClassID As Short, ByVal FunctionID As Short, ByVal Args As Object(), ByVal RequestCookie As Object, ByRef ResponseCookie As Object, ByVal ExtraRequestStream As Stream, ByVal ExtraResponseStream As Stream) As Object
+        If FunctionID = 3 Then Return RequestCookie & New StreamReader(ExtraRequestStream).ReadToEnd
         If FunctionID <> 1 Then Throw New InvalidOperationException("no function " & FunctionID)
         ResponseCookie = "served " & ClassID
         Return CStr(Args(0)) & CStr(Args(1))
@@ -56,6 +58,16 @@ Public Class NetworkTests
         ' An exception of the server's function comes back as the call's exception.
         Dim ex = Assert.ThrowsAny(Of Exception)(Sub() Exchange(server, Function() client.CallFunction(7, 2, Nothing)))
         Assert.Contains("no function 2", ex.ToString)
+        ' The handler reads the extra request stream from its start and gets the cookie set before.
+        Dim extra As New MemoryStream(Text.Encoding.UTF8.GetBytes("data"))
+        Assert.Equal("c data", Exchange(server, Function() client.CallFunction(7, 3, Nothing, "c ", cookie, extra, Nothing)))
+        client.SetCookie("set")
+        Assert.Equal("set", Exchange(server, Function() client.CallFunction(7, 3, Nothing)))
+        ' A procedure reaches the server with its arguments (function 1 throws without them).
+        Exchange(server, Function()
+                             client.CallProcedure(7, 1, "a", "b")
+                             Return True
+                         End Function)
         ClientChannel.Close()
         ServerChannel.Close()
     End Sub

@@ -84,7 +84,7 @@ Namespace Network
         End Sub
 
         Public Function CallFunction(ByVal ClassID As Int16, ByVal FunctionID As Int16, ByVal Args() As Object) As Object
-            Return CallFunction(ClassID, FunctionID, Args, Nothing, Nothing, Nothing, Nothing)
+            Return CallFunction(ClassID, FunctionID, Args, RequestCookie, Nothing, Nothing, Nothing)
         End Function
 
         Public Function SetCookie(ByVal obj As Object)
@@ -136,10 +136,10 @@ Namespace Network
         End Function
 
         Public Sub CallProcedure(ByVal ClassID As Int32, ByVal ProcedureID As Int32)
-
+            CallFunction(ClassID, ProcedureID, Nothing)
         End Sub
         Public Sub CallProcedure(ByVal ClassID As Int32, ByVal ProcedureID As Int32, ByVal ParamArray Args() As Object)
-
+            CallFunction(ClassID, ProcedureID, Args)
         End Sub
 
         Public Sub StartReceiving(ByVal UseThreadPool As Boolean)
@@ -209,6 +209,7 @@ Namespace Network
 
                     Dim RequestExtraStream As New MemoryStream(LimitToRemaining(ReceiveStream, ReceiveReader.GetInteger))
                     CopyStreamData(ReceiveStream, RequestExtraStream)
+                    RequestExtraStream.Position = 0
 
                     Dim ResponseExtraStream As New MemoryStream
 
