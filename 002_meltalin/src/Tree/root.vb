@@ -495,6 +495,11 @@ Public MustInherit Class TAbstractNode
         AddNodeStructure(Node)
     End Sub
 
+    Private Sub Event_AfterRemove(ByVal Node As TAbstractNode, ByVal OldIndex As Integer) Handles MyBase.AfterRemove
+        RemoveNodeStructure(Node)
+        Node._Parent = Nothing
+    End Sub
+
 #End Region
 
 #Region " Clone "
@@ -560,6 +565,15 @@ Public MustInherit Class TAbstractNode
         Me.Tree.Add(Node)
         For i As Integer = 0 To Node.Count - 1
             AddNodeStructure(Node.Item(i))
+        Next
+    End Sub
+
+    Private Sub RemoveNodeStructure(ByVal Node As TAbstractNode)
+        If Not Me.HasTree Then Exit Sub
+
+        Me.Tree.Remove(Node)
+        For i As Integer = 0 To Node.Count - 1
+            RemoveNodeStructure(Node.Item(i))
         Next
     End Sub
 #End Region
