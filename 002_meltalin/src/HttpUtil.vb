@@ -19,6 +19,7 @@ Public Class HttpUtil
     End Function
 
     Public Shared Function HtmlEncode(ByVal text As String)
+        text = Replace(text, "&", "&amp;")
         text = Replace(text, "<", "&lt;")
         text = Replace(text, ">", "&gt;")
         text = Replace(text, "(", "&#40;")
@@ -41,6 +42,7 @@ Public Class HttpUtil
         text = Replace(text, "&#61;", "=")
         text = Replace(text, "&#34;", """")
         text = Replace(text, "&#39;", "'")
+        text = Replace(text, "&amp;", "&")
         If text Is Nothing Then
             Return ""
         Else

@@ -66,7 +66,7 @@ Public Class TLogFile
 
     Public Sub Open()
         Dim FileDir = IO.Path.GetDirectoryName(FilePath)
-        If IO.Directory.Exists(FileDir) = False Then IO.Directory.CreateDirectory(FileDir)
+        If FileDir <> "" AndAlso IO.Directory.Exists(FileDir) = False Then IO.Directory.CreateDirectory(FileDir)
         ' AppendText keeps the existing content and creates the file if it is missing.
         Stream = System.IO.File.AppendText(FilePath)
         Stream.AutoFlush = _AutoFlush

@@ -426,7 +426,7 @@ Public Class TCommandLineArguments
         For Each Txt As String In Args
             ' The limit of 3 splits at most twice: "--size=10" gives "", "size", "10", and
             ' "-a=b=c" keeps "b=c" as the value.
-            Parts = Spliter.Split(Txt, 3)
+            Parts = If(Txt Like "[-/]*", Spliter.Split(Txt, 3), New String() {Txt})
             Select Case Parts.Length
                 Case 1
                     ' A bare argument becomes the value of the pending switch; with none
