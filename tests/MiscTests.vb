@@ -87,6 +87,12 @@ Public Class MiscTests
         Assert.Equal("1", doc.SelectSingleNode("/tree/tree/tree[@text='C']/@canDrag").Value)
         Assert.Equal("4", doc.SelectSingleNode("/tree/tree/tree/tree[@text='C1']/@PopupMenuID").Value)
         Assert.Null(doc.SelectSingleNode("//@src"))
+        ' A removed node leaves the tree with its children and can be added under another node.
+        menu.RootNode.Remove(a)
+        Assert.Equal(2, menu.Count)
+        Assert.False(a.HasParent)
+        b.Add(a)
+        Assert.Equal(4, menu.Count)
 
         ' HTML tree menu: every node's caption, children inside their parent's DIV, open or closed.
         Dim html As New THTMLTree
@@ -121,16 +127,28 @@ Public Class MiscTests
             Assert.Matches("^app_\d{4}_\d\d_\d\d__\d\d-\d\d-\d\d\.log$", Path.GetFileName(older))
             Assert.Equal("first entry" & vbCrLf & "second entry" & vbCrLf, File.ReadAllText(older))
             Assert.Equal("third" & vbCrLf, File.ReadAllText(Path.Combine(dir, "app.log")))
+            ' A bare file name opens in the current folder.
+            Dim cwd = Environment.CurrentDirectory
+            Environment.CurrentDirectory = dir
+            Try
+                Dim bare As New TLogFile("bare.log") : bare.Close()
+            Finally
+                Environment.CurrentDirectory = cwd
+            End Try
+            Assert.True(File.Exists(Path.Combine(dir, "bare.log")))
         Finally
             Directory.Delete(dir, True)
         End Try
 
-        Dim args As New TCommandLineArguments(New String() {"-name=Bob", "/out", "file.txt", "--verbose", "-q:'a b'"})
+        Dim args As New TCommandLineArguments(New String() {"-name=Bob", "/out", "file.txt", "--verbose", "-q:'a b'", "/file", "C:\temp\x.txt", "-url", "http://h/x"})
         Assert.Equal("Bob", args("name"))
         Assert.Equal("file.txt", args("out"))
         Assert.Equal(True, args("verbose"))
         Assert.Equal("a b", args("q"))
+        Assert.Equal("C:\temp\x.txt", args("file"))
+        Assert.Equal("http://h/x", args("url"))
         Assert.Null(args("missing"))
+        Assert.Equal("&lt; means <", HttpUtil.HtmlDecode(HttpUtil.HtmlEncode("&lt; means <")))
 
         Dim narrow = TTextWidth.GetWidth("ii", "DejaVu Sans", "12", 400)
         Dim wide = TTextWidth.GetWidth("ii WWW ii", "DejaVu Sans", "12", 400)
@@ -144,12 +162,15 @@ Public Class MiscTests
         ' of meltalin.dll, so the test gives TPlugIn a domain based there.
         Dim setup As New AppDomainSetup With {.ApplicationBase = Path.GetDirectoryName(GetType(TPlugIn).Assembly.Location)}
         Dim domain = AppDomain.CreateDomain("PlugInDomain", Nothing, setup)
+        Dim plugIn As New TPlugIn(domain)
         Try
-            Dim instance As IPlugInInstance = New TPlugIn(domain).CreateInstance(GetType(SamplePlugIn).Assembly.Location, GetType(SamplePlugIn).FullName, Nothing)
+            Dim instance As IPlugInInstance = plugIn.CreateInstance(GetType(SamplePlugIn).Assembly.Location, GetType(SamplePlugIn).FullName, Nothing)
             Assert.Equal("Hello you from PlugInDomain", instance.ExecuteMain(New Object() {"you"}))
             Assert.Equal("Hello", instance.GetValue("Greeting", Nothing))
+            instance.SetValue("Greeting", New Object() {"Hi"})
+            Assert.Equal("Hi", instance.GetValue("Greeting", Nothing))
         Finally
-            AppDomain.Unload(domain)
+            plugIn.Unload()
         End Try
 
         Dim obj As New SampleFields

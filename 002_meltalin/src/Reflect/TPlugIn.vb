@@ -26,7 +26,7 @@ Public Class TPlugIn
         Me._Loaded = True
     End Sub
     Public Sub New(ByVal Domain As AppDomain)
-        ' The domain is not stored, so Domain returns Nothing for an instance built this way.
+        Me._Domain = Domain
         Me.Activator = TPlugInActivator.CreatePluginActivator(Domain)
         Me._Loaded = True
     End Sub
@@ -92,7 +92,7 @@ Friend Class TPlugInInstance
 
     Public Sub SetValue(ByVal Member As String, ByVal args() As Object) Implements IPlugInInstance.SetValue
         Dim p As New TMemberField(Me.Type, Member)
-        p.SetValue(Me.obj, args)
+        p.SetValue(Me.obj, args(0))
         p = Nothing
     End Sub
 
