@@ -10,7 +10,7 @@ Public Class MeltalinCollectionsTests
 
     <Fact>
     Public Sub DataNodeTextRoundTrip()
-        Dim Text As String = "// server list" & vbCrLf &
+        Dim Text As String = "// server list" & vbCrLf & "// two lines" & vbCrLf &
                              "servers {" & vbCrLf &
                              "  main { host='example host'; port=2#8080; } " & vbCrLf &
                              "  backup { host=backup; port=2#8081 }" & vbCrLf &
@@ -82,6 +82,27 @@ Public Class MeltalinCollectionsTests
         ih(3) = 8
         Assert.Equal(8, ih(3))
         Assert.Equal(0, ih(4))
+    End Sub
+
+    <Fact>
+    Public Sub DoublesAndDatesReadBackInAnyCulture()
+        Dim old As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            For Each Culture As String In {"", "de-DE"}
+                Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(Culture)
+                Dim n As TDataNode = New TDataNodeList().Add("n")
+                n.asDouble = 12.5
+                Assert.Equal(12.5, n.asDouble)
+                n.asDate = #3/1/2024 12:00:00 PM#
+                Assert.Equal(#3/1/2024 12:00:00 PM#, n.asDate)
+                Dim Ini As New TIniFile
+                Ini.WriteDouble("s", "d", 2.5)
+                Assert.Equal(2.5, Ini.ReadDouble("s", "d", 0))
+                Assert.Equal(#3/1/2024 12:00:00 PM#, Ini.ReadDate("s", "t", #3/1/2024 12:00:00 PM#))
+            Next
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = old
+        End Try
     End Sub
 
     <Fact>

@@ -157,7 +157,7 @@ Partial Public Class TDataNode
                 Return 0
             Else
                 ' Empty text yields 0 here, while asInteger throws on it, because CInt("") fails.
-                Return CDbl(Replace(_Value, ".", ","))
+                Return Double.Parse(Replace(_Value, ",", "."), Globalization.CultureInfo.InvariantCulture)
             End If
         End Get
 

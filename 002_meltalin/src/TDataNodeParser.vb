@@ -540,7 +540,7 @@ Public Class TDataNodeParser
 
     Private Sub ToStringRecursiveWellFormat_CommentTop(ByVal sb As TStringObject, ByVal Node As TDataNode, ByVal Level As Integer)
         If Node.CommentTop IsNot Nothing Then
-            Dim Splitted() As String = SplitString(Node.CommentTop, vbCrLf, True)
+            Dim Splitted() As String = SplitString(Replace(Node.CommentTop, vbCrLf, vbCr), vbCr, True)
             Dim i As Integer
             For i = 0 To Splitted.Length - 1
                 ToStringRecursiveWellFormat_AddTab(sb, Level)

@@ -257,7 +257,8 @@ Public Class TIniFileEntry
     End Property
     Public Property asDouble() As Double
         Get
-            Return CDbl(_Value)
+            ' A default that GetEntry stored through Value carries the culture's comma.
+            Return Double.Parse(Replace(_Value, ",", "."), Globalization.CultureInfo.InvariantCulture)
         End Get
         Set(ByVal value As Double)
             _Value = Replace(CStr(value), ",", ".") 'Damit Double-Zahlen unabhängig vom Thread-Locale eingelesen werden können
