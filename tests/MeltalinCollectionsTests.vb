@@ -73,8 +73,9 @@ Public Class MeltalinCollectionsTests
         Dim h As New THashTable
         h.Add("k", 5)
         Assert.Equal(5, h("k"))
-        Dim sh As TStringHashTable = TStringHashTable.FromString("a=1;b=2")
+        Dim sh As TStringHashTable = TStringHashTable.FromString("a=1;b=2;")
         sh("c") = "3"
+        Assert.Equal(3, sh.Count)
         Assert.Equal("2", sh("b"))
         Assert.Equal("3", sh("c"))
         Dim ih As New TIntegerHashTable
@@ -82,6 +83,9 @@ Public Class MeltalinCollectionsTests
         ih(3) = 8
         Assert.Equal(8, ih(3))
         Assert.Equal(0, ih(4))
+        Dim ll = TLongList.CreateFromString("5000000000;5;6")
+        ll.DeleteItemsWhere(5)
+        Assert.Equal("5000000000;6", ll.ToString())
     End Sub
 
     <Fact>

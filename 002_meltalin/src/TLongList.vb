@@ -87,12 +87,12 @@ Public Class TLongList : Inherits TCollectionBase
         Next
     End Sub
 
-    Public Overridable Sub DeleteItemsWhere(ByVal Value As Integer)
+    Public Overridable Sub DeleteItemsWhere(ByVal Value As Long)
         BaseDeleteItemsWhere(Value)
     End Sub
 
-    Shared Function CreateFromString(ByVal Expression As String, Optional ByVal Seperator As String = ";") As TIntegerList
-        Dim ret As New TIntegerList
+    Shared Function CreateFromString(ByVal Expression As String, Optional ByVal Seperator As String = ";") As TLongList
+        Dim ret As New TLongList
         ret.FromString(Expression, Seperator)
 
         Return ret

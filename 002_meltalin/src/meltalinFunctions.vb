@@ -856,6 +856,7 @@ Public Module meltalinFunctions
     Public Function SplitString(ByVal Expression As String, Optional ByVal Seperator As String = ";", Optional RemoveEmptyEntries As Boolean = True) As String()
         If Expression Is Nothing OrElse Expression = "" Then Return New String() {}
 
+        If RemoveEmptyEntries Then Return Split(Expression, Seperator).Where(Function(s) s <> "").ToArray()
         Return Split(Expression, Seperator)
     End Function
     Public Function RequestMultipleFormParameters(ByVal FormParameters As String) As TStringList
