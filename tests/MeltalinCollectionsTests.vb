@@ -133,6 +133,7 @@ Public Class MeltalinCollectionsTests
             Template.NewLine("row").SetVar("name", Name)
         Next
         Assert.Equal("<h1>My list</h1><ul><li>a</li><li>b</li></ul>", Template.ToString())
+        Assert.Equal("<p>x and y</p>", New THtmlTemplate("<p>{a='x'} and {b='y'}</p>").ToString())
     End Sub
 
     <Fact>
@@ -146,11 +147,14 @@ Public Class MeltalinCollectionsTests
         Dim s As String = TRandomString.Create(20)
         Assert.Equal(20, s.Length)
         Assert.Matches("^[A-Za-z0-9]+$", s)
-        Dim Lengths As New HashSet(Of Integer)
+        Dim Lengths As New HashSet(Of Integer), Chars As New HashSet(Of Char)
         For i As Integer = 1 To 200
-            Lengths.Add(TRandomString.Create(1, 3, "xy").Length)
+            s = TRandomString.Create(1, 3, "xy")
+            Lengths.Add(s.Length)
+            Chars.UnionWith(s)
         Next
-        Assert.Subset(New HashSet(Of Integer)({1, 2, 3}), Lengths)
+        Assert.Equal(New HashSet(Of Integer)({1, 2, 3}), Lengths)
+        Assert.Equal(New HashSet(Of Char)({"x"c, "y"c}), Chars)
         Assert.Throws(Of Exception)(Function() TRandomString.Create(3, 1))
     End Sub
 End Class

@@ -24,9 +24,9 @@ Public Class THtmlTemplate
     ''' <remarks></remarks>
     Friend Shared VarDefaultConstFinder As Regex = New Regex("{[ÄäÖöÜüß._a-zA-Z0-9]*=[ÄäÖöÜüß._a-zA-Z0-9]*}", RegexOptions.RightToLeft)
     ''' <summary>
-    ''' The greedy .* lets a match run to the last "'}" on the line.
+    ''' The lazy .*? stops a match at the first "'}", so several defaults on a line stay apart.
     ''' </summary>
-    Friend Shared VarDefaultValueFinder As Regex = New Regex("{[ÄäÖöÜüß._a-zA-Z0-9]*='.*'}", RegexOptions.RightToLeft)
+    Friend Shared VarDefaultValueFinder As Regex = New Regex("{[ÄäÖöÜüß._a-zA-Z0-9]*='.*?'}", RegexOptions.RightToLeft)
     ''' <summary>
     ''' Singleline lets the section span lines. Because the pattern is greedy, several sections are
     ''' matched as one, from the first opening tag to the last closing tag.

@@ -47,7 +47,8 @@ Namespace csharp
     End Class
 
     ''' <summary>
-    ''' Random numbers from the system's cryptographic generator; the same ranges as WELL512Generator.
+    ''' Random numbers from the system's cryptographic generator. Unlike WELL512Generator, Max is
+    ''' included: Next(Max) gives 0 to Max, Next(Min, Max) gives Min to Max.
     ''' </summary>
     Public Class TrueRandomNumberGenerator
         Private Rng As New RNGCryptoServiceProvider
@@ -60,7 +61,7 @@ Namespace csharp
             If Max <= Min Then Return Min
             Dim b(3) As Byte
             Rng.GetBytes(b)
-            Return CInt(Min + Math.Floor(BitConverter.ToUInt32(b, 0) / 4294967296.0 * (CLng(Max) - Min)))
+            Return CInt(Min + Math.Floor(BitConverter.ToUInt32(b, 0) / 4294967296.0 * (CLng(Max) - Min + 1)))
         End Function
     End Class
 End Namespace
