@@ -157,4 +157,40 @@ Public Class MeltalinCollectionsTests
         Assert.Equal(New HashSet(Of Char)({"x"c, "y"c}), Chars)
         Assert.Throws(Of Exception)(Function() TRandomString.Create(3, 1))
     End Sub
+
+    <Fact>
+    Public Sub PointToRadianStraightUpAndDown()
+        Assert.Equal(Math.PI / 2, MathEx.PointToRadian(0, 0, 0, -1), 10)
+        Assert.Equal(Math.PI * 3 / 2, MathEx.PointToRadian(0, 0, 0, 1), 10)
+    End Sub
+
+    <Fact>
+    Public Sub StringObjectAcrossBlocks()
+        Dim so As New TStringObject(New String("a"c, 40000))
+        so.Add("XYcc")
+        Assert.Equal("X"c, so(40000))
+        Assert.Equal(40000, so.IndexOf("XY"))
+        so.Replace("XY", "d")
+        Assert.Equal(New String("a"c, 40000) & "dcc", so.ToString())
+    End Sub
+
+    <Fact>
+    Public Sub ZipExtractsIntoTheCurrentFolder()
+        Dim File As String = TempFile("a.zip"), old As String = Environment.CurrentDirectory
+        System.IO.File.WriteAllText(File & ".bin", "b")
+        Using zip = TZipArchive.Create(File)
+            zip.BeginUpdate()
+            zip.AddFile(File & ".bin", "sub/b.bin")
+            zip.EndUpdate()
+        End Using
+        Environment.CurrentDirectory = Path.GetDirectoryName(File)
+        Try
+            Using zip As New TZipArchive(File)
+                zip.ExtractFile("sub/b.bin", "")
+            End Using
+            Assert.Equal("b", System.IO.File.ReadAllText(Path.Combine("sub", "b.bin")))
+        Finally
+            Environment.CurrentDirectory = old
+        End Try
+    End Sub
 End Class

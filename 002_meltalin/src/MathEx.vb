@@ -105,8 +105,8 @@ Public NotInheritable Class MathEx
         If x1 = 0 AndAlso y1 = 0 AndAlso x2 = 0 AndAlso y2 = 0 Then Return 0
 
         If dX = 0 Then
-            If y1 < y2 Then Return 180.0 / 180 * PI
-            Return 540.0 / 180 * PI
+            If y1 < y2 Then Return 270.0 / 180 * PI
+            Return 90.0 / 180 * PI
         End If
 
         ' dX is nonzero here, so the division cannot be by zero.

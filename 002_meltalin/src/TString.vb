@@ -153,10 +153,9 @@ Public Class TStringObject
 
     ''' <summary>
     ''' Maps a character index to a builder and an offset in it. Without builders the index is
-    ''' returned as is, with SBIndex -1. The strict comparison means an index equal to a running
-    ''' total lands one past the end of the earlier builder. With builders of 40000 and 5 chars:
-    ''' 39999 gives (0, 39999), 40000 gives (0, 40000), 40001 gives (1, 1), 40005 gives (1, 5). The
-    ''' enumerator start and the end position in CopyTo rely on this.
+    ''' returned as is, with SBIndex -1. An index equal to a running total lands at the start of the
+    ''' next builder. With builders of 40000 and 5 chars: 39999 gives (0, 39999), 40000 gives
+    ''' (1, 0), 40004 gives (1, 4), 40005 is past the end.
     ''' </summary>
     Friend Sub GetStringBuilderIndexForCharIndex(ByVal CharIdx As Integer, ByRef SBIndex As Integer, ByRef IndexInSB As Integer)
         IndexInSB = CharIdx 'Annahme
@@ -169,7 +168,7 @@ Public Class TStringObject
             Dim CurrLen As Integer = 0
             For Each sb As System.Text.StringBuilder In _sbList
                 SBIndex += 1
-                If CurrLen + sb.Length < CharIdx Then
+                If CurrLen + sb.Length <= CharIdx Then
                     CurrLen += sb.Length
                 Else
                     IndexInSB = CharIdx - CurrLen
@@ -327,7 +326,8 @@ Public Class TStringObject
             ' The end is the index just past the last character. Example with builders of 40000
             ' and 5 chars: Start 39998, Length 4 gives (0, 39998) and (1, 2), so two chars come
             ' from each builder.
-            GetStringBuilderIndexForCharIndex(Start + Length, dest_SBIdxEnd, dest_IdxInSBEnd)
+            GetStringBuilderIndexForCharIndex(Start + Length - 1, dest_SBIdxEnd, dest_IdxInSBEnd)
+            dest_IdxInSBEnd += 1
 
             If dest_SBIdxStart = dest_SBIdxEnd Then
                 Destination.Write(GetSB(dest_SBIdxStart).ToString.Substring(dest_IdxInSBStart, dest_IdxInSBEnd - dest_IdxInSBStart))

@@ -102,7 +102,7 @@ Public Class TZipArchive
             End If
         End If
 
-        If DestDir <> "" Then
+        If IO.Path.GetDirectoryName(DestFile) <> "" Then
             If IO.Directory.Exists(IO.Path.GetDirectoryName(DestFile)) = False Then
                 IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(DestFile))
             End If
