@@ -10,7 +10,7 @@ Public Class MeltalinCollectionsTests
 
     <Fact>
     Public Sub DataNodeTextRoundTrip()
-        Dim Text As String = "// server list" & vbCrLf &
+        Dim Text As String = "// server list" & vbCrLf & "// two lines" & vbCrLf &
                              "servers {" & vbCrLf &
                              "  main { host='example host'; port=2#8080; } " & vbCrLf &
                              "  backup { host=backup; port=2#8081 }" & vbCrLf &
@@ -73,8 +73,9 @@ Public Class MeltalinCollectionsTests
         Dim h As New THashTable
         h.Add("k", 5)
         Assert.Equal(5, h("k"))
-        Dim sh As TStringHashTable = TStringHashTable.FromString("a=1;b=2")
+        Dim sh As TStringHashTable = TStringHashTable.FromString("a=1;b=2;")
         sh("c") = "3"
+        Assert.Equal(3, sh.Count)
         Assert.Equal("2", sh("b"))
         Assert.Equal("3", sh("c"))
         Dim ih As New TIntegerHashTable
@@ -82,6 +83,30 @@ Public Class MeltalinCollectionsTests
         ih(3) = 8
         Assert.Equal(8, ih(3))
         Assert.Equal(0, ih(4))
+        Dim ll = TLongList.CreateFromString("5000000000;5;6")
+        ll.DeleteItemsWhere(5)
+        Assert.Equal("5000000000;6", ll.ToString())
+    End Sub
+
+    <Fact>
+    Public Sub DoublesAndDatesReadBackInAnyCulture()
+        Dim old As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            For Each Culture As String In {"", "de-DE"}
+                Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(Culture)
+                Dim n As TDataNode = New TDataNodeList().Add("n")
+                n.asDouble = 12.5
+                Assert.Equal(12.5, n.asDouble)
+                n.asDate = #3/1/2024 12:00:00 PM#
+                Assert.Equal(#3/1/2024 12:00:00 PM#, n.asDate)
+                Dim Ini As New TIniFile
+                Ini.WriteDouble("s", "d", 2.5)
+                Assert.Equal(2.5, Ini.ReadDouble("s", "d", 0))
+                Assert.Equal(#3/1/2024 12:00:00 PM#, Ini.ReadDate("s", "t", #3/1/2024 12:00:00 PM#))
+            Next
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = old
+        End Try
     End Sub
 
     <Fact>
@@ -108,6 +133,7 @@ Public Class MeltalinCollectionsTests
             Template.NewLine("row").SetVar("name", Name)
         Next
         Assert.Equal("<h1>My list</h1><ul><li>a</li><li>b</li></ul>", Template.ToString())
+        Assert.Equal("<p>x and y</p>", New THtmlTemplate("<p>{a='x'} and {b='y'}</p>").ToString())
     End Sub
 
     <Fact>
@@ -121,11 +147,50 @@ Public Class MeltalinCollectionsTests
         Dim s As String = TRandomString.Create(20)
         Assert.Equal(20, s.Length)
         Assert.Matches("^[A-Za-z0-9]+$", s)
-        Dim Lengths As New HashSet(Of Integer)
+        Dim Lengths As New HashSet(Of Integer), Chars As New HashSet(Of Char)
         For i As Integer = 1 To 200
-            Lengths.Add(TRandomString.Create(1, 3, "xy").Length)
+            s = TRandomString.Create(1, 3, "xy")
+            Lengths.Add(s.Length)
+            Chars.UnionWith(s)
         Next
-        Assert.Subset(New HashSet(Of Integer)({1, 2, 3}), Lengths)
+        Assert.Equal(New HashSet(Of Integer)({1, 2, 3}), Lengths)
+        Assert.Equal(New HashSet(Of Char)({"x"c, "y"c}), Chars)
         Assert.Throws(Of Exception)(Function() TRandomString.Create(3, 1))
+    End Sub
+
+    <Fact>
+    Public Sub PointToRadianStraightUpAndDown()
+        Assert.Equal(Math.PI / 2, MathEx.PointToRadian(0, 0, 0, -1), 10)
+        Assert.Equal(Math.PI * 3 / 2, MathEx.PointToRadian(0, 0, 0, 1), 10)
+    End Sub
+
+    <Fact>
+    Public Sub StringObjectAcrossBlocks()
+        Dim so As New TStringObject(New String("a"c, 40000))
+        so.Add("XYcc")
+        Assert.Equal("X"c, so(40000))
+        Assert.Equal(40000, so.IndexOf("XY"))
+        so.Replace("XY", "d")
+        Assert.Equal(New String("a"c, 40000) & "dcc", so.ToString())
+    End Sub
+
+    <Fact>
+    Public Sub ZipExtractsIntoTheCurrentFolder()
+        Dim File As String = TempFile("a.zip"), old As String = Environment.CurrentDirectory
+        System.IO.File.WriteAllText(File & ".bin", "b")
+        Using zip = TZipArchive.Create(File)
+            zip.BeginUpdate()
+            zip.AddFile(File & ".bin", "sub/b.bin")
+            zip.EndUpdate()
+        End Using
+        Environment.CurrentDirectory = Path.GetDirectoryName(File)
+        Try
+            Using zip As New TZipArchive(File)
+                zip.ExtractFile("sub/b.bin", "")
+            End Using
+            Assert.Equal("b", System.IO.File.ReadAllText(Path.Combine("sub", "b.bin")))
+        Finally
+            Environment.CurrentDirectory = old
+        End Try
     End Sub
 End Class
