@@ -75,6 +75,17 @@ Public Class DatabaseTests
         h.asDouble("Faktor") = 1.5
         Assert.Equal("1.5", h("Faktor"))
         Assert.Equal(1.5, h.asDouble("Faktor"))
+
+        ' a removed entry is gone from Count, Keys, CopyTo and the enumerator
+        h.Add("Alt", "1")
+        c.AcceptChanges()
+        h.Remove("Alt")
+        Assert.Equal(1, h.Count)
+        Assert.Equal(New String() {"Faktor"}, h.Keys.Cast(Of String)())
+        Assert.Equal(New Object() {"Faktor"}, h.Cast(Of DictionaryEntry).Select(Function(e) e.Key))
+        Dim a(0) As DictionaryEntry
+        h.CopyTo(a, 0)
+        Assert.Equal("1.5", a(0).Value)
     End Sub
 
     <Fact>

@@ -46,10 +46,29 @@ Public Class MemTableTests
     End Sub
 
     <Fact>
+    Public Sub CellsTakeNothingAndAFailedConversionLeavesNoEditOpen()
+        Dim t = People()
+        Dim r = t.Rows.Find(1)
+        r("city") = Nothing
+        Assert.Equal(DBNull.Value, r("city"))
+        r = t.Rows.Find(2)
+        Assert.ThrowsAny(Of Exception)(Sub() r("age") = "many")
+        r("age") = 3
+        Assert.Equal(3, r("age", DataRowVersion.Current))
+        t.Columns("city").ReadOnly = True
+        Assert.Throws(Of ReadOnlyException)(Sub() t.Rows.Find(4).ItemArray = New Object() {4, "Andreas", 30})
+
+        Dim c = t.Clone()
+        Dim imported = c.ImportRow(t.Rows.Find(3), True)
+        Assert.Same(c.Rows.Find(3), imported)
+    End Sub
+
+    <Fact>
     Public Sub SelectFiltersAndSorts()
         Dim t = People()
         Assert.Equal(New Integer() {4, 1}, Ids(t.Select("age >= 18 AND name LIKE 'A%'", "age DESC")))
         Assert.Equal(New Integer() {4, 1, 3, 5}, Ids(t.Select("age >= 18", "name")))
+        Assert.Equal(New Integer() {5, 1, 3, 2, 4}, Ids(t.Select("", "city, id")))
 
         Assert.Throws(Of SyntaxErrorException)(Function() TExpressionElement.ValidateExpression("(age >= 18"))
         Assert.Throws(Of SyntaxErrorException)(Function() TExpressionElement.ValidateExpression("name = 'A"))
@@ -88,6 +107,8 @@ Public Class MemTableTests
         Assert.Equal(New Integer() {4}, Ids(t.Select("(id = 3 OR id = 4) AND age = 30")))
         t.Rows.Find(3)("city") = "a = b AND (c OR d"
         Assert.Equal(New Integer() {3}, Ids(t.Select("city = 'a = b AND (c OR d'")))
+        t.Rows.Find(2)("name") = "O'Brien"
+        Assert.Equal(New Integer() {2}, Ids(t.Select("name = 'O''Brien'")))
     End Sub
 
     <Fact>
@@ -105,5 +126,24 @@ Public Class MemTableTests
         Assert.True(c.asBoolean("port"))
         Assert.Equal(2, c.Count)
         Assert.False(c.Contains("nope"))
+
+        ' a removed entry is gone from Count, Keys, CopyTo and the enumerator
+        t.AcceptChanges()
+        c.Remove("port")
+        Assert.Equal(1, c.Count)
+        Assert.Equal(New String() {"name"}, c.Keys.Cast(Of String)())
+        Assert.Equal(New Object() {"name"}, c.Cast(Of DictionaryEntry).Select(Function(e) e.Key))
+        Dim a(0) As DictionaryEntry
+        c.CopyTo(a, 0)
+        Assert.Equal("y", a(0).Value)
+
+        Dim ci = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            c.asDouble("name") = 1.5
+            Assert.Equal(1.5, c.asDouble("name"))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = ci
+        End Try
     End Sub
 End Class

@@ -53,7 +53,7 @@ Public Class TMemConfigHashTable
 
     Public ReadOnly Property Count() As Integer Implements System.Collections.ICollection.Count
         Get
-            Return Me.Table.Rows.Count
+            Return Me.Table.Select().Length
         End Get
     End Property
 
@@ -186,9 +186,10 @@ Public Class TMemConfigHashTable
     ''' Values are returned in row order, so the Keys and Values arrays stay aligned by index.
     ''' </summary>
     Public Function ColumnValues(ByVal ColumnName As String) As String()
-        Dim keys(Me.Count - 1) As String
-        For rowIx As Integer = 0 To Me.Table.Rows.Count - 1
-            keys(rowIx) = CStr(Me.Table.Rows(rowIx).Item(ColumnName))
+        Dim rows As TMemRow() = Me.Table.Select()
+        Dim keys(rows.Length - 1) As String
+        For rowIx As Integer = 0 To rows.Length - 1
+            keys(rowIx) = CStr(rows(rowIx).Item(ColumnName))
         Next
         Return keys
     End Function
@@ -210,8 +211,9 @@ Public Class TMemConfigHashTable
     ''' elements.
     ''' </summary>
     Public Sub CopyTo(ByVal [array] As System.Array, ByVal index As Integer) Implements System.Collections.ICollection.CopyTo
-        For rowIx As Integer = 0 To Me.Table.Rows.Count - 1
-            Dim row As TMemRow = Me.Table.Rows(rowIx)
+        Dim rows As TMemRow() = Me.Table.Select()
+        For rowIx As Integer = 0 To rows.Length - 1
+            Dim row As TMemRow = rows(rowIx)
             [array].SetValue(New System.Collections.DictionaryEntry(row.Item(Me.KeyColumn), row.Item(Me.ValueColumn)), index + rowIx)
         Next
     End Sub
@@ -283,7 +285,7 @@ Public Class TMemConfigHashTable
 
     Public Property asDouble(ByVal Key As String) As Double
         Get
-            Return CDbl(Me.Item(Key))
+            Return Double.Parse(Me.Item(Key), Globalization.CultureInfo.InvariantCulture)
         End Get
         Set(ByVal Value As Double)
             ' Commas become dots, so 1.5 formatted under a culture with a decimal comma ("1,5") is
@@ -325,7 +327,7 @@ Public Class TMemConfigHashTable
             Me.Table = Table
             Me.KeyColumn = KeyColumn
             Me.ValueColumn = ValueColumn
-            Me.en = Table.Rows.GetEnumerator
+            Me.en = Table.Select().GetEnumerator
         End Sub
 
         Private ReadOnly Property CurrentRow() As TMemRow

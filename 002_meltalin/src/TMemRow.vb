@@ -77,11 +77,16 @@ Public Class TMemRow
 			End If
 
 			' A value equal to the Default version raises no column events and opens no edit.
-			If Value.Equals(Me(columnIndex)) Then Exit Property
+			If Object.Equals(Value, Me(columnIndex)) Then Exit Property
 
 			Dim column As TMemColumn = _table.Columns(columnIndex)
 
 			_table.ChangingDataColumn(Me, column, Value)
+
+			' Conversion runs after ChangingDataColumn, so handlers see the raw value while
+			' ChangedDataColumn gets the converted one. It runs before BeginEdit, so a failed
+			' conversion leaves no edit open.
+			Dim ret As Object = SetColumnValue(Value, columnIndex)
 
 			' Outside an edit, one assignment is committed at once. Inside BeginEdit it stays
 			' pending in proposed.
@@ -91,9 +96,6 @@ Public Class TMemRow
 				Me.BeginEdit()
 			End If
 
-			' Conversion runs after ChangingDataColumn, so handlers see the raw value while
-			' ChangedDataColumn gets the converted one.
-			Dim ret As Object = SetColumnValue(Value, columnIndex)
 			proposed(columnIndex) = ret
 
 			_table.ChangedDataColumn(Me, column, ret)
@@ -189,7 +191,7 @@ Public Class TMemRow
 		Dim column As TMemColumn = _table.Columns(index)
 		' The read-only check applies only once the row belongs to a collection, and writing the
 		' same value again is still allowed.
-		If _hasParentCollection AndAlso column.ReadOnly AndAlso Not v.Equals(Me(index)) Then
+		If _hasParentCollection AndAlso column.ReadOnly AndAlso Not Object.Equals(v, Me(index)) Then
 			Throw New ReadOnlyException
 		End If
 

@@ -754,7 +754,7 @@ Public Class TMemTable
                 Dim col As TMemColumn = myS.Column
 
                 ' objA is the first value to compare
-                Dim objA As IComparable = CType(rowA(col), IComparable)
+                Dim objA As Object = rowA(col)
                 ' objB is the second value to compare
                 Dim objB As Object = rowB(col)
 
@@ -921,7 +921,7 @@ Public Class TMemTable
                     Next
                     If Import Then
                         ' Here the row is copied into Rows and accepted. The object returned is
-                        ' the row built here, not the copy the table holds.
+                        ' the copy the table holds.
                         Return ImportRow(Row, True)
                     End If
                     Return Row
@@ -937,10 +937,10 @@ Public Class TMemTable
         Return ImportAndReturnRow(Row, AcceptChanges)
     End Function
     Public Function ImportAndReturnRow(Row As TMemRow, AcceptChanges As Boolean) As TMemRow
+        Dim ImportedRow As TMemRow
         Try
             AcquireWriterLock()
             Me.ImportRow(Row)
-            Dim ImportedRow As TMemRow
             ' The added copy is found through its primary-key values, because ImportRow returns
             ' the source row and not the new one.
             ImportedRow = Me.Rows.Find(GetKeyValues(Row))
@@ -948,7 +948,7 @@ Public Class TMemTable
         Finally
             ReleaseWriterLock()
         End Try
-        Return Row
+        Return ImportedRow
     End Function
     Public Sub ImportRows(Rows() As TMemRow, AcceptChanges As Boolean)
         For Each Row As TMemRow In Rows

@@ -631,7 +631,7 @@ Namespace DataExpression
         ''' </summary>
         Public Sub New(ByVal s As String)
             If s.StartsWith("'") AndAlso s.EndsWith("'") Then
-                Element = s.Substring(1, s.Length - 2)
+                Element = s.Substring(1, s.Length - 2).Replace("''", "'")
                 MyBase._ResultType = GetType(String)
             ElseIf Not Char.IsDigit(s(0)) AndAlso _
                    Not s(0) = "-"c AndAlso _

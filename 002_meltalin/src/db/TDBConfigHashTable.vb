@@ -41,7 +41,7 @@ Namespace db
         End Sub
         Public ReadOnly Property Count As Integer Implements System.Collections.ICollection.Count
             Get
-                Return Table.Rows.Count
+                Return Table.Select().Length
             End Get
         End Property
         Public ReadOnly Property IsFixedSize As Boolean Implements System.Collections.IDictionary.IsFixedSize
@@ -175,9 +175,10 @@ Namespace db
         ''' Values come in row order, so Keys and Values line up index by index.
         ''' </summary>
         Public Function ColumnValues(ByVal Column As DataColumn) As Object()
-            Dim RList(Me.Count - 1) As String
-            For n As Integer = 0 To Table.Rows.Count - 1
-                RList(n) = Table.Rows(n)(Column)
+            Dim Rows() As DataRow = Table.Select()
+            Dim RList(Rows.Length - 1) As String
+            For n As Integer = 0 To Rows.Length - 1
+                RList(n) = Rows(n)(Column)
             Next n
             Return RList
         End Function
@@ -198,8 +199,9 @@ Namespace db
         ''' index + Count entries.
         ''' </summary>
         Public Sub CopyTo(ByVal array As System.Array, ByVal index As System.Int32) Implements System.Collections.ICollection.CopyTo
-            For n As Integer = 0 To Table.Rows.Count - 1
-                Dim r As DataRow = Table.Rows(n)
+            Dim Rows() As DataRow = Table.Select()
+            For n As Integer = 0 To Rows.Length - 1
+                Dim r As DataRow = Rows(n)
                 array.SetValue(New System.Collections.DictionaryEntry(r(KeyColumn), r(ValueColumn)), index + n)
             Next
         End Sub
@@ -255,7 +257,7 @@ Namespace db
                 Me.Table = Table
                 Me.KeyColumn = KeyColumn
                 Me.ValueColumn = ValueColumn
-                en = Table.Rows.GetEnumerator
+                en = Table.Select().GetEnumerator
             End Sub
         End Class
 
