@@ -28,9 +28,16 @@ Public Class DatabaseTests
         sp("Name").asString = "O'Neil"
         Assert.Equal("SELECT * FROM T WHERE ID=5" & vbCrLf & "OR (IDX=7 AND Name=N'O''Neil' AND Note=':ID')",
                      sp.Parse("SELECT * FROM T WHERE ID=:ID" & vbCrLf & "OR (IDX=:IDX AND Name=:Name AND Note=':ID')"))
+        ' names ignore case; a ";" ends a name
+        sp("Nr").asInteger = 9
+        Assert.Equal("DELETE FROM T WHERE Nr=9 OR Nr=9;", sp.Parse("DELETE FROM T WHERE Nr=:nr OR Nr=:Nr;"))
 
         Assert.Equal("Name LIKE N'M%er[_]_[%]'", DBGlobal.GetLikeExpression("Name", "M*er_?%"))
         Assert.Equal("1", CVert.ToDBValue(True, DBGlobal.DataTypeToSQLVarType(GetType(Boolean))))
+        Assert.Equal("0.75", CVert.ToDBValue(0.75D, DBGlobal.DataTypeToSQLVarType(GetType(Decimal))))
+        Assert.Equal("3000000000", CVert.ToDBValue(3000000000L, DBGlobal.DataTypeToSQLVarType(GetType(Long))))
+        Assert.Equal("NULL", CVert.ToDBValue(Nothing, ESQLVarType.vtInteger))
+        Assert.Equal("?", CVert.ToDBValue(DBNull.Value, ESQLVarType.vtBinary))
     End Sub
 
     <Fact>
@@ -117,6 +124,35 @@ Public Class DatabaseTests
         Assert.Null(r("Land"))
     End Sub
 
+    ' writes the record it stands on as TOldQuery.UpdateRecord does after its UPDATE
+    Private Class TUpdatingDataSet
+        Inherits Backward.TDataSet
+        Public Sub Write(ByVal RowDic As TSortedList)
+            _State = Backward.EDataSetState.Updating
+            UpdateRecord(RowDic)
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub OldDataSetDeletesAndWritesTheRecordOfItsView()
+        Dim dt As New DataTable
+        dt.Columns.Add("ID", GetType(Integer))
+        dt.Columns.Add("Name", GetType(String))
+        dt.Rows.Add(3, "Cy") : dt.Rows.Add(1, "Ann") : dt.Rows.Add(2, "Bob")
+        dt.AcceptChanges()
+        Dim q As New Backward.TOldQuery(Nothing)
+        q.Assign(dt)
+        q.Sort = "ID"
+        q.DeleteRecord()
+        Assert.Equal(DataRowState.Deleted, dt.Rows(1).RowState)
+
+        Dim d As New TUpdatingDataSet
+        d.Assign(dt)
+        d.Sort = "ID"
+        d.Write(New TSortedList From {{"Name", "Bea"}})
+        Assert.Equal("Bea", dt.Rows(2)("Name"))
+    End Sub
+
     <Fact>
     Public Sub SqlClientToClosedPortFailsWithConnectionError()
         Dim log As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".log")
@@ -134,6 +170,7 @@ Public Class DatabaseTests
         t.LoadDataRow(New Object() {1, DBNull.Value}, True)
         CType(t.Find(1), IDataRow)("Name") = "Ann"
         t.LoadDataRow(New Object() {2, "Bob"}, False)
+        t.LoadDataRow(New Object() {3, DBNull.Value}, False)
         Assert.Throws(Of SqlClient.SqlException)(Function() t.Update())
         db.LogFile.Close()
         Assert.Equal("", IO.File.ReadAllText(log))

@@ -347,6 +347,7 @@ Public Class CVert
     ''' </summary>
     Public Shared Function ToDBValue(ByVal Value As Object, ByVal VarType As ESQLVarType, Optional ByVal PrepareForUnicode As Boolean = True, Optional ByVal SQLWildcards As Boolean = True) As String
         Try
+            If (Value Is Nothing OrElse Value Is DBNull.Value) AndAlso VarType <> ESQLVarType.vtBinary Then Return "NULL"
             Select Case VarType
                 Case ESQLVarType.vtUnknown : Return CStr(Value)
                 Case ESQLVarType.vtString

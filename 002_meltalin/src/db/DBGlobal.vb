@@ -624,8 +624,8 @@ Public Class DBGlobal
     Public Shared Function DataTypeToSQLVarType(ByVal t As System.Type) As ESQLVarType
         Dim s As String
         s = t.ToString
-        ' Matching is by full type name. Byte, the signed integer types and Decimal all map to
-        ' vtInteger, and any type not listed, such as Single or Guid, throws.
+        ' Matching is by full type name. Byte, Int16 and Int32 map to vtInteger, Int64 to vtLong
+        ' and Decimal to vtDouble, and any type not listed, such as Single or Guid, throws.
         If s = "System.Byte" Then
             Return ESQLVarType.vtInteger
         ElseIf s = "System.Boolean" Then
@@ -635,9 +635,9 @@ Public Class DBGlobal
         ElseIf s = "System.Int32" Then
             Return ESQLVarType.vtInteger
         ElseIf s = "System.Int64" Then
-            Return ESQLVarType.vtInteger
+            Return ESQLVarType.vtLong
         ElseIf s = "System.Decimal" Then
-            Return ESQLVarType.vtInteger
+            Return ESQLVarType.vtDouble
         ElseIf s = "System.Double" Then
             Return ESQLVarType.vtDouble
         ElseIf s = "System.DateTime" Then

@@ -87,7 +87,7 @@ Public Class TSqlParser
         If KeyPosition + Len(Key) + 1 > Len(Str) Then Return True
         Dim LastChar As Char = Mid(Str, KeyPosition + Len(Key) + 1, 1)
         If KeyPosition <> 0 AndAlso Not Char.IsWhiteSpace(LastChar) Then
-            If Not (LastChar = ")" OrElse LastChar = ",") Then Return False
+            If Not (LastChar = ")" OrElse LastChar = "," OrElse LastChar = ";") Then Return False
         End If
         Return True
     End Function
@@ -97,7 +97,7 @@ Public Class TSqlParser
     End Function
 
     Function ReplaceKey(ByVal sql As String, ByVal Key As String, ByVal Replacement As String, ByVal Start As Integer)
-        Return Left(sql, Start - 1) & Replace(sql, ":" & Key, Replacement, Start, 1)
+        Return Left(sql, Start - 1) & Replace(sql, ":" & Key, Replacement, Start, 1, CompareMethod.Text)
     End Function
 
 End Class

@@ -65,7 +65,7 @@ Public Class TDataSet
         Else
             'Reentry-Vorgang
             _State = EDataSetState.Deleting
-            Me._DataTable.Rows(Me.RecNo).Delete()
+            Me.CurrentDataRow.Delete()
 
             _State = EDataSetState.Browse
         End If
@@ -118,11 +118,10 @@ Public Class TDataSet
 
             Me.DataView.Item(Me.RecNo).BeginEdit()
 
-            ' Values are written by column position, not by key, so rowdic must list its values in
-            ' DataView column order. If a write throws, State stays Updating and the edit begun
-            ' above stays open.
+            ' Values are written by key name. If a write throws, State stays Updating and the edit
+            ' begun above stays open.
             For C As Integer = 0 To rowdic.Count - 1
-                Me.DataView.Item(Me.RecNo).Item(C) = rowdic.ItemByIndex(C)
+                Me.DataView.Item(Me.RecNo).Item(rowdic.KeyByIndex(C)) = rowdic.ItemByIndex(C)
             Next
 
             Me.DataView.Item(Me.RecNo).EndEdit()
