@@ -38,6 +38,9 @@ Public Class ScriptClientTests
         Assert.Equal(1, s.ServerID)
         c.SetAuthServerUrl("Local")
         Assert.Equal("http://127.0.0.1:" & Port & "/ws/wsScriptClient.aspx", c.Authentification.ServerUrl)
+        ' an acronym the list lacks: reported, the URL stays
+        c.SetAuthServerUrl("none")
+        Assert.Equal("http://127.0.0.1:" & Port & "/ws/wsScriptClient.aspx", c.Authentification.ServerUrl)
     End Sub
 
     Private Const Calc As String = "function Add(a As Integer, b As Integer) As Integer {" & vbCrLf & "return a + b;" & vbCrLf & "}"
@@ -49,6 +52,10 @@ Public Class ScriptClientTests
         Assert.Equal(New String() {"one" & vbCrLf, "two" & vbCrLf}, Output.ToArray)
         Assert.True(r.CodeCheckResult.OK)
         Assert.Equal("If (True) {" & vbCrLf & "  writeline('one');" & vbCrLf & "  writeline('two');" & vbCrLf & "}", r.CodeCheckResult.FormatedCode)
+        ' a client that takes no output
+        Dim c = NewClient()
+        c.OnOutputAvailable = Nothing
+        Assert.True(c.Execute(Code, True).CodeCheckResult.OK)
     End Sub
 
     <Fact>

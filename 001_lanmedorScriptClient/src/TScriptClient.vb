@@ -27,7 +27,7 @@ Public Class TScriptClient
     End Sub
     Public OnCaptchaNeeded As DCaptchaNeeded = AddressOf DefaultOnCaptchaNeeded
     Public Sub WriteLine(Text As String)
-        OnOutputAvailable(1, 0, CVert.DefaultEncoding.GetBytes(Text & vbNewLine))
+        If OnOutputAvailable IsNot Nothing Then OnOutputAvailable(1, 0, CVert.DefaultEncoding.GetBytes(Text & vbNewLine))
     End Sub
     Public Function CreateRequest(ServiceMethod As String, ParamArray args As Object()) As TRequest
         CreateRequest = New TRequest(ServiceMethod, Me)
@@ -87,6 +87,7 @@ Public Class TScriptClient
             r.Arguments("CacheName") = ScriptCacheName
             r.Arguments("Method") = Method
             r.SetArgumentsArray(Args)
+            CopyCustomArguments(r, CustomArguments)
             InvokeMethod = r.GetResponse
         End Using
         If InvokeMethod.Values.Contains("ScriptNotAvailable") Then
@@ -95,6 +96,7 @@ Public Class TScriptClient
                 r.Arguments("CacheName") = ScriptCacheName
                 r.Arguments("Method") = Method
                 r.SetArgumentsArray(Args)
+                CopyCustomArguments(r, CustomArguments)
                 InvokeMethod = r.GetResponse
                 If InvokeMethod.Values.Contains("ScriptNotAvailable") Then
                     OK = False
@@ -103,6 +105,12 @@ Public Class TScriptClient
         End If
         InvokeMethod.OK = OK
     End Function
+    Private Sub CopyCustomArguments(r As TRequest, CustomArguments As System.Collections.IDictionary)
+        If CustomArguments Is Nothing Then Return
+        For Each c As DictionaryEntry In CustomArguments
+            r.CustomArguments(c.Key) = c.Value
+        Next
+    End Sub
     Function GetServers() As TServerList
         Try
             Using r = CreateRequest("GetServers")
@@ -123,7 +131,12 @@ Public Class TScriptClient
         End Try
     End Function
     Sub SetAuthServerUrl(ServerAcronym As String)
-        Dim Server = GetServers.FindByAcronym(ServerAcronym)
+        Dim Servers = GetServers()
+        Dim Server = If(Servers Is Nothing, Nothing, Servers.FindByAcronym(ServerAcronym))
+        If Server Is Nothing Then
+            WriteLine("Server '" & ServerAcronym & "' not found")
+            Exit Sub
+        End If
         Authentification.ServerUrl = "http://" & Server.Host & Server.Path & "ws/wsScriptClient.aspx"
     End Sub
 End Class
@@ -154,7 +167,7 @@ Public Class TRequest
         Next
     End Sub
     Public Function GetResponse() As TExecuteResult
-        OutputDelegate(1, 0, CVert.DefaultEncoding.GetBytes("start request '" & Method & "'..." & vbNewLine))
+        If OutputDelegate IsNot Nothing Then OutputDelegate(1, 0, CVert.DefaultEncoding.GetBytes("start request '" & Method & "'..." & vbNewLine))
         Writer.Headers = Headers
         Writer.Arguments = Arguments
         Writer.CustomArguments = CustomArguments
@@ -171,7 +184,7 @@ Public Class TRequest
         GetResponse.Headers = Reader.Headers
         GetResponse.Values = Reader.Arguments
         GetResponse.CustomValues = Reader.CustomArguments
-        OutputDelegate(1, 0, CVert.DefaultEncoding.GetBytes("ready" & vbNewLine & vbNewLine))
+        If OutputDelegate IsNot Nothing Then OutputDelegate(1, 0, CVert.DefaultEncoding.GetBytes("ready" & vbNewLine & vbNewLine))
         If GetResponse.Headers("CaptchaNeeded") Then
             If Client.OnCaptchaNeeded IsNot Nothing Then
                 Client.WriteLine("Captcha needed")
@@ -198,6 +211,7 @@ Public Class TRequest
         Loop
     End Function
     Friend Sub OnStreamAvailable(name As String, s As Stream)
+        If OutputDelegate Is Nothing Then Return
         Dim r As New TWebChannelOutputReader(s, OutputDelegate)
         r.ReadOutputMessages()
     End Sub
