@@ -87,6 +87,8 @@ Public Class MemTableTests
         ' the average age is 24.6
         Assert.Equal(New Integer() {3, 4}, Ids(t.Select("age > Avg(age)")))
         Assert.Equal(New Integer() {2, 5}, Ids(t.Select("age < Sum(age) / Count(id) - 5")))
+        ' a comma inside a nested call belongs to that call
+        Assert.Equal(New Integer() {1, 2, 4, 5}, Ids(t.Select("Len(Substring(name, 1, 4)) = 4")))
     End Sub
 
     <Fact>

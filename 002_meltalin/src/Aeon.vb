@@ -103,7 +103,7 @@ Friend Class ExpressionAggregate
                     l_level = l_level - 1
             End Select
 
-            If (s(i) = ","c OrElse s(i) = ")"c AndAlso Not instr AndAlso l_level = -1) AndAlso exp1 Is Nothing Then
+            If ((s(i) = ","c AndAlso l_level = 0) OrElse (s(i) = ")"c AndAlso l_level = -1)) AndAlso Not instr AndAlso exp1 Is Nothing Then
 
                 exp1 = s.Substring(0, i)
                 Exit For
@@ -193,11 +193,13 @@ Friend Class ExpressionAvg
         Dim res As Object = Nothing
         If TypeOf elem Is ExpressionSingleElement Then
             Dim resType As Type = Nothing
+            Dim l_count As Integer = 0
             For Each row2 As TMemRow In Row.Table.Rows
                 value = elem.Result(row2)
                 If value Is Nothing OrElse value Is DBNull.Value Then
                     Continue For
                 End If
+                l_count = l_count + 1
                 ' The type is read again for each row. The branch chosen after the loop
                 ' follows the type of the last non-null value.
                 resType = value.GetType
@@ -217,16 +219,18 @@ Friend Class ExpressionAvg
                 End If
 
             Next
-            ' VB "/" always returns Double, so an Int32 total of 10 over 4 rows gives 2.5. If
+            ' VB "/" returns Double for integer totals, so an Int32 total of 10 over 4 values gives 2.5. If
             ' every value is null, resType stays Nothing and the result is Nothing.
             If resType Is GetType(Int64) Then
-                res = Fix(CLng(res)) / Row.Table.Rows.Count
+                res = Fix(CLng(res)) / l_count
             ElseIf resType Is GetType(Int32) Then
-                res = Fix(CInt(res)) / Row.Table.Rows.Count
+                res = Fix(CInt(res)) / l_count
             ElseIf resType Is GetType(Int16) Then
-                res = Fix(CShort(res)) / Row.Table.Rows.Count
+                res = Fix(CShort(res)) / l_count
             ElseIf resType Is GetType(Double) Then
-                res = CDbl(res) / Row.Table.Rows.Count
+                res = CDbl(res) / l_count
+            ElseIf resType Is GetType(Single) Then
+                res = CSng(res) / l_count
             End If
         End If
 
@@ -340,8 +344,8 @@ Friend Class ExpressionStdev
         Dim mean As Double = 0
         Dim temp As Double = 0
         Dim res As Double = 0
-        If value.GetType Is GetType(Int32) Then
-            mean = Convert.ToDouble(Fix(value))
+        If value.GetType Is GetType(Double) Then
+            mean = Convert.ToDouble(value)
         End If
         If TypeOf elem Is ExpressionSingleElement Then
 
@@ -387,8 +391,8 @@ Friend Class ExpressionVar
         Dim mean As Double = 0
         Dim temp As Double = 0
         Dim res As Double = 0
-        If value.GetType Is GetType(Int32) Then
-            mean = Convert.ToDouble(Fix(value))
+        If value.GetType Is GetType(Double) Then
+            mean = Convert.ToDouble(value)
         End If
         If TypeOf elem Is ExpressionSingleElement Then
 
@@ -464,7 +468,7 @@ Friend Class ExpressionLen
                     l_level = l_level - 1
             End Select
 
-            If (s(i) = ","c OrElse s(i) = ")"c AndAlso Not instr AndAlso l_level = -1) AndAlso exp1 Is Nothing Then
+            If ((s(i) = ","c AndAlso l_level = 0) OrElse (s(i) = ")"c AndAlso l_level = -1)) AndAlso Not instr AndAlso exp1 Is Nothing Then
 
                 exp1 = s.Substring(0, i)
                 Exit For

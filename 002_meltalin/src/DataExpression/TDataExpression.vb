@@ -638,11 +638,11 @@ Namespace DataExpression
                 ElseIf s(i) = ")"c Then
                     nested -= 1
                 End If
-                ' The parameter ends at the first comma, or at the ')' that brings nested to -1,
+                ' The parameter ends at a comma at depth 0, or at the ')' that brings nested to -1,
                 ' which is the one closing the call itself. "Sum(Abs(x))" yields "Abs(x)" because
-                ' the inner ')' only brings nested back to 0. A ')' inside single quotes does not
-                ' end it.
-                If s(i) = ","c OrElse (s(i) = ")"c AndAlso Not inString AndAlso nested = -1) Then
+                ' the inner ')' only brings nested back to 0. A comma or ')' inside single quotes
+                ' does not end it.
+                If (s(i) = ","c AndAlso nested = 0 OrElse s(i) = ")"c AndAlso nested = -1) AndAlso Not inString Then
                     If TempCurrentParameter Is Nothing Then
                         ' Just grab the first parameter
                         TempCurrentParameter = s.Substring(0, i)

@@ -184,7 +184,7 @@ Namespace DataExpression
 
             ' Keeps only the first argument. For "len(name)", s is "name)" after the opening
             ' parenthesis is removed. At i = 4 the ")" drops the depth to -1, so result is "name".
-            ' No comma and no closing parenthesis throws.
+            ' Only a comma at depth 0 outside quotes also ends it. No such end throws.
             For i As Integer = 0 To s.Length - 1
                 If s(i) = "'"c Then
                     word = Not word
@@ -194,7 +194,7 @@ Namespace DataExpression
                     c -= 1
                 End If
 
-                If s(i) = ","c OrElse (s(i) = ")"c AndAlso Not word AndAlso c = -1) Then
+                If (s(i) = ","c AndAlso c = 0 OrElse s(i) = ")"c AndAlso c = -1) AndAlso Not word Then
                     If result Is Nothing Then
                         result = s.Substring(0, i)
                         Exit For
