@@ -148,8 +148,8 @@ Public Structure SYSTEM_INFO
     Public dwNumberOfProcessors As Integer
     Public dwProcessorType As Integer
     Public dwAllocationGranularity As Integer
-    Public dwProcessorLevel As Integer
-    Public dwProcessorRevision As Integer
+    Public dwProcessorLevel As Short
+    Public dwProcessorRevision As Short
 End Structure
 
 Public Enum SystemCommands As Integer
