@@ -143,6 +143,8 @@ Public Class MeltalinCollectionsTests
         Assert.Equal("N'O''Neil'", CVert.ToDBValue("O'Neil", db.ESQLVarType.vtString))
         Assert.Equal("'a[%]b%'", CVert.ToDBValue("a%b*", db.ESQLVarType.vtString, False, False))
         Assert.Equal("42", CVert.ToDBValue(42, db.ESQLVarType.vtInteger))
+        ' a separator inside the value stays in it
+        Assert.Equal("b=c", TStringHashTable.FromString("a=b=c")("a"))
 
         Dim s As String = TRandomString.Create(20)
         Assert.Equal(20, s.Length)

@@ -319,6 +319,7 @@ Public Class CVert
                 Case ESQLVarType.vtUnknown : Return Value
                 Case ESQLVarType.vtString : Return CStr(Value)
                 Case ESQLVarType.vtInteger : Return CInt(Value)
+                Case ESQLVarType.vtLong : Return CLng(Value)
                 ' Any nonzero integer is True, which matches BoolToInt writing 1 or 0.
                 Case ESQLVarType.vtBoolean : Return IntToBool(CInt(Value))
                 Case ESQLVarType.vtDateTime
@@ -407,19 +408,26 @@ Public Class CVert
             Case System.Data.OleDb.OleDbType.VarWChar : Return ESQLVarType.vtString
             Case System.Data.OleDb.OleDbType.WChar : Return ESQLVarType.vtString
 
-            ' Currency, Decimal, Numeric and Single map to vtInteger. Values read back through
-            ' FromDBValue with that type go through CInt, so 2.5 becomes 2. OleDb types not
+            Case System.Data.OleDb.OleDbType.Date : Return ESQLVarType.vtDateTime
+            Case System.Data.OleDb.OleDbType.DBDate : Return ESQLVarType.vtDateTime
+            Case System.Data.OleDb.OleDbType.DBTimeStamp : Return ESQLVarType.vtDateTime
+            Case System.Data.OleDb.OleDbType.Boolean : Return ESQLVarType.vtBoolean
+            Case System.Data.OleDb.OleDbType.Binary : Return ESQLVarType.vtBinary
+            Case System.Data.OleDb.OleDbType.VarBinary : Return ESQLVarType.vtBinary
+            Case System.Data.OleDb.OleDbType.LongVarBinary : Return ESQLVarType.vtBinary
+
+            ' Currency, Decimal, Numeric and Single map to vtDouble. OleDb types not
             ' listed here throw.
-            Case System.Data.OleDb.OleDbType.BigInt : Return ESQLVarType.vtInteger
-            Case System.Data.OleDb.OleDbType.Currency : Return ESQLVarType.vtInteger
-            Case System.Data.OleDb.OleDbType.Decimal : Return ESQLVarType.vtInteger
+            Case System.Data.OleDb.OleDbType.BigInt : Return ESQLVarType.vtLong
+            Case System.Data.OleDb.OleDbType.Currency : Return ESQLVarType.vtDouble
+            Case System.Data.OleDb.OleDbType.Decimal : Return ESQLVarType.vtDouble
             Case System.Data.OleDb.OleDbType.Double : Return ESQLVarType.vtDouble
             Case System.Data.OleDb.OleDbType.Integer : Return ESQLVarType.vtInteger
-            Case System.Data.OleDb.OleDbType.Numeric : Return ESQLVarType.vtInteger
-            Case System.Data.OleDb.OleDbType.Single : Return ESQLVarType.vtInteger
+            Case System.Data.OleDb.OleDbType.Numeric : Return ESQLVarType.vtDouble
+            Case System.Data.OleDb.OleDbType.Single : Return ESQLVarType.vtDouble
             Case System.Data.OleDb.OleDbType.SmallInt : Return ESQLVarType.vtInteger
             Case System.Data.OleDb.OleDbType.TinyInt : Return ESQLVarType.vtInteger
-            Case System.Data.OleDb.OleDbType.UnsignedBigInt : Return ESQLVarType.vtInteger
+            Case System.Data.OleDb.OleDbType.UnsignedBigInt : Return ESQLVarType.vtLong
             Case System.Data.OleDb.OleDbType.UnsignedInt : Return ESQLVarType.vtInteger
             Case System.Data.OleDb.OleDbType.UnsignedSmallInt : Return ESQLVarType.vtInteger
             Case System.Data.OleDb.OleDbType.UnsignedTinyInt : Return ESQLVarType.vtInteger
@@ -429,10 +437,12 @@ Public Class CVert
     End Function
 
     ''' <summary>
-    ''' vtDouble and vtLong are not listed and throw.
+    ''' Types not listed throw.
     ''' </summary>
     Public Shared Function SQLVarTypeToOleDBType(ByVal SQLType As ESQLVarType) As System.Data.OleDb.OleDbType
         Select Case SQLType
+            Case ESQLVarType.vtDouble : Return System.Data.OleDb.OleDbType.Double
+            Case ESQLVarType.vtLong : Return System.Data.OleDb.OleDbType.BigInt
             Case ESQLVarType.vtBinary : Return System.Data.OleDb.OleDbType.Binary
             Case ESQLVarType.vtBoolean : Return System.Data.OleDb.OleDbType.Boolean
             Case ESQLVarType.vtDateTime : Return System.Data.OleDb.OleDbType.Date
@@ -484,12 +494,13 @@ Public Class CVert
             ar2 = meltalinFunctions.SplitString(ar1(l), SeperatorBetweenKeyAndItem, True)
             key = ""
             value = ""
-            ' Parts after the first separator are concatenated without it. "a=b=c" gives key
-            ' "a" and value "bc". An item without a separator gets an empty value.
+            ' Parts after the first separator are joined again with it. "a=b=c" gives key
+            ' "a" and value "b=c". An item without a separator gets an empty value.
             For i = 0 To ar2.Length - 1
                 If i = 0 Then
                     key = ar2(0)
                 Else
+                    If i > 1 Then value &= SeperatorBetweenKeyAndItem
                     value &= ar2(i)
                 End If
             Next
