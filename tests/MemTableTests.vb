@@ -89,6 +89,9 @@ Public Class MemTableTests
         Assert.Equal(New Integer() {2, 5}, Ids(t.Select("age < Sum(age) / Count(id) - 5")))
         ' a comma inside a nested call belongs to that call
         Assert.Equal(New Integer() {1, 2, 4, 5}, Ids(t.Select("Len(Substring(name, 1, 4)) = 4")))
+        ' a null age is left out of the average: (20 + 15 + 40 + 30) / 4 = 26.25
+        t.Rows.Find(5)("age") = DBNull.Value
+        Assert.Equal(5, t.Select("Avg(age) > 26").Length)
     End Sub
 
     <Fact>

@@ -136,13 +136,13 @@ Friend Class ExpressionSum
 
             For Each row2 As TMemRow In Row.Table.Rows
                 value = elem.Result(row2)
-                TempType = value.GetType
 
                 ' Nothing and DBNull rows are skipped. Because res starts as Nothing, a table
                 ' with no non-null values sums to Nothing, not 0.
                 If value Is Nothing OrElse value Is DBNull.Value Then
                     Continue For
                 End If
+                TempType = value.GetType
 
                 If TempType Is GetType(Int64) Then
                     If res Is Nothing Then res = 0

@@ -683,8 +683,8 @@ Namespace DataExpression
             Dim ret As Object
             Dim currentResult As Object
             Dim currentType As Type
-            Dim tt = TempElement.Result(rows(0))
-            currentType = tt.GetType()
+            Dim tt = If(rows.Length > 0, TempElement.Result(rows(0)), Nothing)
+            currentType = If(tt Is Nothing, Nothing, tt.GetType())
             ret = 0
             ' Only a single-element expression is summed; for anything else the loop is skipped
             ' and 0 is returned.
@@ -693,13 +693,13 @@ Namespace DataExpression
                 For i As Integer = 0 To CType(rows.Length, Integer) - 1
 
                     currentResult = TempElement.Result(rows(i))
-                    currentType = currentResult.GetType()
                     ' DBNull values are skipped and add nothing to the total.
                     If currentResult Is Nothing OrElse currentResult Is DBNull.Value Then
 
                         Continue For
 
                     Else
+                        currentType = currentResult.GetType()
                         ' The total takes the type of each value in turn, starting from the
                         ' Integer 0, so Integer values 1, 2 and 3 sum to the Integer 6. Types not
                         ' listed here, Decimal among them, throw NotImplementedException.
@@ -742,11 +742,12 @@ Namespace DataExpression
             Dim currentType As Type
             Dim ret As Object
             ret = Nothing
-            Dim tt = TempElement.Result(rows(0))
-            currentType = tt.GetType()
+            Dim tt = If(rows.Length > 0, TempElement.Result(rows(0)), Nothing)
+            currentType = If(tt Is Nothing, Nothing, tt.GetType())
             If TypeOf TempElement Is TExpressionSingleElement Then
                 Dim resType As Type
                 Dim temp As Object
+                Dim count As Integer = 0
                 ' Aggregates on joins are not allowed.
                 resType = Nothing
                 For i As Integer = 0 To CType(rows.Length, Integer) - 1
@@ -758,6 +759,7 @@ Namespace DataExpression
                         ' Skip it
                         Continue For
                     End If
+                    count += 1
                     resType = temp.GetType
                     ' ret stays Nothing until the first non-null value, so rows that are all null
                     ' average to Nothing rather than 0.
@@ -782,28 +784,30 @@ Namespace DataExpression
                     End If
 
                 Next
-                ' The divisor is rows.Length, which counts every row, including those skipped as
-                ' null. Integer values 2, null and 4 sum to 6, giving 6 / 3 = 2.0 as a Double.
+                ' The divisor counts only the values that are not null. Integer values 2, null and
+                ' 4 sum to 6, giving 6 / 2 = 3.0 as a Double.
                 If resType Is GetType(Long) Then
                     ' Change From VBA:  VBA is different from most programming languages
                     ' in that / of two integers gives you a floating point number (a single or
                     ' double).  This breaks with the C way of doing things, in which int / int
                     ' results in an int.  We need to cast ints as single in a division
-                    ret = CDbl(CLng(ret)) / CDbl(rows.Length)
+                    ret = CDbl(CLng(ret)) / CDbl(count)
                 ElseIf resType Is GetType(Integer) Then
                     ' Change From VBA:  VBA is different from most programming languages
                     ' in that / of two integers gives you a floating point number (a single or
                     ' double).  This breaks with the C way of doing things, in which int / int
                     ' results in an int.  We need to cast ints as single in a division
-                    ret = CDbl(CInt(ret)) / CDbl(rows.Length)
+                    ret = CDbl(CInt(ret)) / CDbl(count)
                 ElseIf resType Is GetType(Int16) Then
                     ' Change From VBA:  VBA is different from most programming languages
                     ' in that / of two integers gives you a floating point number (a single or
                     ' double).  This breaks with the C way of doing things, in which int / int
                     ' results in an int.  We need to cast ints as single in a division
-                    ret = CDbl(CShort(ret)) / CDbl(rows.Length)
+                    ret = CDbl(CShort(ret)) / CDbl(count)
                 ElseIf resType Is GetType(Double) Then
-                    ret = CDbl(ret) / CDbl(rows.Length)
+                    ret = CDbl(ret) / CDbl(count)
+                ElseIf resType Is GetType(Single) Then
+                    ret = CSng(ret) / CSng(count)
                 End If
 
             End If
@@ -839,8 +843,8 @@ Namespace DataExpression
             Dim TempElement = CType(Elements(0), TExpressionElement)
             Dim currentType As Type
             Dim ret As Object
-            Dim tt = TempElement.Result(rows(0))
-            currentType = tt.GetType()
+            Dim tt = If(rows.Length > 0, TempElement.Result(rows(0)), Nothing)
+            currentType = If(tt Is Nothing, Nothing, tt.GetType())
             ret = Nothing
             If TypeOf TempElement Is TExpressionSingleElement Then
                 Dim resType As Type
@@ -899,8 +903,8 @@ Namespace DataExpression
             Dim TempElement = CType(Elements(0), TExpressionElement)
             Dim currentType As Type
             Dim ret As Object
-            Dim tt = TempElement.Result(rows(0))
-            currentType = tt.GetType()
+            Dim tt = If(rows.Length > 0, TempElement.Result(rows(0)), Nothing)
+            currentType = If(tt Is Nothing, Nothing, tt.GetType())
             ret = Nothing
             If TypeOf TempElement Is TExpressionSingleElement Then
                 Dim resType As Type

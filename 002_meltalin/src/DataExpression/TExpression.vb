@@ -45,8 +45,7 @@ Namespace DataExpression
         Public Overrides Function Result(ByVal rows() As IFilterRow) As Object
             Dim exp As TExpressionElement = CType(Elements(0), TExpressionElement)
             Dim avg As New TExpressionAvg(exp)
-            ' rows must hold at least one element, since rows(0) is read for the average.
-            Dim data As Object = avg.Result(rows(0))
+            Dim data As Object = avg.Result(rows)
             Dim average As Double = 0
             Dim r As Double = 0
             Dim d As Double = 0
@@ -54,7 +53,7 @@ Namespace DataExpression
 
             ' The average is used only when it comes back as a Double, as Avg gives it for the
             ' integer types. Otherwise it stays 0.
-            If data.GetType Is GetType(Double) Then
+            If TypeOf data Is Double Then
                 average = CDbl(data)
             End If
 
@@ -105,13 +104,13 @@ Namespace DataExpression
         Public Overrides Function Result(ByVal rows() As IFilterRow) As Object
             Dim exp As TExpressionElement = CType(Elements(0), TExpressionElement)
             Dim avg As New TExpressionAvg(exp)
-            Dim data As Object = avg.Result(rows(0))
+            Dim data As Object = avg.Result(rows)
             Dim average As Double = 0
             Dim r As Double = 0
             Dim d As Double = 0
             Dim value As Object
 
-            If data.GetType Is GetType(Double) Then
+            If TypeOf data Is Double Then
                 average = CDbl(data)
             End If
 
