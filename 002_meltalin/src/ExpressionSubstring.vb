@@ -19,14 +19,14 @@ Friend Class ExpressionSubstring
         Dim o_start As Object = start.Result(Row)
         Dim o_length As Object = length.Result(Row)
 
-        Dim t_s As Type = o_s.GetType
-        Dim t_start As Type = o_start.GetType
-        Dim t_length As Type = o_length.GetType
-
         ' A DBNull argument yields an empty string rather than DBNull.
         If ((o_s Is Nothing) OrElse (o_start Is Nothing) OrElse (o_length Is Nothing)) OrElse ((o_s Is DBNull.Value) OrElse (o_start Is DBNull.Value) OrElse (o_length Is DBNull.Value)) Then
             Return String.Empty
         End If
+
+        Dim t_s As Type = o_s.GetType
+        Dim t_start As Type = o_start.GetType
+        Dim t_length As Type = o_length.GetType
 
         If t_s IsNot GetType(String) Then
             Throw New Exception
@@ -93,9 +93,9 @@ Friend Class ExpressionSubstring
             If i > s.Length - 1 Then Exit For
             If (s(i) = "'"c) Then
                 InString = Not InString
-            ElseIf (s(i) = "("c) Then
+            ElseIf (s(i) = "("c) AndAlso Not InString Then
                 lp += 1
-            ElseIf (s(i) = ")"c) Then
+            ElseIf (s(i) = ")"c) AndAlso Not InString Then
                 lp -= 1
             End If
 

@@ -435,10 +435,6 @@ Namespace DataExpression
             data2 = ex2.Result(Row)
             data3 = ex3.Result(Row)
 
-            t1 = data1.GetType
-            t2 = data2.GetType
-            t3 = data3.GetType
-
             ' A DBNull in any argument yields an empty string instead of an error.
             If data1 Is Nothing OrElse _
                data2 Is Nothing OrElse _
@@ -449,6 +445,10 @@ Namespace DataExpression
 
                 Return String.Empty
             End If
+
+            t1 = data1.GetType
+            t2 = data2.GetType
+            t3 = data3.GetType
 
             If t1 IsNot GetType(String) Then
                 Throw New Exception
@@ -510,9 +510,9 @@ Namespace DataExpression
                 If i >= s.Length Then Exit For
                 If s(i) = "'"c Then
                     word = Not word
-                ElseIf s(i) = "("c Then
+                ElseIf s(i) = "("c AndAlso Not word Then
                     c += 1
-                ElseIf s(i) = ")"c Then
+                ElseIf s(i) = ")"c AndAlso Not word Then
                     c -= 1
                 End If
 
