@@ -38,6 +38,20 @@ Public Class MiscTests
         timer.Start()
         Assert.True(fired.WaitOne(5000))
         Assert.False(enabledInHandler)
+        ' Started again by a handler that still runs, it fires once that handler has ended.
+        Dim count As Integer = 0
+        Dim again As New ManualResetEvent(False)
+        Dim rearmed As New TTimer(20, False)
+        AddHandler rearmed.Elapsed, Sub(sender, e)
+                                        If Interlocked.Increment(count) = 1 Then
+                                            rearmed.Start()
+                                            Thread.Sleep(100)
+                                        Else
+                                            again.Set()
+                                        End If
+                                    End Sub
+        rearmed.Start()
+        Assert.True(again.WaitOne(5000))
 
         ' A TThread runs its work until aborted, and Start builds a new thread once it has ended.
         Dim counter As Integer = 0

@@ -38,22 +38,23 @@ Friend Class TLoopTimerPool
             ' Walks backwards so RemoveAt(i) does not shift entries still to be visited.
             For i As Integer = List.Count - 1 To 0 Step -1
                 Dim TimerWeakReference As WeakReference = DirectCast(List(i), WeakReference)
-                If TimerWeakReference.IsAlive Then
-                    Dim Timer As TLoopTimer = DirectCast(TimerWeakReference.Target, TLoopTimer)
+                Dim Timer As TLoopTimer = DirectCast(TimerWeakReference.Target, TLoopTimer)
+                If Timer IsNot Nothing Then
                     ' Fires on the first pass after strictly more than Interval ms, so the real
                     ' period is Interval plus up to one polling pause.
                     If TPerformanceCounter.GetMiliSeconds(Timer.StartTick, Ticks) > Timer.Interval Then
-                        ' One-shot timers leave the list before the callback is queued. _Enabled
-                        ' is cleared directly because Stop would search the list again.
-                        If Not Timer.AutoReset Then
-                            List.RemoveAt(i)
-                            Timer._Enabled = False
-                        End If
                         Dim e As New TTimerElapsedEventArgs(Now)
                         ' While a previous callback for this timer is still running, the tick is
                         ' dropped rather than queued, so callbacks for one timer do not overlap.
+                        ' A one-shot timer then stays registered and is tried again next pass.
                         If Not Timer.IsElapsing Then
                             Timer.IsElapsing = True
+                            ' One-shot timers leave the list before the callback is queued. _Enabled
+                            ' is cleared directly because Stop would search the list again.
+                            If Not Timer.AutoReset Then
+                                List.RemoveAt(i)
+                                Timer._Enabled = False
+                            End If
                             Try
                                 ThreadPool.QueueUserWorkItem(AddressOf Timer.CallBackFunc, e)
                             Catch
@@ -112,14 +113,17 @@ Friend Class TLoopTimer
 
     Friend StartTick As Long
     Private Shared _TimerPool As TLoopTimerPool
+    Private Shared ReadOnly _TimerPoolLock As New Object
     Private Shared ReadOnly Property TimerPool() As TLoopTimerPool
         Get
             ' Created, and its thread started, on first Start or Stop.
-            If _TimerPool Is Nothing Then
-                _TimerPool = New TLoopTimerPool
-                _TimerPool.Init()
-            End If
-            Return _TimerPool
+            SyncLock _TimerPoolLock
+                If _TimerPool Is Nothing Then
+                    _TimerPool = New TLoopTimerPool
+                    _TimerPool.Init()
+                End If
+                Return _TimerPool
+            End SyncLock
         End Get
     End Property
 
