@@ -84,6 +84,8 @@ Public Class NetworkTests
             Threading.Thread.Sleep(10)
         Loop
         PingAndCall(serverChannel, clientChannel)
+        ' Close stops listening: the end point can be taken again.
+        TNetTcpChannel.Create(ep, PacketSize).Close()
 
         ' Nothing listens on a fresh free port: opening it fails with the socket's error.
         Assert.Throws(Of SocketException)(Sub() TNetTcpChannel.Open(New IPEndPoint(IPAddress.Loopback, FreePort()), PacketSize))

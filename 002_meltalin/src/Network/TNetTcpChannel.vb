@@ -14,12 +14,16 @@ Namespace Network
         Dim Client As TcpClient
         Dim Listener As TcpListener
 
+        Dim SyncRoot As New Object
+        Dim Closed As Boolean
+
         Private Sub New(ByVal EndPoint As System.Net.IPEndPoint, ByVal PacketSize As Integer, ByVal Create As Boolean)
             _MaxPacketSize = PacketSize
             If Create Then
                 Listener = New TcpListener(EndPoint)
                 Listener.Start()
                 Dim ClientThread As New System.Threading.Thread(AddressOf Listen)
+                ClientThread.IsBackground = True
                 ClientThread.Start()
             Else
                 Client = New TcpClient()
@@ -30,8 +34,25 @@ Namespace Network
 
         Private Sub Listen()
             Do
-                Client = Listener.AcceptTcpClient()
-                Stream = Client.GetStream
+                Dim NewClient As TcpClient
+                Try
+                    NewClient = Listener.AcceptTcpClient()
+                Catch ex As SocketException
+                    Exit Do
+                Catch ex As ObjectDisposedException
+                    Exit Do
+                Catch ex As InvalidOperationException
+                    Exit Do
+                End Try
+                SyncLock SyncRoot
+                    If Closed Then
+                        NewClient.Close()
+                        Exit Do
+                    End If
+                    If Client IsNot Nothing Then Client.Close()
+                    Client = NewClient
+                    Stream = NewClient.GetStream
+                End SyncLock
             Loop
         End Sub
 
@@ -44,7 +65,11 @@ Namespace Network
         End Function
 
         Public Sub Close() Implements INetChannel.Close
-            Client.Close()
+            SyncLock SyncRoot
+                Closed = True
+                If Listener IsNot Nothing Then Listener.Stop()
+                If Client IsNot Nothing Then Client.Close()
+            End SyncLock
         End Sub
 
         ReadOnly Property Reader As INetChannelReader Implements INetChannel.Reader
@@ -70,7 +95,11 @@ Namespace Network
         End Property
 
         Private Sub Write(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer) Implements INetChannelWriter.Write
-            Stream.Write(buffer, offset, count)
+            Dim S As NetworkStream
+            SyncLock SyncRoot
+                S = Stream
+            End SyncLock
+            S.Write(buffer, offset, count)
         End Sub
 
         Private Sub CloseReader() Implements INetChannelReader.Close
@@ -84,7 +113,11 @@ Namespace Network
         End Property
 
         Private Function Read(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer) As Integer Implements INetChannelReader.Read
-            Return Stream.Read(buffer, offset, count)
+            Dim S As NetworkStream
+            SyncLock SyncRoot
+                S = Stream
+            End SyncLock
+            Return S.Read(buffer, offset, count)
         End Function
 
         ReadOnly Property IsConnected As Boolean Implements INetChannel.IsConnected
