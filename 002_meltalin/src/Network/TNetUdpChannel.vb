@@ -22,7 +22,7 @@ Namespace Network
                 RemoteEndPoint = New System.Net.IPEndPoint(EndPoint.Address, EndPoint.Port + 1)
                 Client.Connect(RemoteEndPoint)
             Else
-                Client = New UdpClient(New System.Net.IPEndPoint(EndPoint.Address, EndPoint.Port + 1))
+                Client = New UdpClient(New System.Net.IPEndPoint(System.Net.IPAddress.Any, EndPoint.Port + 1))
                 Client.Connect(EndPoint)
                 RemoteEndPoint = EndPoint
             End If
@@ -63,7 +63,7 @@ Namespace Network
         End Property
 
         Private Sub Write(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer) Implements INetChannelWriter.Write
-            Client.Send(buffer, count)
+            Client.Client.Send(buffer, offset, count, SocketFlags.None)
         End Sub
 
         Private Sub CloseReader() Implements INetChannelReader.Close
@@ -78,8 +78,10 @@ Namespace Network
 
         Private Function Read(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer) As Integer Implements INetChannelReader.Read
             Dim Data = Client.Receive(RemoteEndPoint)
-            Data.CopyTo(buffer, 0)
-            Return Data.Length
+            ' A datagram is read whole, as the rest of it would be lost: count does not cut it.
+            Dim Length = Math.Min(Data.Length, buffer.Length - offset)
+            Array.Copy(Data, 0, buffer, offset, Length)
+            Return Length
         End Function
 
         ReadOnly Property IsConnected As Boolean Implements INetChannel.IsConnected
