@@ -29,7 +29,7 @@ Public Class ObjectConverter
 
                 ' Indexed properties need index arguments, which the parameterless GetValue cannot
                 ' supply, so they are skipped here.
-                If p.GetIndexParameters.Length = 0 Then Feldliste.Add(New TMemberField(p))
+                If p.GetIndexParameters.Length = 0 AndAlso p.CanRead Then Feldliste.Add(New TMemberField(p))
             Else
                 Feldliste.Add(New TMemberField(p))
             End If
