@@ -70,6 +70,10 @@ Public Class TCompareMember
         'Conversion auf IComparable ist natürlich nur möglich, wenn das betreffende Objekt das Interface auch implementiert
         Dim c1 As Object = Me.Member.GetValue(x, Me.IndexValue), c2 As Object = Me.Member.GetValue(y, Me.IndexValue)
         Dim i1 As System.IComparable = CType(Convert.ChangeType(c1, Me._MemberCast), IComparable), i2 As System.IComparable = CType(Convert.ChangeType(c2, Me._MemberCast), IComparable)
+        If i1 Is Nothing Then
+            If i2 Is Nothing Then Return 0
+            Return -1
+        End If
         Return i1.CompareTo(i2)
     End Function
     ''' <summary>
