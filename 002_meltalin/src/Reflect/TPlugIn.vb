@@ -35,7 +35,7 @@ Public Class TPlugIn
     End Function
     Public Sub Unload()
         ' After unloading, proxies returned by CreateInstance no longer reach their objects.
-        AppDomain.Unload(Me._Domain)
+        If Me._Domain IsNot Nothing Then AppDomain.Unload(Me._Domain)
         Me._Domain = Nothing
         Me._Loaded = False
     End Sub
