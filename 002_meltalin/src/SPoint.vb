@@ -65,7 +65,8 @@ Public Structure SPoint
     End Function
 
     Public Overrides Function Equals(ByVal obj As Object) As Boolean
-        ' The argument is cast to SPoint, so any other type throws.
+        ' An argument that is not an SPoint is never equal.
+        If Not TypeOf obj Is SPoint Then Return False
         Return X = DirectCast(obj, SPoint).X AndAlso Y = DirectCast(obj, SPoint).Y
     End Function
 
