@@ -59,6 +59,10 @@ Public Class MeltalinCollectionsTests
         r.DeleteItemsWhere("a")
         Assert.Equal(New String() {"b c"}, r.ToArray())
 
+        Dim a As New TArray From {5, Nothing}
+        Assert.Equal(a.getXMLString(), a.getXMLString())
+        Assert.Equal(1, a.ValueCount(5))
+
         Dim s As New TSortedList
         s.Add("b", 2)
         s.Add("c", 3)

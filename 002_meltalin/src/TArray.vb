@@ -162,14 +162,15 @@ Public Class TArray
     ''' Builds the XML document of the Collection
     ''' </summary>
     Public Overridable Function getXMLDocument() As System.Xml.XmlDocument
-        ' Each call appends to the cached XMLDoc. Each element needs a CStr conversion and a type,
+        ' Each call clears and refills the cached XMLDoc. Each element needs a CStr conversion and a type,
         ' e.g. Integer 5 gives value "5" and type "int32".
+        XMLDoc.RemoveAll()
         Dim root As System.Xml.XmlElement = XMLDoc.CreateElement("tree")
         XMLDoc.AppendChild(root)
         For i As Integer = 0 To Count - 1
             Dim node As System.Xml.XmlElement = XMLDoc.CreateElement("tree")
             meltalinFunctions.addXMLNodeAttribute("value", CStr(Me.Item(i)), node)
-            meltalinFunctions.addXMLNodeAttribute("type", Me.Item(i).GetType().Name.ToString().ToLower(), node)
+            meltalinFunctions.addXMLNodeAttribute("type", If(Me.Item(i) Is Nothing, "", Me.Item(i).GetType().Name.ToString().ToLower()), node)
             root.AppendChild(node)
         Next
         Return XMLDoc
@@ -215,7 +216,7 @@ Public Class TArray
         Dim n As Integer
         For i As Integer = 0 To Count - 1
             ' The element's own Equals decides, so a boxed Integer 1 does not count a Long 1.
-            If Me.Item(i).Equals(Value) Then n += 1
+            If Object.Equals(Me.Item(i), Value) Then n += 1
         Next
         Return n
     End Function
