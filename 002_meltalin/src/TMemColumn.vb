@@ -233,7 +233,7 @@ Public Class TMemColumn
                 Else
                     defaultVal = Value
                 End If
-                If DataType Is GetType(System.Object) And defaultVal Is DBNull.Value Then
+                If Not DataType Is GetType(System.Object) And Not defaultVal Is DBNull.Value Then
                     Try
                         defaultVal = Convert.ChangeType(defaultVal, Me.DataType)
                     Catch
