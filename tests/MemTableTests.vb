@@ -104,6 +104,20 @@ Public Class MemTableTests
     End Sub
 
     <Fact>
+    Public Sub FailedUpdateKeepsTheChangeForTheNextTry()
+        Dim server As New meltalin.db.TDataBase("Data Source=127.0.0.1,1;Initial Catalog=x;User ID=u;Password=p;Connect Timeout=2", meltalin.db.EDataBaseProvider.SqlClient)
+        Dim t As New TMemTable(server, "people")
+        t.Columns.Add(New TMemColumn("id", GetType(Integer)))
+        t.Columns.Add(New TMemColumn("name", GetType(String)))
+        t.PrimaryKey = New TMemColumn() {t.Columns("id")}
+        t.Rows.Add(1, "Anna")
+        t.AcceptChanges()
+        t.Rows.Find(1)("name") = "Ann"
+        Assert.Throws(Of SqlClient.SqlException)(Function() t.Update())
+        Assert.Equal(DataRowState.Modified, t.Rows.Find(1).RowState)
+    End Sub
+
+    <Fact>
     Public Sub OperatorsBindByPrecedenceAndQuotesHideThem()
         Dim t = People()
         Assert.Equal(New Integer() {1}, Ids(t.Select("age + 2 * 3 = 26")))

@@ -142,9 +142,9 @@ Public Class TMemUpdater
         For Each c As TMemColumn In dt.Columns
             Dim i As Integer = c.Ordinal
             ' Only columns outside NoUpdateColums whose value changed go into the SET list.
-            ' Columns whose current value is DBNull are left out.
+            ' Columns whose current and original values are both DBNull are left out.
             If NoUpdateColums.Contains(c.ColumnName) Then Continue For
-            If (Row.Item(i, DataRowVersion.Current) Is DBNull.Value) Then Continue For
+            If (Row.Item(i, DataRowVersion.Current) Is DBNull.Value) AndAlso (Row.Item(i, DataRowVersion.Original) Is DBNull.Value) Then Continue For
             If Not Row.Item(i, DataRowVersion.Original).Equals(Row.Item(i, DataRowVersion.Current)) Then
                 Params.Add(c.ColumnName, CVert.ToDBValue(Row.Item(i), DBGlobal.DataTypeToSQLVarType(c.DataType)))
             End If
@@ -158,8 +158,8 @@ Public Class TMemUpdater
         If Params.isEmpty Then
             Exit Sub
         End If
-        Row.AcceptChanges()
         DBGlobal.ExecSQL(DataBase, sqlb.Update(Params), True)
+        Row.AcceptChanges()
     End Sub
 
     Private Sub DoInsert(ByVal Row As TMemRow)
@@ -173,16 +173,16 @@ Public Class TMemUpdater
         If Params.isEmpty Then
             Exit Sub
         End If
-        Row.AcceptChanges()
         DBGlobal.ExecSQL(DataBase, sqlb.Insert(Params), True)
+        Row.AcceptChanges()
     End Sub
 
     Private Sub DoDelete(ByVal Row As TMemRow)
         SetWhere(Row)
         ' SetWhere must run before AcceptChanges, which drops the Original values the WHERE clause
         ' reads.
-        Row.AcceptChanges()
         DBGlobal.ExecSQL(DataBase, sqlb.Delete(), True)
+        Row.AcceptChanges()
     End Sub
 
 End Class

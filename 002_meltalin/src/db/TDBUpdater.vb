@@ -229,9 +229,6 @@ Public Class TDBUpdater
         For Each column As DataColumn In dt.Columns
             Ordinal = column.Ordinal
             If NoUpdateColums.Contains(column.ColumnName) Then Continue For
-            ' A column whose current value is DBNull is left out, so an update never sets a column
-            ' to NULL.
-            If Row.Item(Ordinal, DataRowVersion.Current) Is DBNull.Value Then Continue For
             If Not Object.Equals(Row.Item(Ordinal, DataRowVersion.Original), Row.Item(Ordinal, DataRowVersion.Current)) Then
                 Params.Add(column.ColumnName, CVert.ToDBValue(Row.Item(Ordinal), DBGlobal.DataTypeToSQLVarType(column.DataType)))
             End If
