@@ -75,8 +75,6 @@ Public Class TMessageQueue
 
         Me._Started = True
         Me.Waiter.Set()
-        Me.Waiter.Close()
-        Me.Waiter = Nothing
 
         ' The loop ends when GetMessage reports WM_QUIT.
         While Api.User32.GetMessage(msg, Handle, 0, 0)
