@@ -24,6 +24,10 @@ Public Class SampleFields
     End Property
 End Class
 
+Public Class SampleCache(Of T)
+    Public Shared Last As T
+End Class
+
 Public Class MiscTests
     <Fact>
     Public Sub TimerFiresAndThreadRunsAndStops()
@@ -196,5 +200,9 @@ Public Class MiscTests
         Dim field As New TMemberField(GetType(SampleFields), "Count")
         field.SetValue(obj, 5)
         Assert.Equal(5, obj.Count)
+
+        ' An open generic type's static fields hold no value: only a closed type counts them.
+        Assert.Equal(0, New TObjectSize().GetSizeOfType(GetType(SampleCache(Of ))))
+        Assert.Equal(4, New TObjectSize().GetSizeOfType(GetType(SampleCache(Of Integer))))
     End Sub
 End Class

@@ -56,7 +56,7 @@ Public Class TObjectSize
     Public Function GetSizeOfType(ByVal t As Type, Optional ByVal NestedTypes As Boolean = False)
         Dim Size As Integer
 
-        Dim fis = t.GetFields(BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic)
+        Dim fis = If(t.ContainsGenericParameters, New FieldInfo() {}, t.GetFields(BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic))
         For Each fi In fis
             Dim o = fi.GetValue(Nothing)
             If o Is Nothing Then
@@ -91,13 +91,13 @@ Public Class TObjectSize
             Case TypeCode.Byte
                 Return 1
             Case TypeCode.Char
-                Return 1
+                Return 2
             Case TypeCode.DateTime
                 Return 8
             Case TypeCode.DBNull
                 Return 1
             Case TypeCode.Decimal
-                Return 8
+                Return 16
             Case TypeCode.Double
                 Return 8
             Case TypeCode.Empty
@@ -123,7 +123,7 @@ Public Class TObjectSize
             Case TypeCode.SByte
                 Return 1
             Case TypeCode.Single
-                Return 2
+                Return 4
             Case TypeCode.String
                 ' Two bytes per char plus 8 of overhead, e.g. "abc" gives 3 * 2 + 4 + 4 = 14.
                 Return CStr(obj).Length * 2 + 4 + 4
@@ -211,7 +211,7 @@ Public Class TObjectSize
             fields.AddRange(objType.GetFields(BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.Public))
             Dim ot As Type = objType
             While Not ot Is ObjectType
-                fields.AddRange(ot.GetFields(BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic))
+                fields.AddRange(ot.GetFields(BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.DeclaredOnly))
                 ot = ot.BaseType
             End While
 
