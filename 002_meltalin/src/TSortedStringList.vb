@@ -33,12 +33,11 @@ Public Class TSortedStringList
     End Function
 
     ''' <summary>
-    ''' Fills this instance and always returns Nothing, so callers must use the instance itself, not
-    ''' the result.
+    ''' Fills this instance and returns the instance itself.
     ''' </summary>
     Public Function FromString(ByRef Expression As String, Optional SeperatorBetweenKeyItems As String = ";", Optional SeperatorBetweenKeyAndItem As String = "=") As TSortedStringList
         meltalin.CVert.DictionaryFromString(Me, Expression, SeperatorBetweenKeyItems, SeperatorBetweenKeyAndItem)
-        Return Nothing
+        Return Me
     End Function
 
     Sub New()
