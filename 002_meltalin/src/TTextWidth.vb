@@ -13,7 +13,9 @@ Public NotInheritable Class TTextWidth
     ''' Fontsize is converted with CSng, so it is read with the current culture and must be numeric.
     ''' </summary>
     Public Shared Function GetWidth(ByVal Text As String, ByVal FamilyName As String, ByVal Fontsize As String, ByVal MaxWidth As Integer) As Point
-        Return GetWidth(Text, New Font(FamilyName, CSng(Fontsize)), MaxWidth)
+        Using f As New Font(FamilyName, CSng(Fontsize))
+            Return GetWidth(Text, f, MaxWidth)
+        End Using
     End Function
 
     ''' <summary>
@@ -37,9 +39,9 @@ Public NotInheritable Class TTextWidth
         gfx = Graphics.FromImage(bmp)
 
         Try
-            Dim br As Brush
-            br = New SolidBrush(Color.FromArgb(255, 255, 255))
-            gfx.DrawString(Text, Font, br, 0, 0)
+            Using br As Brush = New SolidBrush(Color.FromArgb(255, 255, 255))
+                gfx.DrawString(Text, Font, br, 0, 0)
+            End Using
 
             Dim iLeft, iRight, iTop, iBottom As Integer
             iLeft = GetLeft(bmp, MaxWidth, MaxHeight)
