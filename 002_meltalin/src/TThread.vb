@@ -6,6 +6,7 @@ Public Class TThread
     'https://docs.microsoft.com/en-us/dotnet/api/system.threading.thread?redirectedfrom=MSDN&view=netframework-4.8#Anchor_10
     Private _Thread As Thread
     Private _ThreadStart As ThreadStart
+    Private _Priority As ThreadPriority = ThreadPriority.Normal
     Public ReadOnly Property Thread As Thread
         Get
             Return _Thread
@@ -98,6 +99,7 @@ Public Class TThread
         End Get
         Set(value As ThreadPriority)
             Me.Thread.Priority = value
+            _Priority = value
         End Set
     End Property
     Public Sub New(ByVal start As ThreadStart)
@@ -120,6 +122,7 @@ Public Class TThread
 
     Private Sub ResetThread()
         _Thread = New Thread(_ThreadStart)
+        _Thread.Priority = _Priority
     End Sub
 
     Public Sub RegisterGlobal()
