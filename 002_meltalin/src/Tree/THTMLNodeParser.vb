@@ -31,7 +31,7 @@ Public Class THTMLNodeParser
             Else
                 state = "none"
             End If
-            s = s & "<DIV id=" & Node.Tree.Name & "_div" & CStr(Node.ID) & " style=""DISPLAY: '" & state & "'"">"
+            s = s & "<DIV id=" & Node.Tree.Name & "_div" & CStr(Node.ID) & " style=""DISPLAY: " & state & """>"
             s = s & Me.ParseHTMLChilds(Node)
             s = s & "</DIV>"
         End If
@@ -78,15 +78,15 @@ Public Class THTMLNodeParser
                     Else
                         ReturnString = ReturnString & "<A href=""javascript: oc(" & CStr(Node.ID) & ", 0, '" & Tree.Name & "', '" & Tree.ImagePath & Node.Data.IconOpend & "', '" & Tree.ImagePath & Node.Data.Icon & "');"">"
                     End If
-                    ReturnString = ReturnString & "<IMG alt=""" & Tree.CloseText & """ id=" & Tree.Name & "_join" & CStr(Node.ID) & " ALIGN=ABSMIDDLE SRC=""" & Tree.ImagePath & Bild & "bottom.gif"" WIDTH=16 HEIGHT=20 BORDER=0>"
-                    ReturnString = ReturnString & "</A>"
+                    ReturnString = ReturnString & "<IMG alt=""" & If(Node.Data.Open, Tree.CloseText, Tree.OpenText) & """ id=" & Tree.Name & "_join" & CStr(Node.ID) & " ALIGN=ABSMIDDLE SRC=""" & Tree.ImagePath & Bild & "bottom.gif"" WIDTH=16 HEIGHT=20 BORDER=0>"
+                    If Tree.p_Compatibility <> Global.meltalin.tree.TAllowedCompatibility.Version1RC3 Then ReturnString = ReturnString & "</A>"
                 Else
                     If Tree.p_Compatibility = Global.meltalin.tree.TAllowedCompatibility.Version1RC3 Then
                     Else
                         ReturnString = ReturnString & "<A href=""javascript: oc(" & CStr(Node.ID) & ", 1, '" & Tree.Name & "', '" & Tree.ImagePath & Node.Data.IconOpend & "', '" & Tree.ImagePath & Node.Data.Icon & "');"">"
                     End If
-                    ReturnString = ReturnString & "<IMG alt=""" & Tree.OpenText & """ id=" & Tree.Name & "_join" & CStr(Node.ID) & " ALIGN=ABSMIDDLE SRC=""" & Tree.ImagePath & Bild & ".gif"" WIDTH=16 HEIGHT=20 BORDER=0>"
-                    ReturnString = ReturnString & "</A>"
+                    ReturnString = ReturnString & "<IMG alt=""" & If(Node.Data.Open, Tree.CloseText, Tree.OpenText) & """ id=" & Tree.Name & "_join" & CStr(Node.ID) & " ALIGN=ABSMIDDLE SRC=""" & Tree.ImagePath & Bild & ".gif"" WIDTH=16 HEIGHT=20 BORDER=0>"
+                    If Tree.p_Compatibility <> Global.meltalin.tree.TAllowedCompatibility.Version1RC3 Then ReturnString = ReturnString & "</A>"
                 End If
             End If
         Else
@@ -118,7 +118,7 @@ Public Class THTMLNodeParser
             End If
             ReturnString = ReturnString & "<IMG id=" & Tree.Name & "_icon" & CStr(Node.ID) & " alt=Folder src=""" & Tree.ImagePath & Bild & """ align=ABSMIDDLE " & icon_width & " " & icon_height & " BORDER=0>"
         End If
-        ReturnString = ReturnString & "<img ALIGN=ABSMIDDLE SRC=""images/treeview/tv_space.gif"" WIDTH=5 HEIGHT=1 BORDER=0>"
+        ReturnString = ReturnString & "<img ALIGN=ABSMIDDLE SRC=""" & Tree.ImagePath & "tv_space.gif"" WIDTH=5 HEIGHT=1 BORDER=0>"
         ReturnString = ReturnString & Node.Data.Caption
         If Not (Node.Data.URL = "") Then
             ReturnString = ReturnString & "</a>"
