@@ -5,7 +5,7 @@ Public Class TWMIComputerSystem
 
     Public ReadOnly Property TotalPhysicalMemory() As Long
         Get
-            Return WMIObject.Item("TotalPhysicalMemory").ToString()
+            Return Convert.ToInt64(WMIObject.Item("TotalPhysicalMemory"))
         End Get
     End Property
 

@@ -5,13 +5,13 @@ Public Class TWMILogicalDisk
 
     Public ReadOnly Property FreeSpace As Long
         Get
-            Return WMIObject.Item("FreeSpace").ToString()
+            Return Convert.ToInt64(WMIObject.Item("FreeSpace"))
         End Get
     End Property
 
     Public ReadOnly Property Size As Long
         Get
-            Return WMIObject.Item("Size").ToString()
+            Return Convert.ToInt64(WMIObject.Item("Size"))
         End Get
     End Property
 

@@ -9,40 +9,37 @@ Public Class TWMIOperatingSystem
     ''' </summary>
     Public ReadOnly Property FreePhysicalMemory() As Long
         Get
-            Return WMIObject.Item("FreePhysicalMemory").ToString()
+            Return Convert.ToInt64(WMIObject.Item("FreePhysicalMemory"))
         End Get
     End Property
 
     Public ReadOnly Property FreeSpaceInPagingFiles() As Long
         Get
-            Return WMIObject.Item("FreeSpaceInPagingFiles").ToString()
+            Return Convert.ToInt64(WMIObject.Item("FreeSpaceInPagingFiles"))
         End Get
     End Property
 
     Public ReadOnly Property FreeVirtualMemory() As Long
         Get
-            Return WMIObject.Item("FreeVirtualMemory").ToString()
+            Return Convert.ToInt64(WMIObject.Item("FreeVirtualMemory"))
         End Get
     End Property
 
-    ''' <summary>
-    ''' A null value makes ToString throw here, as in every property of this class.
-    ''' </summary>
     Public ReadOnly Property TotalSwapSpaceSize() As Long
         Get
-            Return WMIObject.Item("TotalSwapSpaceSize").ToString()
+            Return Convert.ToInt64(WMIObject.Item("TotalSwapSpaceSize"))
         End Get
     End Property
 
     Public ReadOnly Property TotalVirtualMemorySize() As Long
         Get
-            Return WMIObject.Item("TotalVirtualMemorySize").ToString()
+            Return Convert.ToInt64(WMIObject.Item("TotalVirtualMemorySize"))
         End Get
     End Property
 
     Public ReadOnly Property TotalVisibleMemorySize() As Long
         Get
-            Return WMIObject.Item("TotalVisibleMemorySize").ToString()
+            Return Convert.ToInt64(WMIObject.Item("TotalVisibleMemorySize"))
         End Get
     End Property
 

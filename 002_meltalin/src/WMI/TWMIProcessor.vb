@@ -3,20 +3,16 @@ Namespace WMI
 Public Class TWMIProcessor
     Inherits TAbstractWMIObject
 
-    ''' <summary>
-    ''' The value passes through text and an implicit conversion; a null WMI value makes ToString
-    ''' throw.
-    ''' </summary>
     Public ReadOnly Property CurrentClockSpeed() As Integer
         Get
-            Return WMIObject.Item("CurrentClockSpeed").ToString()
+            Return Convert.ToInt32(WMIObject.Item("CurrentClockSpeed"))
         End Get
     End Property
 
 
     Public ReadOnly Property LoadPercentage() As Short
         Get
-            Return WMIObject.Item("LoadPercentage").ToString()
+            Return Convert.ToInt16(WMIObject.Item("LoadPercentage"))
         End Get
     End Property
 
