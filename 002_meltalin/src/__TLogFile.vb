@@ -133,6 +133,7 @@ Public Class __TLogFile
 
     Private Sub AfterWrite()
         If Me.AutoOpenClose Then Me.CloseFile()
+        Me.CheckSplit()
     End Sub
 
     ''' <summary>
