@@ -321,8 +321,7 @@ Public Class TDBDataSet
     ''' </summary>
     Public Sub FillSchemaFromQuery(ByVal Command As String, ByVal DataBase As TDataBase)
         Dim dt As New TDataTable(DataBase, "")
-        ' The record count returned by OpenQuery is discarded.
-        dt.OpenQuery(Command)
+        dt.FillSchemaFromQuery(Command)
         SyncLock Me
             Tables.Add(dt)
             If _AutoRemoveAutoIncrement Then dt.RemoveAutoIncrement()
