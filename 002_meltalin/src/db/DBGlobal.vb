@@ -169,13 +169,16 @@ Public Class DBGlobal
             Dim sqlbuilder As New TSQLBuilder(tbl.TableName)
 
             sqlbuilder.Where.Add(aColumn.ColumnName & "=" & CVert.ToDBValue(Value:=OldKey, VarType:=DataTypeToSQLVarType(aColumn.DataType)))
-            tbl.DataBase.ExecSQL(sqlbuilder.Delete)
 
             'Datenbank Insert
             ParamList = New TDBParamList
             ParamList.FillFromDataRow(Row, False, False)
             ParamList(aColumn.ColumnName).Value = NewKey
             Dim sll As New TStringList
+            ' The delete runs in the same batch and transaction as the insert. XACT_ABORT rolls
+            ' both back if any statement fails.
+            sll.Add("SET XACT_ABORT ON")
+            sll.Add(sqlbuilder.Delete)
             ' IDENTITY_INSERT (SQL Server syntax) lets the insert supply an explicit value for an
             ' identity key. It is switched off again in the same batch.
             sll.Add("SET IDENTITY_INSERT " & tbl.TableName & " ON")
@@ -223,9 +226,9 @@ Public Class DBGlobal
 
         Try
             DataBase.WriteLineToLogFile(conn, "ExecSQL: " & SQL)
-            ' Each call is wrapped in its own BEGIN/COMMIT with READ UNCOMMITTED. Statements sent
-            ' in one string share that transaction.
-            cmd = DataBase.CreateCommand(AddTransaction(SQL), conn)
+            ' Unless UseTransaction is False, each call is wrapped in its own BEGIN/COMMIT with
+            ' READ UNCOMMITTED. Statements sent in one string share that transaction.
+            cmd = DataBase.CreateCommand(If(UseTransaction, AddTransaction(SQL), SQL), conn)
             Try
                 RowsAffected = cmd.ExecuteNonQuery()
                 DataBase.WriteLineToLogFile(conn, "RowsAffected: " & RowsAffected)
@@ -407,9 +410,12 @@ Public Class DBGlobal
                             & " WHERE  " & PrimaryKey & "=" & CVert.ToDBValue(v, PrimaryType), True)
         ' SELECT * returns the database column order, and LoadDataRow maps the values by position.
         ' AddToDatatable's columns must therefore be in the same order as the table's.
-        ReDim aDataRowsArray(oQuery.FieldCount - 1)
-        oQuery.Reader.GetValues(aDataRowsArray)
-        oQuery.Close()
+        Try
+            ReDim aDataRowsArray(oQuery.FieldCount - 1)
+            oQuery.Reader.GetValues(aDataRowsArray)
+        Finally
+            oQuery.Close()
+        End Try
         Try
             AddToDatatable.AcquireWriterLock()
             ' With True, the loaded row is accepted at once, so a later Update does not write it
@@ -433,9 +439,12 @@ Public Class DBGlobal
         oQuery = New TQuery(DataBase)
         oQuery.Open("SELECT * FROM " & TableName _
                             & " WHERE  " & AutowertFieldName & "=" & CVert.ToDBValue(v, AutowertFieldType), True)
-        ReDim aDataRowsArray(oQuery.FieldCount - 1)
-        oQuery.Reader.GetValues(aDataRowsArray)
-        oQuery.Close()
+        Try
+            ReDim aDataRowsArray(oQuery.FieldCount - 1)
+            oQuery.Reader.GetValues(aDataRowsArray)
+        Finally
+            oQuery.Close()
+        End Try
         Try
             AddToDatatable.AcquireWriterLock()
             Return AddToDatatable.LoadDataRow(aDataRowsArray, True)
@@ -457,9 +466,12 @@ Public Class DBGlobal
         oQuery = New TQuery(DataBase)
         oQuery.Open("SELECT * FROM " & TableName _
                             & " WHERE  " & AutowertFieldName & "=" & CVert.ToDBValue(v, AutowertFieldType), True)
-        ReDim aDataRowsArray(oQuery.FieldCount - 1)
-        oQuery.Reader.GetValues(aDataRowsArray)
-        oQuery.Close()
+        Try
+            ReDim aDataRowsArray(oQuery.FieldCount - 1)
+            oQuery.Reader.GetValues(aDataRowsArray)
+        Finally
+            oQuery.Close()
+        End Try
         Try
             AddToDatatable.AcquireWriterLock()
             Return AddToDatatable.LoadDataRow(aDataRowsArray, True)
@@ -474,12 +486,16 @@ Public Class DBGlobal
             Dim da As System.Data.Common.DbDataAdapter = DataBase.CreateDataAdapter(OldSelectCommand, conn)
             da.ContinueUpdateOnError = ContinueUpdateOnError
             Dim cb As Object = DataBase.CreateCommandBuilder(da)
-            da.Update(dt)
-            DataBase.FreeCommandBuilder(cb)
-            DataBase.FreeDataAdapter(da)
+            Try
+                da.Update(dt)
+            Finally
+                DataBase.FreeCommandBuilder(cb)
+                DataBase.FreeDataAdapter(da)
+            End Try
         Catch ex As Exception
             DataBase.WriteLineToLogFile(conn, ex.Message)
             DataBase.WriteLineToLogFile(conn, "Table:" & dt.TableName)
+            Throw
         Finally
             DataBase.FreeConnection(conn)
         End Try
@@ -498,7 +514,7 @@ Public Class DBGlobal
     End Sub
 
     Public Shared Sub UpdateDataRow(ByVal DataBase As TDataBase, ByVal Row As System.Data.DataRow, ByVal OldSelectCommand As String)
-        Dim aRows(1) As DataRow
+        Dim aRows(0) As DataRow
         aRows(0) = Row
         UpdateDataRow(DataBase, aRows, OldSelectCommand)
     End Sub
@@ -509,9 +525,12 @@ Public Class DBGlobal
             Dim da As System.Data.Common.DbDataAdapter = DataBase.CreateDataAdapter(OldSelectCommand, conn)
             da.ContinueUpdateOnError = ContinueUpdateOnError
             Dim cb As Object = DataBase.CreateCommandBuilder(da)
-            da.Update(Rows)
-            DataBase.FreeCommandBuilder(cb)
-            DataBase.FreeDataAdapter(da)
+            Try
+                da.Update(Rows)
+            Finally
+                DataBase.FreeCommandBuilder(cb)
+                DataBase.FreeDataAdapter(da)
+            End Try
         Catch ex As Exception
             DataBase.WriteLineToLogFile(conn, ex.Message)
             If Rows.Length <> 0 Then
