@@ -61,6 +61,10 @@ Public Class DatabaseTests
         Assert.False(t.Exists(1))
         Assert.Null(t.GetRow(id))
 
+        ' the primary key stays out of the parameters whatever the key case
+        Dim kp As New TDBParamList With {.KeyCase = TDBParamList.EKeyCase.ToLower}
+        kp.FillFromDataRow(t.Find(2))
+        Assert.False(kp.Contains("id"))
         ' Find by key array takes the writer lock: another thread waits until it is released
         t.AcquireWriterLock()
         Dim f = Threading.Tasks.Task.Run(Function() t.Find(New Object() {2}))

@@ -93,7 +93,7 @@ Namespace db
 			' ExcludePrimaryKeys is set.
 			If ExcludePrimaryKeys = True Then
 				For Each Col As DataColumn In Tbl.PrimaryKey
-					Remove(Col.ColumnName)
+					Remove(ConvertKey(Col.ColumnName))
 				Next
 			End If
 		End Sub
@@ -109,7 +109,7 @@ Namespace db
 			Next
 			If ExcludePrimaryKeys = True Then
 				For Each Col As DataColumn In Tbl.PrimaryKey
-					MyBase.Remove(Col.ColumnName)
+					MyBase.Remove(ConvertKey(Col.ColumnName))
 				Next
 			End If
 		End Sub
@@ -128,7 +128,7 @@ Namespace db
 			Next
 			If ExcludePrimaryKeys = True Then
 				For Each Col As TMemColumn In Tbl.PrimaryKey
-					MyBase.Remove(Col.ColumnName)
+					MyBase.Remove(ConvertKey(Col.ColumnName))
 				Next
 			End If
 		End Sub
@@ -151,10 +151,10 @@ Namespace db
 			With Me
 				For I As Integer = 0 To .Count - 1
 					Lst.Add(.ItemByIndex(I).Clone)
-					' KeyCase is set only after the first Add, so copied keys keep the case they
-					' already had in this list; with no items, KeyCase is not copied.
-					Lst.KeyCase = Me.KeyCase
 				Next
+				' KeyCase is set only after the copies are added, so copied keys keep the case they
+				' already had in this list.
+				Lst.KeyCase = Me.KeyCase
 			End With
 			Return Lst
 		End Function
