@@ -65,6 +65,11 @@ Public Class DatabaseTests
         Dim kp As New TDBParamList With {.KeyCase = TDBParamList.EKeyCase.ToLower}
         kp.FillFromDataRow(t.Find(2))
         Assert.False(kp.Contains("id"))
+        ' a deleted row brought back by RejectChanges is found again
+        t.LoadDataRow(New Object() {3, "Cy"}, True)
+        t.Find(3).Delete()
+        t.RejectChanges()
+        Assert.Equal("Cy", t.Find(3)("Name"))
         ' Find by key array takes the writer lock: another thread waits until it is released
         t.AcquireWriterLock()
         Dim f = Threading.Tasks.Task.Run(Function() t.Find(New Object() {2}))

@@ -31,8 +31,8 @@ Partial Public Class TDataTable
     End Sub
 
     Protected Overrides Sub OnRowChanged(ByVal e As System.Data.DataRowChangeEventArgs)
-        ' Only additions are indexed, under the key value at that moment; a later key edit leaves
-        ' the entry under the old key.
+        ' Additions are indexed, and rows brought back by a rollback are indexed again, under the key
+        ' value at that moment; a later key edit leaves the entry under the old key.
         If e.Action = DataRowAction.Add Then
             Dim r As DataRowWrapper = CType(e.Row, DataRowWrapper)
             r._RowID = GetNewRowID()
@@ -41,6 +41,17 @@ Partial Public Class TDataTable
                 AcquireWriterLock()
                 Try
                     HashIndex.Add(e.Row(PrimaryKey(0)), e.Row)
+                Finally
+                    ReleaseWriterLock()
+                End Try
+            End If
+        ElseIf e.Action = DataRowAction.Rollback AndAlso e.Row.RowState <> DataRowState.Detached Then
+            Dim r As DataRowWrapper = CType(e.Row, DataRowWrapper)
+            HashRows(r._RowID) = r
+            If UseHashIndex AndAlso PrimaryKey.Length = 1 Then
+                AcquireWriterLock()
+                Try
+                    HashIndex(e.Row(PrimaryKey(0))) = e.Row
                 Finally
                     ReleaseWriterLock()
                 End Try
@@ -93,7 +104,8 @@ Partial Public Class TDataTable
 
     Public Function GetSize(ByVal DataRow As IDataRow, ByVal Column As System.Data.DataColumn, ByVal t As TypeCode) As Integer
         If t = TypeCode.String Then
-            ' Two bytes per character, e.g. "abc" counts 6. A DBNull value fails this cast.
+            ' Two bytes per character, e.g. "abc" counts 6. A DBNull value counts as DBNull.
+            If IsDBNull(DataRow(Column)) Then Return GetSize(TypeCode.DBNull)
             Return CType(DataRow(Column), String).Length * 2
         Else
             Return GetSize(t)
