@@ -70,6 +70,11 @@ Public Class DatabaseTests
         t.Find(3).Delete()
         t.RejectChanges()
         Assert.Equal("Cy", t.Find(3)("Name"))
+        ' sum and max skip deleted rows
+        t.Find(3).Delete()
+        Assert.Equal(2, t.SelectSum("ID"))
+        Assert.Equal(2, t.SelectMax("ID"))
+
         ' Find by key array takes the writer lock: another thread waits until it is released
         t.AcquireWriterLock()
         Dim f = Threading.Tasks.Task.Run(Function() t.Find(New Object() {2}))

@@ -1177,12 +1177,12 @@ Public Class TMemTable
         For Each Row As TMemRow In Me.Rows
             ' The maximum starts at 0, so an empty table or one with only negative values returns
             ' 0.
-            Result = Math.Max(CInt(Row(Column)), Result)
+            If Row.RowState <> DataRowState.Deleted Then Result = Math.Max(CInt(Row(Column)), Result)
         Next
         Return Result
     End Function
     Public Function SelectSum(Column As String) As Integer
-        Return SelectSum(Column, CType(Me.Rows, ICollection))
+        Return SelectSum(Column, CType(Me.Select(), ICollection))
     End Function
     Public Function SelectSum(Column As String, Filter As String) As Integer
         Return SelectSum(Column, CType(Me.Select(Filter), ICollection))

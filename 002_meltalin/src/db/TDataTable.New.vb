@@ -127,13 +127,15 @@ Partial Public Class TDataTable
         ' Starting at 0 means an empty table, or one holding only negative values, yields 0.
         Dim r As Integer = 0
         For Each Row As System.Data.DataRow In Rows
-            r = Math.Max(Row(Column), r)
+            If Not meltalinFunctions.StateActive(Row.RowState, DataRowState.Deleted) Then
+                r = Math.Max(Row(Column), r)
+            End If
         Next
         Return r
     End Function
 
     Public Function SelectSum(ByVal Column As String) As Integer
-        Return SelectSum(Column, Rows)
+        Return SelectSum(Column, [Select]())
     End Function
 
     Public Function SelectSum(ByVal Column As String, ByVal Filter As String) As Integer
