@@ -175,6 +175,10 @@ Public Class DatabaseTests
         Assert.Throws(Of SqlClient.SqlException)(Function() db.ExecSQL("SELECT 1"))
         Assert.Throws(Of SqlClient.SqlException)(Function() DBGlobal.LoadDataTable(db, "SELECT * FROM Kunden", "Kunden"))
         Assert.Throws(Of SqlClient.SqlException)(Sub() Call New Backward.TOldQuery(db, "SELECT * FROM Kunden").Open())
+        ' a query whose Open failed can still be closed, as callers do in Finally
+        Dim q As New TQuery(db)
+        Assert.Throws(Of SqlClient.SqlException)(Function() q.Open("SELECT 1"))
+        q.Close()
 
         ' the updater builds the statements of all changed rows before it connects; none may fail
         Dim t As New TDataTable(db, "Kunden")

@@ -109,21 +109,32 @@ Namespace db
         ''' <returns>True, wenn irgendetwas herauskomt</returns>
         Public Function Open(ByVal SelectStatement As String) As Boolean
             ' Every Open creates its own connection and transaction. Both stay open until Close,
-            ' which commits and releases them.
+            ' which commits and releases them, or until the statement fails.
+            If _Connection IsNot Nothing Then Close()
             _Connection = DataBase.CreateConection
             DataBase.WriteLineToLogFile(_Connection, "ExecSQL: " & SelectStatement)
             ' ReadUncommitted lets the select see changes that other transactions have not yet
             ' committed.
             Dim tr As IDbTransaction = _Connection.BeginTransaction(IsolationLevel.ReadUncommitted)
-            _Command = DataBase.CreateCommand(SelectStatement, Connection)
-            ' The command must be bound to the pending transaction before it executes. Providers
-            ' such as SqlClient reject a command on a connection with a pending transaction
-            ' otherwise.
-            _Command.Transaction = tr
-            ' Behavior must be set before Open, because it is only read here.
-            _Reader = _Command.ExecuteReader(Behavior)
+            Try
+                _Command = DataBase.CreateCommand(SelectStatement, Connection)
+                ' The command must be bound to the pending transaction before it executes. Providers
+                ' such as SqlClient reject a command on a connection with a pending transaction
+                ' otherwise.
+                _Command.Transaction = tr
+                ' Behavior must be set before Open, because it is only read here.
+                _Reader = _Command.ExecuteReader(Behavior)
+            Catch
+                tr.Rollback()
+                If _Command IsNot Nothing Then _Command.Dispose()
+                _Connection.Close()
+                _Connection.Dispose()
+                _Connection = Nothing
+                Throw
+            End Try
             DataBase.WriteLineToLogFile(_Connection, "RecordsAffected: " & _Reader.RecordsAffected)
 
+            If TypeOf _Reader Is DbDataReader Then Return DirectCast(_Reader, DbDataReader).HasRows
             Return Not (_Reader.RecordsAffected = 0)
         End Function
 
@@ -186,11 +197,13 @@ Namespace db
             ' The reader is closed first because the commit runs on the same connection, which an
             ' open reader keeps busy. The commit then ends the read transaction before the
             ' connection is closed.
+            If _Connection Is Nothing Then Exit Sub
             _Reader.Close()
             _Command.Transaction.Commit()
             _Command.Dispose()
             _Connection.Close()
             _Connection.Dispose()
+            _Connection = Nothing
         End Sub
 
         Private _RecNo As Integer = -1
@@ -240,11 +253,11 @@ Namespace db
         ''' </summary>
         Property Active() As Boolean
             Get
-                Return meltalinFunctions.cb(Reader.IsClosed)
+                Return meltalinFunctions.cb(Not Reader.IsClosed)
             End Get
 
             Set(ByVal Value As Boolean)
-                Dim oldVal As Boolean = meltalinFunctions.cb(Reader.IsClosed)
+                Dim oldVal As Boolean = meltalinFunctions.cb(Not Reader.IsClosed)
                 If oldVal = Value Then Exit Property
 
                 If oldVal Then
