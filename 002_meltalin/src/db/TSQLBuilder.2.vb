@@ -23,7 +23,7 @@ Partial Public Class TSQLBuilder
             If Not meltalinFunctions.CheckEnum(Ascending) Then Throw New Exception("TSQLBuilder._TOrderByList.Add(): Ungültiges EDBAscending")
 
             If Ascending = EDBAscending.ASC Then e = "ASC" Else e = "DESC"
-            MyBase.Add(Column & " " & e)
+            Return MyBase.Add(Column & " " & e)
         End Function
     End Class
 End Class
