@@ -20,6 +20,11 @@ Public Class DatabaseTests
         Assert.Equal("UPDATE [Kunden] SET Aktiv=1, Name=N'Ann', Wert=1.5" & w, b.Update(p))
         b.Where.Clear()
         Assert.Equal("INSERT INTO [Kunden] (Aktiv, Name, Wert) VALUES (1, N'Ann', 1.5)", b.Insert(p))
+        ' the paging exclusion holds for both sides of an OR condition; placeholders are filled in a delete too
+        b.Where.Add("A={a} OR B=2")
+        b.Parameters("a") = 1
+        Assert.EndsWith(" AND ( A=1 OR B=2)  ORDER BY Name ASC, ID DESC", b.SelectLimit(10, 5, "ID"))
+        Assert.Equal("DELETE FROM [Kunden] WHERE A=1 OR B=2", b.Delete())
 
         ' :ID must not touch :IDX, nor ':ID' inside a string literal; a line break ends a name
         Dim sp As New TSqlParser

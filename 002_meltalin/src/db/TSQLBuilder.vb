@@ -28,7 +28,7 @@ Partial Public Class TSQLBuilder
         Start = Max(Start, 0)
         Limit = Max(Limit, 0)
         Dim Where As String = getWhere(False)
-        If Where <> "" Then Where = " AND " & Where
+        If Where <> "" Then Where = " AND (" & Where & ")"
         Return ReplaceParams( _
             "SELECT TOP " & Limit & " " & SelectString & " " & _
             "FROM " & getTables() & getJoin() & " " & _
@@ -57,12 +57,12 @@ Partial Public Class TSQLBuilder
 
     Public Function Update(ByVal dic As TSortedStringList) As String
         If Tables.IsEmpty Then Throw New Exception("Keine Tabelle eingetragen")
-        Return "UPDATE " & getTables() & " SET " & dic.ToString(", ", "=") & getWhere()
+        Return "UPDATE " & getTables() & " SET " & dic.ToString(", ", "=") & ReplaceParams(getWhere())
     End Function
 
     Public Function Update(ByVal Entries As TStringList) As String
         If Tables.IsEmpty Then Throw New Exception("Keine Tabelle eingetragen")
-        Return "UPDATE " & getTables() & " SET " & Entries.ToString(", ") & getWhere()
+        Return "UPDATE " & getTables() & " SET " & Entries.ToString(", ") & ReplaceParams(getWhere())
     End Function
 
 #End Region
@@ -87,7 +87,7 @@ Partial Public Class TSQLBuilder
 
 #Region "Delete"
     Public Function Delete() As String
-        Return "DELETE FROM " & getTables() & getWhere()
+        Return "DELETE FROM " & getTables() & ReplaceParams(getWhere())
     End Function
 
 #End Region
