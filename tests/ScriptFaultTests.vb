@@ -114,4 +114,12 @@ Public Class ScriptFaultTests
             Assert.Contains("Type 'Nosuch' not found (Line: 2, Column: " & (Lines(1).IndexOf("Nosuch") + 1) & ",", o.Text.ToString)
         Next
     End Sub
+
+    <Fact>
+    Public Sub MethodNamesThatDifferOnlyInCase()
+        Assert.Equal("15" & vbCrLf, Run({
+            "class P { function Add(a as Integer) as Integer { return a; } function add(a as Integer, b as Integer) as Integer { return a + b; } }",
+            "var p as P = new P();",
+            "WriteLine(p.Add(1) & p.add(2, 3));"}))
+    End Sub
 End Class

@@ -72,9 +72,8 @@ Public Class TScriptObjectClassCustom
             l = New TScriptObjectMemberList
             MemberHash.Add(mem.Name, l)
             ' A name differing only in case from an existing member misses the exact lookup
-            ' above. This Add then throws ArgumentException, because the case-insensitive
-            ' table already holds an equal key.
-            MemberHashCase.Add(mem.Name, l)
+            ' above. The case-insensitive table then keeps the list of the first such name.
+            If Not MemberHashCase.ContainsKey(mem.Name) Then MemberHashCase.Add(mem.Name, l)
         End If
         l.Add(mem)
     End Sub
@@ -292,8 +291,8 @@ Public Class TScriptObjectMemberCustom
 
         Select Case MemberType
             Case Reflection.MemberTypes.Constructor
-                [cobj] = New Types.CObject(ScriptObjectClass)
-                Context.CallMethod(CallExp, Index, Nothing)
+                [cobj] = DirectCast(ScriptObjectClass, TScriptObjectClassCustom).CreateBaseInstance(Context)
+                Context.CallMethod(CallExp, Index, [cobj])
                 Return [cobj]
             Case Reflection.MemberTypes.Field
                 Return [cobj].VarStorage.Get(0, Me.VarIndex)
@@ -313,8 +312,8 @@ Public Class TScriptObjectMemberCustom
         Dim [cobj] As Types.CObject = obj
         Select Case MemberType
             Case Reflection.MemberTypes.Constructor
-                [cobj] = New Types.CObject(ScriptObjectClass)
-                Context.CallMethod(Me, Index, Nothing)
+                [cobj] = DirectCast(ScriptObjectClass, TScriptObjectClassCustom).CreateBaseInstance(Context)
+                Context.CallMethod(Me, Index, [cobj])
                 Return [cobj]
             Case Reflection.MemberTypes.Field
                 Return [cobj].VarStorage.Get(0, Me.VarIndex)
