@@ -38,12 +38,12 @@ Namespace Expressions
 
         Public Overrides Function [Get](ByVal Context As TScriptContext) As Object
             ' Both operands are evaluated exactly once, left before right, and ConvertType is
-            ' applied to the results before comparing. The comparison then calls Equals on the
-            ' left value.
+            ' applied to the results before comparing. The comparison then uses Object.Equals,
+            ' which calls Equals on the left value when it is not Nothing.
             Dim a As Object = Left.Get(Context)
             Dim b As Object = Right.Get(Context)
             ConvertType(a, b)
-            Return a.Equals(b)
+            Return Object.Equals(a, b)
         End Function
 
         Public Overrides ReadOnly Property Type As TScriptObjectClass
@@ -69,7 +69,7 @@ Namespace Expressions
             ConvertType(a, b)
             ' The exact negation of the = node, including the same evaluation order and
             ' conversions.
-            Return Not a.Equals(b)
+            Return Not Object.Equals(a, b)
         End Function
 
         Public Overrides ReadOnly Property Type As TScriptObjectClass
@@ -559,7 +559,7 @@ Namespace Expressions
                     ' Starts at 1 so the running product equals the element count. A zero
                     ' dimension makes the product 0, which passes the limit and yields an empty
                     ' array.
-                    Dim maxsos As Integer = 1
+                    Dim maxsos As Double = 1
                     For i As Integer = 0 To _Size.Length - 1
                         ' Each size expression is evaluated once, in order, and passed through
                         ' CInt before it enters the product.
