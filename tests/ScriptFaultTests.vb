@@ -122,4 +122,11 @@ Public Class ScriptFaultTests
             "var p as P = new P();",
             "WriteLine(p.Add(1) & p.add(2, 3));"}))
     End Sub
+
+    <Fact>
+    Public Sub WritingAReadOnlyMemberIsAReportedError()
+        Dim Text As String = Run({"var s as String = 'abc';", "s.Length = 1;", "WriteLine('after');"})
+        Assert.StartsWith("Laufzeitfehler: Dieses Member ist schreibgeschützt", Text)
+        Assert.DoesNotContain("after", Text)
+    End Sub
 End Class

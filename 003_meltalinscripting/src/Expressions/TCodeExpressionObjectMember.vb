@@ -166,11 +166,23 @@ Public Class TCodeExpressionObjectMember
 		End If
 
 		If Member Is Nothing Then
+			If Instance Is Nothing Then
+				Context.WriteError("Der Objektverweis wurde nicht auf eine Objektinstanz festgelegt.", Token)
+				Exit Sub
+			End If
 			cls = Token.Script.FindClass(Instance.GetType.Name)
+			If cls Is Nothing Then
+				Context.WriteError((String.Format("Typ {0} existiert nicht", Instance.GetType.Name)), Token)
+				Exit Sub
+			End If
 			Member = cls.GetMember(MemberName, _Parameters, Token, False)
 		End If
+		If Member Is Nothing Then Exit Sub
 
-		If Member.IsReadonly Then Context.WriteError("Dieses Member ist schreibgeschützt", Token)
+		If Member.IsReadonly Then
+			Context.WriteError("Dieses Member ist schreibgeschützt", Token)
+			Exit Sub
+		End If
 
 		If Context.CheckSecurity(Member) = False Then Exit Sub
 
