@@ -480,7 +480,7 @@ Public Class TScriptCommandDefinition
 
     Public ReadOnly Property HasResult() As Boolean
         Get
-            Return _ReturnType IsNot Nothing
+            Return _ReturnType IsNot Nothing AndAlso _ReturnType IsNot GetType(System.Void)
         End Get
     End Property
 
