@@ -129,4 +129,22 @@ Public Class ScriptFaultTests
         Assert.StartsWith("Laufzeitfehler: Dieses Member ist schreibgeschützt", Text)
         Assert.DoesNotContain("after", Text)
     End Sub
+
+    <Fact>
+    Public Sub TryCatchesAfterAnInnerTryAndAFailingCall()
+        Assert.Equal("inner" & vbCrLf & "outer" & vbCrLf & "caught" & vbCrLf, Run({
+            "function F() { WriteLine(CInt('x')); WriteLine('in f'); }",
+            "try { try { WriteLine(CInt('x')); } catch { WriteLine('inner'); } WriteLine(CInt('y')); } catch { WriteLine('outer'); }",
+            "try { F(); WriteLine('after'); } catch { WriteLine('caught'); }"}))
+    End Sub
+
+    <Fact>
+    Public Sub FailingHostCallsLeaveTheContextAsItWas()
+        Dim ctx As TScriptContext = Nothing
+        Run({"function Fail() { WriteLine(CInt('x')); }", "function Two() as Integer { return 2; }"}, ctx)
+        For i As Integer = 1 To 100
+            Assert.ThrowsAny(Of Exception)(Function() ctx.CallMethod(ctx.Script.GlobalScriptClass.GetMember("Fail"), New Object() {}))
+        Next
+        Assert.Equal(2, ctx.CallMethod(ctx.Script.GlobalScriptClass.GetMember("Two"), New Object() {}))
+    End Sub
 End Class

@@ -214,15 +214,19 @@ Public Class TScriptContext
         Next
         Me._Position = cb.Index + 1
         Me._GetCurrentClassInstance = Instance
-        Me.ExecuteInternal()
-        Me.CallStack.Pop()
-        Me.CallStackCountPop()
-        Me._GetCurrentClassInstance = cs.ClassInstance
-        ' nst keeps the method's scope so by-ref values can be read after the caller's state
-        ' is restored.
-        Dim nst As TVarStorage = Me._VarStorage
-        Me._VarStorage = cs.VarStorage
-        Me.InternalStorage = cs.InternalStorage
+        Dim nst As TVarStorage = Nothing
+        Try
+            Me.ExecuteInternal()
+        Finally
+            Me.CallStack.Pop()
+            Me.CallStackCountPop()
+            Me._GetCurrentClassInstance = cs.ClassInstance
+            ' nst keeps the method's scope so by-ref values can be read after the caller's state
+            ' is restored.
+            nst = Me._VarStorage
+            Me._VarStorage = cs.VarStorage
+            Me.InternalStorage = cs.InternalStorage
+        End Try
         ' Write-back only happens when called through an expression, with Caller.Parameters
         ' matched to ScriptParameters by position.
         If Caller IsNot Nothing Then
@@ -341,10 +345,12 @@ Public Class TScriptContext
     ''' <summary>
     ''' The try body runs in a nested loop from the next command. A failure there is stored
     ''' instead of thrown, then bound to ExceptionExpression, with a jump to NextPosition unless
-    ''' it is -1. Finally clears the state so it cannot reach an enclosing try.
+    ''' it is -1. Finally clears the stored failure so it cannot reach an enclosing try, and
+    ''' restores the enclosing try's catch state.
     ''' </summary>
     Friend Sub BeginTry(TryCommand As TCodeCommandTryBegin)
         If Not _AllowTryCatch Then Throw New Exception("Try-Catch ist nicht erlaubt.")
+        Dim prevCatchException As Boolean = CatchException
         CatchException = True
         Try
             _Position += 1
@@ -359,7 +365,7 @@ Public Class TScriptContext
             End If
         Finally
             LastScriptException = Nothing
-            CatchException = False
+            CatchException = prevCatchException
         End Try
     End Sub
 
@@ -395,6 +401,7 @@ Public Class TScriptContext
                     Throw New Exception(String.Format("Das Script hat einen Laufzeitfehler verursacht. Zeile: {1}, Spalte: {2}, Token: '{3}', Script: '{0}'", cmd.Token.File.Name, cmd.Token.Line + 1, cmd.Token.Column + 1, cmd.Token.Value), ex)
                 End If
             End Try
+            If CatchException AndAlso HasScriptException Then Return
             ' PerfCount is shared by nested loops, so the timeout is checked about every 100
             ' commands overall.
             If PerfCount >= 100 Then
