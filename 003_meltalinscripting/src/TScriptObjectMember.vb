@@ -68,7 +68,14 @@ Public Class TScriptObjectClassNative
 		Dim list() As TScriptObjectMember
 		list = CType(HashCase.Item(Name), TScriptObjectMember())
 		If list Is Nothing Then Return Nothing
-		Return list(0)
+		For Each item As TScriptObjectMember In list
+			If item.ScriptParameters Is Nothing Then
+				If ParamCount = 0 Then Return item
+			ElseIf item.ScriptParameters.Length = ParamCount Then
+				Return item
+			End If
+		Next
+		Return Nothing
 	End Function
 
 	Public Overrides Function GetMember(ByVal Name As String, ByVal Params() As TScriptObjectClass, ByVal Token As Tokenizer.TCodeToken, Optional ByVal NoError As Boolean = False) As TScriptObjectMember
@@ -108,12 +115,14 @@ Public Class TScriptObjectClassNative
 			End If
 			' The first entry with a matching parameter count wins. Among overloads with the same
 			' count, list order decides, not argument types.
-			If member(Index).ScriptParameters.Length = cnt Then
+			If member(Index).ScriptParameters IsNot Nothing AndAlso member(Index).ScriptParameters.Length = cnt Then
 				' this could be the next member
 				Return member(Index)
 			End If
 		Next
-		Token.Script.WriteParseError("No method found with these amount of parameters.", Token)
+		If Not NoError Then
+			Token.Script.WriteParseError("No method found with these amount of parameters.", Token)
+		End If
 		Return Nothing
 	End Function
 
@@ -493,7 +502,7 @@ Public Class TScriptObjectMemberNative
 		Select Case Member.MemberType
 			Case Reflection.MemberTypes.Field
 				_ResultType = ScriptLib.GetScriptObjectClass(asField.FieldType)
-				_IsReadonly = asField.IsStatic
+				_IsReadonly = asField.IsInitOnly OrElse asField.IsLiteral
 				_IsStatic = asField.IsStatic
 			Case Reflection.MemberTypes.Property
 				_ResultType = ScriptLib.GetScriptObjectClass(asProperty.PropertyType)
@@ -501,7 +510,7 @@ Public Class TScriptObjectMemberNative
 				_IsReadonly = Not asProperty.CanWrite
 				' Static-ness comes from the getter, or from the setter for a write-only property.
 				If asProperty.CanRead Then
-					_IsStatic = asProperty.GetGetMethod.IsStatic
+					_IsStatic = asProperty.GetGetMethod(True).IsStatic
 				Else
 					_IsStatic = asProperty.GetSetMethod.IsStatic
 				End If
@@ -550,11 +559,11 @@ Public Class TScriptObjectMemberNative
 		Dim index As Integer
 		For index = 0 To _Parameters.Length - 1
 			If ScriptLib.CreateScriptParam Is Nothing Then
-				_ScriptParameters(index) = New TScriptParameterInfo(_Parameters(index).Name, ScriptLib.GetScriptObjectClass(_Parameters(index).ParameterType), _Parameters(index).IsOut, index)
+				_ScriptParameters(index) = New TScriptParameterInfo(_Parameters(index).Name, ScriptLib.GetScriptObjectClass(_Parameters(index).ParameterType), _Parameters(index).ParameterType.IsByRef, index)
 			Else
-				' ByRef is set from IsOut only, so a ByRef parameter without the Out flag is
-				' recorded as False. Ordinal is the zero-based position.
-				_ScriptParameters(index) = ScriptLib.CreateScriptParam.Invoke(_Parameters(index).Name, ScriptLib.GetScriptObjectClass(_Parameters(index).ParameterType), _Parameters(index).IsOut, index)
+				' ByRef is set from the parameter type, so Out parameters and plain ByRef
+				' parameters are both recorded as True. Ordinal is the zero-based position.
+				_ScriptParameters(index) = ScriptLib.CreateScriptParam.Invoke(_Parameters(index).Name, ScriptLib.GetScriptObjectClass(_Parameters(index).ParameterType), _Parameters(index).ParameterType.IsByRef, index)
 			End If
 		Next
 	End Sub
