@@ -187,10 +187,12 @@ Public MustInherit Class TCollectionBase
     End Property
 
     ''' <summary>
-    ''' The clone is a shallow ArrayList, not a TCollectionBase, so the elements are shared.
+    ''' The clone is an instance of the same class with its own list, and the elements are shared.
     ''' </summary>
     Protected Overridable Function BaseClone() As Object
-        Return InnerList.Clone()
+        Dim copy As TCollectionBase = DirectCast(Me.MemberwiseClone(), TCollectionBase)
+        copy._InnerList = DirectCast(InnerList.Clone(), ArrayList)
+        Return copy
     End Function
 
     Private Function ICloneableClone() As Object Implements System.ICloneable.Clone

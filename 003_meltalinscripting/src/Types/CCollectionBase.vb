@@ -202,9 +202,11 @@ Public MustInherit Class CCollectionBase
     '''<remarks>Subclasses can override this method to change the cloning behavior 
     '''of the collection.</remarks>
     Protected Overridable Function BaseClone() As [Object]
-        ' The result is a plain ArrayList, not an instance of the derived class, and it holds the
+        ' The result is an instance of the same class with its own list, and that list holds the
         ' same element references.
-        Return _InnerList.Clone()
+        Dim copy As CCollectionBase = DirectCast(Me.MemberwiseClone(), CCollectionBase)
+        copy._InnerList = DirectCast(_InnerList.Clone(), System.Collections.ArrayList)
+        Return copy
     End Function
 
     '''<summary>Implementation of System.ICloneable.Clone.
