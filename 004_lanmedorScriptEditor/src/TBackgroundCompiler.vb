@@ -31,6 +31,7 @@ Public Class TBackgroundCompiler
 
     Public Sub Start()
         WorkerThread = New Thread(New ThreadStart(AddressOf Main))
+        WorkerThread.IsBackground = True
         WorkerThread.Start()
     End Sub
 
