@@ -243,10 +243,9 @@ Public Class TScript
     ''' </summary>
     Protected Function CreateContext() As meltalin.scripting.TScriptContext
         Dim ctx As New meltalin.scripting.TScriptContext(Code, Output)
-        ctx.Init
-
         SetCurrent()
         Try
+            ctx.Init
         Finally
             DetachCurrent()
         End Try
@@ -364,6 +363,7 @@ Public Class TScript
             With item
                 .Name = HtmlName
                 .UserID = OwnerID
+                .ServerID = GlobalModule.Config.ServerID
 
                 State.IncludedFiles.Add(item)
             End With
