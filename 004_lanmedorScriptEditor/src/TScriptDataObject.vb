@@ -97,7 +97,7 @@ Imports meltalin
                 StringLoadFromFile(Me.FullFileName, False) = Me.Source Then Return
 
             If Not System.IO.Directory.Exists(Me.FilePath) Then System.IO.Directory.CreateDirectory(Me.FilePath)
-            If Me.Source <> "" Then StringSaveToFile(Me.FullFileName, Me.Source)
+            If Me.Source <> "" OrElse System.IO.File.Exists(Me.FullFileName) Then StringSaveToFile(Me.FullFileName, Me.Source)
         End If
     End Sub
 End Class
