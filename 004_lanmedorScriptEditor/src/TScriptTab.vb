@@ -122,6 +122,7 @@ Public Class TScriptTab
             Editor.Document.BeginUpdate()
             ' Off during the write so that caret moves caused by the replace do not queue
             ' another correction.
+            Dim WasCorrectingEnabled As Boolean = CorrectingEnabled
             CorrectingEnabled = False
             Try
                 ' Writes only if the line still has its snapshot text. Otherwise the user's
@@ -130,7 +131,7 @@ Public Class TScriptTab
                     UpdateLine(itm.Line, NewText)
                 End If
             Finally
-                CorrectingEnabled = True
+                CorrectingEnabled = WasCorrectingEnabled
                 Editor.Document.EndUpdate()
             End Try
         End If
