@@ -133,6 +133,11 @@ Public Class EditorTests
         End Using
         Assert.Equal("alpha", System.IO.File.ReadAllText(Path.Combine(target, "readme.txt")))
         Assert.Equal("beta", System.IO.File.ReadAllText(Path.Combine(target, "system", "lib", "lib.dll")))
+        ' a stored entry whose stream gives a few bytes a Read
+        Using zip As New lanmedor.ScriptEditor.TZipArchive(MeltalinCollectionsTests.StoredZipInPieces("c.txt", "gamma, in pieces"))
+            zip.ExtractFile("c.txt", target)
+        End Using
+        Assert.Equal("gamma, in pieces", System.IO.File.ReadAllText(Path.Combine(target, "c.txt")))
     End Sub
 End Class
 

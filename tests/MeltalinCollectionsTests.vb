@@ -180,6 +180,37 @@ Public Class MeltalinCollectionsTests
         Assert.Equal(New String("a"c, 40000) & "dcc", so.ToString())
     End Sub
 
+    ''' <summary>A zip of one stored entry in a stream that gives 4 bytes a Read, as a slow stream may.</summary>
+    Friend Shared Function StoredZipInPieces(ByVal Name As String, ByVal Text As String) As Stream
+        Dim ms As New MemoryStream
+        Using z As New ICSharpCode.SharpZipLib.Zip.ZipOutputStream(ms)
+            z.IsStreamOwner = False
+            z.PutNextEntry(New ICSharpCode.SharpZipLib.Zip.ZipEntry(Name) With {.CompressionMethod = ICSharpCode.SharpZipLib.Zip.CompressionMethod.Stored})
+            Dim b As Byte() = System.Text.Encoding.ASCII.GetBytes(Text)
+            z.Write(b, 0, b.Length)
+        End Using
+        Return New TPieceStream(ms.ToArray)
+    End Function
+
+    Private Class TPieceStream
+        Inherits MemoryStream
+        Public Sub New(ByVal Data As Byte())
+            MyBase.New(Data)
+        End Sub
+        Public Overrides Function Read(ByVal buffer As Byte(), ByVal offset As Integer, ByVal count As Integer) As Integer
+            Return MyBase.Read(buffer, offset, Math.Min(count, 4))
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub ZipExtractsAnEntryReadInPieces()
+        Dim File As String = TempFile("c.txt")
+        Using zip As New TZipArchive(StoredZipInPieces("c.txt", "stored, read in pieces"))
+            zip.ExtractFile("c.txt", Path.GetDirectoryName(File))
+        End Using
+        Assert.Equal("stored, read in pieces", System.IO.File.ReadAllText(File))
+    End Sub
+
     <Fact>
     Public Sub ZipExtractsIntoTheCurrentFolder()
         Dim File As String = TempFile("a.zip"), old As String = Environment.CurrentDirectory

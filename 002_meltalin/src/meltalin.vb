@@ -122,7 +122,7 @@ Public Class TZipArchive
             ' The buffer is sized from the uncompressed size, so an empty entry yields an
             ' empty file.
             Dim b(r.Size - 1) As Byte
-            s.Read(b, 0, b.Length)
+            ICSharpCode.SharpZipLib.Core.StreamUtils.ReadFully(s, b)
             IO.File.WriteAllBytes(DestFile, b)
         End Using
     End Sub

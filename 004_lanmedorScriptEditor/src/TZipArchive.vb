@@ -58,7 +58,12 @@ Public Class TZipArchive
 
         Using s As System.IO.Stream = archive.GetInputStream(entry)
             Dim data((CType(entry.Size, Integer) - 1)) As Byte
-            s.Read(data, 0, data.Length)
+            Dim offset As Integer = 0
+            Do While offset < data.Length
+                Dim n As Integer = s.Read(data, offset, data.Length - offset)
+                If n <= 0 Then Exit Do
+                offset += n
+            Loop
             File.WriteAllBytes(DestFile, data)
         End Using
     End Sub
