@@ -40,7 +40,7 @@ Partial Public Class Application
             ' Load Assemblies from LibPath
             AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf LoadAssembly
 
-            If File.Exists("lanmedor.ScriptEditor.update.exe") Then
+            If File.Exists("lanmedor.ScriptEditor.update.exe") AndAlso Not GetType(Application).Assembly.Location.Contains("lanmedor.ScriptEditor.update.exe") Then
                 For i = 0 To 9
                     Try
                         File.Delete("lanmedor.ScriptEditor.update.exe")
