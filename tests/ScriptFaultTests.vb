@@ -1,7 +1,7 @@
 Imports meltalin.scripting
 
 ''' <summary>
-''' Faults that running scripts showed (issue 6): one test per rule.
+''' Faults that running scripts showed: one test per rule.
 ''' </summary>
 Public Class ScriptFaultTests
     Public Sub New()
