@@ -690,7 +690,7 @@ Namespace DataExpression
             ' and 0 is returned.
             If TypeOf TempElement Is TExpressionSingleElement Then
                 ' Aggregates on joins are not allowed.
-                For i As Integer = 0 To CType(rows.Length, Integer) - 1
+                For i As Integer = 0 To rows.Length - 1
 
                     currentResult = TempElement.Result(rows(i))
                     ' DBNull values are skipped and add nothing to the total.
@@ -750,7 +750,7 @@ Namespace DataExpression
                 Dim count As Integer = 0
                 ' Aggregates on joins are not allowed.
                 resType = Nothing
-                For i As Integer = 0 To CType(rows.Length, Integer) - 1
+                For i As Integer = 0 To rows.Length - 1
 
                     temp = TempElement.Result(rows(i))
                     If temp Is Nothing OrElse temp Is DBNull.Value Then
@@ -912,7 +912,7 @@ Namespace DataExpression
                 Dim compare As Object
                 ' Aggregates on joins are not allowed.
                 resType = Nothing
-                For i As Integer = 0 To CType(rows.Length, Integer) - 1
+                For i As Integer = 0 To rows.Length - 1
 
                     currentResult = TempElement.Result(rows(i))
                     If currentResult Is Nothing OrElse currentResult Is DBNull.Value Then

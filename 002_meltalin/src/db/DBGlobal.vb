@@ -5,7 +5,7 @@ Public Class DBGlobal
 #Region "LoadDB"
     Public Shared Function LoadDataTable(ByVal Database As TDataBase, ByVal SqlCommand As String, Optional ByVal TableName As String = "") As TDataTable
         LoadDataTable = New TDataTable(Database, TableName)
-        DirectCast(LoadDataTable, TDataTable).OpenQuery(SqlCommand)
+        LoadDataTable.OpenQuery(SqlCommand)
     End Function
 
     Public Shared Function LoadDataRow(ByVal Database As TDataBase, ByVal SqlCommand As String, Optional ByVal TableName As String = "") As DataRow
@@ -33,7 +33,7 @@ Public Class DBGlobal
         Dim sqlb As New TSQLBuilder(SchemaTable.TableName)
 
         FillSqlBuilderWhere(sqlb:=sqlb, Schematable:=SchemaTable, Index:=Index)
-        DirectCast(tbl, TDataTable).OpenQuery(sqlb.Select)
+        tbl.OpenQuery(sqlb.Select)
         If tbl.Rows.Count = 0 Then
             LoadDataRow = Nothing
         ElseIf tbl.Rows.Count = 1 Then
@@ -64,13 +64,13 @@ Public Class DBGlobal
 
     Public Shared Function GetTableSchema(ByVal DataBase As TDataBase, ByVal Table As String) As meltalin.db.TDataTable
         GetTableSchema = New TDataTable(DataBase, Table)
-        DirectCast(GetTableSchema, TDataTable).FillSchemaFromTable(Table)
+        GetTableSchema.FillSchemaFromTable(Table)
     End Function
 
     Public Shared Function GetQuerySchema(ByVal DataBase As TDataBase, ByVal SqlCommand As String) As meltalin.db.TDataTable
 
         GetQuerySchema = New TDataTable(DataBase, "")
-        DirectCast(GetQuerySchema, TDataTable).FillSchemaFromQuery(SqlCommand)
+        GetQuerySchema.FillSchemaFromQuery(SqlCommand)
     End Function
 
 
@@ -158,7 +158,7 @@ Public Class DBGlobal
         Row.Update()
 
         tbl = DirectCast(Row.Table, TDataTable)
-        aColumn = DirectCast(tbl.PrimaryKey(0), DataColumn)
+        aColumn = tbl.PrimaryKey(0)
         OldKey = Row(aColumn.ColumnName)
 
         ' The existence check must come before the delete, so an already-used key leaves the
