@@ -873,26 +873,22 @@ Public Module meltalinFunctions
         Dim Crypt As New RijndaelManaged
         Dim MD5 As New MD5CryptoServiceProvider
         Dim SHA1 As New SHA1CryptoServiceProvider
-        Dim b As Byte()
 
         Crypt.Key = MD5.ComputeHash(System.Text.Encoding.UTF8.GetBytes(Key))
         Crypt.IV = MD5.ComputeHash(System.Text.Encoding.UTF8.GetBytes(InitialisierungsVektorKey))
 
-        b = Crypt.CreateEncryptor().TransformFinalBlock(Buffer, 0, Buffer.Length)
-        Return b
+        Return Crypt.CreateEncryptor().TransformFinalBlock(Buffer, 0, Buffer.Length)
     End Function
 
     Public Function DeCrypt_Rijndael(Buffer As Byte(), Key As String, InitialisierungsVektorKey As String) As Byte()
         Dim Crypt As New RijndaelManaged
         Dim MD5 As New MD5CryptoServiceProvider
         Dim SHA1 As New SHA1CryptoServiceProvider
-        Dim b As Byte()
 
         Crypt.Key = MD5.ComputeHash(System.Text.Encoding.UTF8.GetBytes(Key))
         Crypt.IV = MD5.ComputeHash(System.Text.Encoding.UTF8.GetBytes(InitialisierungsVektorKey))
 
-        b = Crypt.CreateDecryptor().TransformFinalBlock(Buffer, 0, Buffer.Length)
-        Return b
+        Return Crypt.CreateDecryptor().TransformFinalBlock(Buffer, 0, Buffer.Length)
     End Function
 
 #End Region

@@ -20,9 +20,7 @@ Class OpenScriptWindow
     End Sub
     Public Function CanExecute(ByVal parameter As Object) As Boolean Implements ICommand.CanExecute
       Dim dg As DataGrid = win.DataGrid1
-      Dim res As Boolean
-      res = (dg.SelectedItem Is Nothing = False)
-      Return res
+      Return (dg.SelectedItem Is Nothing = False)
     End Function
     Public Event CanExecuteChanged(sender As Object, e As EventArgs) Implements ICommand.CanExecuteChanged
 

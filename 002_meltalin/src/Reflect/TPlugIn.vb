@@ -65,8 +65,7 @@ Friend Class TPlugInActivator
     Public Shared Function CreatePluginActivator(ByVal Domain As AppDomain) As IPlugInActivator
         ' Loads this assembly by name in the target domain. Unwrap gives a proxy because the class
         ' derives from MarshalByRefObject.
-        Dim Activator As TPlugInActivator = CType(Domain.CreateInstance(GetType(TPlugInActivator).Assembly.GetName.Name, GetType(TPlugInActivator).FullName).Unwrap, TPlugInActivator)
-        Return Activator
+        Return CType(Domain.CreateInstance(GetType(TPlugInActivator).Assembly.GetName.Name, GetType(TPlugInActivator).FullName).Unwrap, TPlugInActivator)
     End Function
 End Class
 ''' <summary>

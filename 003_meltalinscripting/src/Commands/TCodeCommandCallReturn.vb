@@ -18,9 +18,7 @@ Public Class TCodeCommandCallReturn
 
     Public ReadOnly Property ReturnExpression As meltalin.scripting.Expressions.TCodeExpression
         Get
-            Dim expr As meltalin.scripting.Expressions.TCodeExpression
-            expr = _ReturnExpression
-            Return expr
+            Return _ReturnExpression
         End Get
     End Property
 

@@ -1362,8 +1362,7 @@ Public Class TScriptParser
                 Dim Ex1 As TCodeExpression = List(idx - 1) 'links text
                 Dim Ex2 As TCodeExpression = List(idx + 1) 'rechts text
 
-                Dim krx As TCodeExpression = TCodeExpressionOperator.CreateExpression(Tok, Ex1, Tok.Value, Ex2)
-                List(idx - 1) = krx
+                List(idx - 1) = TCodeExpressionOperator.CreateExpression(Tok, Ex1, Tok.Value, Ex2)
                 List.RemoveAt(idx)
                 List.RemoveAt(idx)
             Else

@@ -495,8 +495,7 @@ Namespace Expressions
             Dim index As Integer() = GetIndex(Context)
             ' The number of indices must match the array's rank, or GetValue throws
             ' ArgumentException. An index outside the bounds throws IndexOutOfRangeException.
-            Dim value As Object = U.GetValue(index)
-            Return value
+            Return U.GetValue(index)
         End Function
 
         Public Overrides Sub [Set](ByVal Context As TScriptContext, ByVal Value As Object)
