@@ -558,17 +558,17 @@ Namespace Expressions
                     ' Starts at 1 so the running product equals the element count. A zero
                     ' dimension makes the product 0, which passes the limit and yields an empty
                     ' array.
-                    Dim maxsos As Double = 1
+                    Dim ElementCount As Double = 1
                     For i As Integer = 0 To _Size.Length - 1
                         ' Each size expression is evaluated once, in order, and passed through
                         ' CInt before it enters the product.
                         dem(i) = CInt(_Size(i).Get(Context))
-                        maxsos *= dem(i)
+                        ElementCount *= dem(i)
                     Next
                     ' The limit applies to the total element count, the product of all dimensions,
                     ' not to any single dimension. Sizes 400 and 300 give 120000 elements, so an
                     ' error is written and Nothing is returned instead of an array.
-                    If maxsos > 100000 Then
+                    If ElementCount > 100000 Then
                         Context.WriteError("Maximaler Speicherverbrauch überschritten", Token)
                         Return Nothing
                     Else
