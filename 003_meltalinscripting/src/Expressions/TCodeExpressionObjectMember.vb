@@ -105,20 +105,7 @@ Public Class TCodeExpressionObjectMember
 			End If
 		End If
 
-		If Member Is Nothing Then
-			If Instance Is Nothing Then
-				Context.WriteError("Der Objektverweis wurde nicht auf eine Objektinstanz festgelegt.", Token)
-				Exit Function
-			End If
-			' Run-time lookup uses the .NET type name of the instance, e.g. "String" for a string
-			' value.
-			Dim cls As TScriptObjectClass = Token.Script.FindClass(Instance.GetType.Name)
-			If cls Is Nothing Then
-				Context.WriteError((String.Format("Typ {0} existiert nicht", Instance.GetType.Name)), Token)
-				Exit Function
-			End If
-			Member = cls.GetMember(MemberName, _Parameters, Token, False)
-		End If
+		If Member Is Nothing Then Member = FindMember(Context, Instance)
 		' An unresolved member yields Nothing.
 		If Member Is Nothing Then Exit Function
 
@@ -134,6 +121,24 @@ Public Class TCodeExpressionObjectMember
 		If Context.CheckZeit = False Then Exit Function
 
 		Return Erg
+	End Function
+	''' <summary>
+	''' Run-time lookup for Get and Set. A missing instance or class is written as an error and
+	''' gives Nothing.
+	''' </summary>
+	Private Function FindMember(ByVal Context As TScriptContext, ByVal Instance As Object) As TScriptObjectMember
+		If Instance Is Nothing Then
+			Context.WriteError("Der Objektverweis wurde nicht auf eine Objektinstanz festgelegt.", Token)
+			Return Nothing
+		End If
+		' Run-time lookup uses the .NET type name of the instance, e.g. "String" for a string
+		' value.
+		Dim cls As TScriptObjectClass = Token.Script.FindClass(Instance.GetType.Name)
+		If cls Is Nothing Then
+			Context.WriteError((String.Format("Typ {0} existiert nicht", Instance.GetType.Name)), Token)
+			Return Nothing
+		End If
+		Return cls.GetMember(MemberName, _Parameters, Token, False)
 	End Function
 	''' <summary>
 	''' Throws only when an explicit instance expression evaluated to Nothing for a non-static
@@ -153,7 +158,6 @@ Public Class TCodeExpressionObjectMember
 		Dim Instance As Object
 		Dim Args() As Object
 		Dim Member As TScriptObjectMember = _Member
-		Dim cls As TScriptObjectClass
 
 		If _Member Is Nothing OrElse _Member.IsStatic = False Then
 			If _Instance Is Nothing Then
@@ -165,18 +169,7 @@ Public Class TCodeExpressionObjectMember
 			End If
 		End If
 
-		If Member Is Nothing Then
-			If Instance Is Nothing Then
-				Context.WriteError("Der Objektverweis wurde nicht auf eine Objektinstanz festgelegt.", Token)
-				Exit Sub
-			End If
-			cls = Token.Script.FindClass(Instance.GetType.Name)
-			If cls Is Nothing Then
-				Context.WriteError((String.Format("Typ {0} existiert nicht", Instance.GetType.Name)), Token)
-				Exit Sub
-			End If
-			Member = cls.GetMember(MemberName, _Parameters, Token, False)
-		End If
+		If Member Is Nothing Then Member = FindMember(Context, Instance)
 		If Member Is Nothing Then Exit Sub
 
 		If Member.IsReadonly Then
