@@ -68,14 +68,7 @@ Public Class TScriptObjectClassNative
 		Dim list() As TScriptObjectMember
 		list = CType(HashCase.Item(Name), TScriptObjectMember())
 		If list Is Nothing Then Return Nothing
-		For Each item As TScriptObjectMember In list
-			If item.ScriptParameters Is Nothing Then
-				If ParamCount = 0 Then Return item
-			ElseIf item.ScriptParameters.Length = ParamCount Then
-				Return item
-			End If
-		Next
-		Return Nothing
+		Return FindByParamCount(list, ParamCount)
 	End Function
 
 	Public Overrides Function GetMember(ByVal Name As String, ByVal Params() As TScriptObjectClass, ByVal Token As Tokenizer.TCodeToken, Optional ByVal NoError As Boolean = False) As TScriptObjectMember
@@ -107,6 +100,15 @@ Public Class TScriptObjectClassNative
 			cnt = Params.Length
 		End If
 
+		Dim found As TScriptObjectMember = FindByParamCount(member, cnt)
+		If found IsNot Nothing Then Return found
+		If Not NoError Then
+			Token.Script.WriteParseError("No method found with these amount of parameters.", Token)
+		End If
+		Return Nothing
+	End Function
+
+	Private Shared Function FindByParamCount(ByVal member() As TScriptObjectMember, ByVal cnt As Integer) As TScriptObjectMember
 		For Index As Integer = 0 To member.Length - 1
 			' Members without ScriptParameters, such as fields, match only a call with no
 			' arguments.
@@ -120,9 +122,6 @@ Public Class TScriptObjectClassNative
 				Return member(Index)
 			End If
 		Next
-		If Not NoError Then
-			Token.Script.WriteParseError("No method found with these amount of parameters.", Token)
-		End If
 		Return Nothing
 	End Function
 
