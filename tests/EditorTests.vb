@@ -139,6 +139,32 @@ Public Class EditorTests
         End Using
         Assert.Equal("gamma, in pieces", System.IO.File.ReadAllText(Path.Combine(target, "c.txt")))
     End Sub
+
+    ' The first start installs the libraries, meltalin among them, from the archive it extracts.
+    <Fact>
+    Public Sub ZipExtractsWithoutMeltalinBesideTheEditor()
+        For Each file In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
+            If Not Path.GetFileName(file).StartsWith("meltalin") Then System.IO.File.Copy(file, Path.Combine(Dir, Path.GetFileName(file)))
+        Next
+        Using zip = lanmedor.ScriptEditor.TZipArchive.Create("x.zip")
+            zip.BeginUpdate()
+            zip.AddFile("Tests.dll", "system\lib\a.dll")
+            zip.EndUpdate()
+        End Using
+        Dim domain As AppDomain = AppDomain.CreateDomain("install", Nothing, New AppDomainSetup With {.ApplicationBase = Dir})
+        Try
+            domain.DoCallBack(AddressOf ExtractInstallZip)
+        Finally
+            AppDomain.Unload(domain)
+        End Try
+        Assert.True(System.IO.File.Exists(Path.Combine(Dir, "out", "system", "lib", "a.dll")))
+    End Sub
+
+    Private Shared Sub ExtractInstallZip()
+        Using zip As New lanmedor.ScriptEditor.TZipArchive("x.zip")
+            zip.ExtractFile("system/lib/a.dll", "out")
+        End Using
+    End Sub
 End Class
 
 ''' <summary>

@@ -40,7 +40,9 @@ Public Class TZipArchive
         If DestFile = "" Then
             DestFile = ArchiveFile
         End If
-        DestDir = meltalin.meltalinFunctions.AppendDirectorySeparator(DestDir)
+        If DestDir.Length > 0 AndAlso Not DestDir.Last = Path.DirectorySeparatorChar Then
+            DestDir &= Path.DirectorySeparatorChar
+        End If
 
         DestFile = DestDir & DestFile
 
