@@ -252,6 +252,8 @@ Public Class TMainWin
 
     Public Sub cmdCheckCodeAndSave()
 
+        If curScript Is Nothing Then Return
+
         ' The editor text is copied into the script first, so every save branch below uses what is
         ' on screen.
         curScript.Source = curTab.Source
@@ -444,6 +446,7 @@ Public Class TMainWin
     End Sub
 
     Public Sub cmdGotoLine()
+        If curTab Is Nothing Then Return
         Dim line As Integer
         Dim s As String = InputBox("Line number (1 - " & curEditor.TextArea.Document.Lines.Count & "):", "Goto line", curTab.CurrentLine + 1)
 
