@@ -418,6 +418,7 @@ Namespace Network
             If LastMessage <> ENetFastIpcChannelMessage.DataReadedAndWrited Then
                 WaitForMessage()
             End If
+            LastMessage = ENetFastIpcChannelMessage.Kein
 
             Read = View.Read(buffer, HeaderSize)
             Dim ret = User32.PostThreadMessage(RemoteThreadID, MsgDataReaded, AppDomain.GetCurrentThreadId, 0)
