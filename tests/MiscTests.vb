@@ -119,13 +119,13 @@ Public Class MiscTests
         Dim h1 As New THTMLNode(h)
         h1.Data.Caption = "Alpha-1" : h1.Data.URL = "x.htm?a&b"
         Dim h2 As New THTMLNode(html.RootNode)
-        h2.Data.Caption = "Beta"
+        h2.Data.Caption = "Beta <i>"
         Dim s = New THTMLNodeParser(html.RootNode).ParseHTML()
         Dim openDiv = s.IndexOf("<DIV id=TRNA_div" & h.ID & " style=""DISPLAY: "">")
         Assert.True(openDiv > s.IndexOf("Alpha<br>"))
         Assert.True(s.IndexOf("Alpha-1</a>") > openDiv)
         Assert.Contains("href=""x.htm?a&amp;b""", s)
-        Assert.True(s.IndexOf("Beta<br>") > s.IndexOf("Alpha-1</a>"))
+        Assert.True(s.IndexOf("Beta &lt;i&gt;<br>") > s.IndexOf("Alpha-1</a>"))
         Assert.Contains("<DIV id=TRNA_div" & h2.ID & " style=""DISPLAY: none"">", s)
     End Sub
 

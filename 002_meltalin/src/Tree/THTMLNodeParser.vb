@@ -119,7 +119,7 @@ Public Class THTMLNodeParser
             ReturnString = ReturnString & "<IMG id=" & Tree.Name & "_icon" & CStr(Node.ID) & " alt=Folder src=""" & Tree.ImagePath & Bild & """ align=ABSMIDDLE " & icon_width & " " & icon_height & " BORDER=0>"
         End If
         ReturnString = ReturnString & "<img ALIGN=ABSMIDDLE SRC=""" & Tree.ImagePath & "tv_space.gif"" WIDTH=5 HEIGHT=1 BORDER=0>"
-        ReturnString = ReturnString & Node.Data.Caption
+        ReturnString = ReturnString & System.Net.WebUtility.HtmlEncode(Node.Data.Caption)
         If Not (Node.Data.URL = "") Then
             ReturnString = ReturnString & "</a>"
         End If
