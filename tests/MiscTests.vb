@@ -167,6 +167,7 @@ Public Class MiscTests
         Assert.Equal("http://h/x", args("url"))
         Assert.Null(args("missing"))
         Assert.Equal("&lt; means <", HttpUtil.HtmlDecode(HttpUtil.HtmlEncode("&lt; means <")))
+        Assert.Equal("C:\\dir\\\nit&#39;s<\/script>", HttpUtil.JsString("C:\dir\" & vbLf & "it's</script>"))
 
         Dim narrow = TTextWidth.GetWidth("ii", "DejaVu Sans", "12", 400)
         Dim wide = TTextWidth.GetWidth("ii WWW ii", "DejaVu Sans", "12", 400)

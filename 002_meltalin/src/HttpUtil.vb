@@ -54,6 +54,8 @@ Public Class HttpUtil
 #End Region
 
     Public Shared Function JsString(ByVal jsStr As String, Optional ByVal QuoteChar As Char = "'"c) As Object
+        ' Backslashes, line breaks and "</" are escaped, so the text cannot end the literal or the script.
+        jsStr = Replace(Replace(Replace(Replace(jsStr, "\", "\\"), vbCr, "\r"), vbLf, "\n"), "</", "<\/")
         If QuoteChar = """" Then
             jsStr = Replace(jsStr, """", "&#34;")
         Else
