@@ -212,6 +212,23 @@ Public Class MeltalinCollectionsTests
     End Sub
 
     <Fact>
+    Public Sub ZipWriterOpenAppendKeepsTheEntries()
+        Dim File As String = TempFile("two.zip")
+        Using w = TZipWriter.OpenAppend(File)
+            w.AddString("a", "first entry, somewhat longer than the second")
+        End Using
+        Using w = TZipWriter.OpenAppend(File)
+            w.AddString("b", "second")
+        End Using
+        Using zip As New TZipArchive(File)
+            Assert.Equal(New String() {"a", "b"}, zip.GetFiles())
+        End Using
+        Using r As New TZipReader(File)
+            Assert.Equal("first entry, somewhat longer than the second", r.ExtractString("a"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ZipExtractsIntoTheCurrentFolder()
         Dim File As String = TempFile("a.zip"), old As String = Environment.CurrentDirectory
         System.IO.File.WriteAllText(File & ".bin", "b")

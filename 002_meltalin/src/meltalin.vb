@@ -319,11 +319,25 @@ Public Class TZipWriter
         writer = New ZipOutputStream(FileStream)
     End Sub
 
+    ''' <summary>
+    ''' The writer cannot add to a finished archive, so the entries already in File are read first
+    ''' and written again ahead of the new ones.
+    ''' </summary>
     Shared Function OpenAppend(ByVal File As String) As TZipWriter
-        Dim s As Stream = IO.File.Open(File, FileMode.OpenOrCreate)
+        Dim Old As Byte() = If(IO.File.Exists(File), IO.File.ReadAllBytes(File), New Byte() {})
+        Dim s As Stream = IO.File.Open(File, FileMode.Create)
         Dim result As New TZipWriter(s)
         ' Set after construction so Close also releases the file this method opened.
         result.FileStream = s
+        If Old.Length > 0 Then
+            Using reader As New ZipInputStream(New MemoryStream(Old))
+                Dim entry As ZipEntry = reader.GetNextEntry
+                While entry IsNot Nothing
+                    result.AddData(New ZipEntry(entry.Name) With {.DateTime = entry.DateTime}, reader)
+                    entry = reader.GetNextEntry
+                End While
+            End Using
+        End If
         Return result
     End Function
 
