@@ -36,6 +36,8 @@ Public Class MeltalinCollectionsTests
         Next
 
         Dim File As String = TempFile("nodes.dnl")
+        ' a larger temp file left behind by an earlier save that failed
+        System.IO.File.WriteAllText(Path.ChangeExtension(File, ".tmp"), New String("x"c, 5000))
         meltalinFunctions.StringSaveToFileSecure(File, List.ToString(True))
         Assert.Equal(List.ToString(False), TDataNodeList.FromFile(File).ToString(False))
         Assert.Throws(Of Exception)(Sub() List.Add("name"))

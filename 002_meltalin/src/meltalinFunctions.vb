@@ -29,7 +29,7 @@ Public Module meltalinFunctions
             Directory.CreateDirectory(Dir)
         End If
 
-        Dim str As FileStream = System.IO.File.Open(FileTmp, FileMode.OpenOrCreate, FileAccess.Write, FileShare.ReadWrite)
+        Dim str As FileStream = System.IO.File.Open(FileTmp, FileMode.Create, FileAccess.Write, FileShare.ReadWrite)
         Try
             Dim buffer As Byte() = StringToBuffer(Text, Enc)
             str.Write(buffer, 0, buffer.Length)
