@@ -145,6 +145,14 @@ Public Class MiscTests
             Assert.Matches("^app_\d{4}_\d\d_\d\d__\d\d-\d\d-\d\d\.log$", Path.GetFileName(older))
             Assert.Equal("first entry" & vbCrLf & "second entry" & vbCrLf, File.ReadAllText(older))
             Assert.Equal("third" & vbCrLf, File.ReadAllText(Path.Combine(dir, "app.log")))
+            ' A second split within the same second adds to the file of that second.
+            log.Open()
+            log.WriteLine("fourth entry")
+            log.WriteLine("fifth")
+            log.Close()
+            Assert.Equal("first entry" & vbCrLf & "second entry" & vbCrLf & "third" & vbCrLf & "fourth entry" & vbCrLf,
+                         String.Concat(Directory.GetFiles(dir, "app_*").OrderBy(Function(f) f).Select(Function(f) File.ReadAllText(f))))
+            Assert.Equal("fifth" & vbCrLf, File.ReadAllText(Path.Combine(dir, "app.log")))
             ' A bare file name opens in the current folder.
             Dim cwd = Environment.CurrentDirectory
             Environment.CurrentDirectory = dir

@@ -98,7 +98,13 @@ Public Class TLogFile
                 newFilePath = newFilePath & Now.ToString("%_yyyy_MM_dd__HH-mm-ss")
             End If
 
-            Rename(FilePath, newFilePath)
+            ' A second split within the same second finds the stamped file there already, and
+            ' the text is added to it.
+            If IO.File.Exists(newFilePath) Then
+                IO.File.AppendAllText(newFilePath, IO.File.ReadAllText(FilePath)) : IO.File.Delete(FilePath)
+            Else
+                Rename(FilePath, newFilePath)
+            End If
 
             Open()
 

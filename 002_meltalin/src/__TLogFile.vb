@@ -93,9 +93,13 @@ Public Class __TLogFile
         Else
             NewFilePath &= Now.ToString("%_yyyy_MM_dd__HH-mm-ss")
         End If
-        ' Rename throws if the target name already exists. After renaming, the next write creates
-        ' a fresh file at FilePath.
-        Rename(Me.FilePath, NewFilePath)
+        ' A second split within the same second finds the stamped file there already, and the text
+        ' is added to it. After that, the next write creates a fresh file at FilePath.
+        If IO.File.Exists(NewFilePath) Then
+            IO.File.AppendAllText(NewFilePath, IO.File.ReadAllText(Me.FilePath, CVert.DefaultEncoding), CVert.DefaultEncoding) : IO.File.Delete(Me.FilePath)
+        Else
+            Rename(Me.FilePath, NewFilePath)
+        End If
 
         ' With AutoOpenClose on, the next BeforeWrite reopens the file instead.
         If Me.AutoOpenClose = False Then Me.OpenFile()
