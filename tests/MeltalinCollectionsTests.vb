@@ -128,6 +128,10 @@ Public Class MeltalinCollectionsTests
         Assert.Equal("localhost", Loaded("main")("server").Value)
         Assert.Equal(8080, Loaded("main")("port").asInteger)
         Assert.Equal("anna", Loaded("user")("name").Value)
+
+        ' A line without "=", such as a comment, is skipped.
+        System.IO.File.WriteAllText(File, "[main]" & vbCrLf & "; the server" & vbCrLf & "server=localhost" & vbCrLf)
+        Assert.Equal("localhost", New TIniFile(File).ReadString("main", "server", ""))
     End Sub
 
     <Fact>

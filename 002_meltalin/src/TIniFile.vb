@@ -73,6 +73,8 @@ Public Class TIniFile
                 Section = Add(Mid(Line, 2, Line.Length - 2))
             Else
                 P = InStr(Line, "=")
+                ' A line without "=", such as a comment, holds no entry.
+                If P = 0 Then Continue For
                 Key = Left(Line, P - 1)
                 Value = Mid(Line, P + 1)
                 Section.Add(Key).Value = Value
