@@ -184,6 +184,10 @@ Public Class MeltalinCollectionsTests
         Assert.Equal(40000, so.IndexOf("XY"))
         so.Replace("XY", "d")
         Assert.Equal(New String("a"c, 40000) & "dcc", so.ToString())
+        ' An object over a property that nothing has read yet
+        Assert.Equal("key=value", String.Concat(TStringObject.FromProperty(New TPropertyString("key=value")).Cast(Of Char)))
+        Dim p As TStringObject = TStringObject.FromProperty(New TPropertyString("key=value"))
+        Assert.Equal(3, p.IndexOf("="))
     End Sub
 
     ''' <summary>A zip of one stored entry in a stream that gives 4 bytes a Read, as a slow stream may.</summary>

@@ -464,6 +464,7 @@ Public Class TStringObject
         If Length = 0 Then Return -1
         ' An invalid range returns -1 rather than throwing.
         If Not CheckCharRange(Start, Length) Then Return -1
+        EnsurePropIsPulled()
 
         Dim c As New TStringCharEnumerator(Me, Start, Length)
         Dim IsMatch As Boolean
@@ -671,6 +672,7 @@ Public Class TStringObject
     End Function
 
     Public Function GetEnumerator() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
+        EnsurePropIsPulled()
         Return New TStringCharEnumerator(Me)
     End Function
 
