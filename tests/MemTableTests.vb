@@ -64,6 +64,16 @@ Public Class MemTableTests
     End Sub
 
     <Fact>
+    Public Sub RowsAreCopiedAndImported()
+        Dim t = People()
+        ' a detached row, as LoadRow builds one, is imported with its values
+        Dim n = t.NewRow()
+        n.ItemArray = New Object() {6, "Eve", 25, "Ulm"}
+        Dim c = t.Clone()
+        Assert.Equal("Eve", c.ImportRow(n, True)("name"))
+    End Sub
+
+    <Fact>
     Public Sub SelectFiltersAndSorts()
         Dim t = People()
         Assert.Equal(New Integer() {4, 1}, Ids(t.Select("age >= 18 AND name LIKE 'A%'", "age DESC")))

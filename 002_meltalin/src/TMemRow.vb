@@ -585,8 +585,9 @@ Public Class TMemRow
 					row.proposed(findIndex) = row.SetColumnValue(proposed(i), findIndex)
 				End If
 
-				' Default version
-				row(findIndex) = row.current(findIndex)
+				' Default version, when there are current values to take it from (a deleted or detached
+				' source leaves a new row without them)
+				If row.current IsNot Nothing Then row(findIndex) = row.current(findIndex)
 			End If
 		Next
 		row._rowState = RowState
