@@ -71,6 +71,14 @@ Public Class MemTableTests
         n.ItemArray = New Object() {6, "Eve", 25, "Ulm"}
         Dim c = t.Clone()
         Assert.Equal("Eve", c.ImportRow(n, True)("name"))
+
+        Dim d As New DataTable
+        d.Columns.Add("id", GetType(Integer))
+        d.Columns.Add("name", GetType(String))
+        d.Rows.Add(7, "Fay")
+        Dim reader = d.CreateDataReader()
+        reader.Read()
+        Assert.Equal("Fay", t.NewRow(reader)("name"))
     End Sub
 
     <Fact>

@@ -828,7 +828,8 @@ Public Class TMemTable
             Return _DataBase
         End Get
     End Property
-    Public Function NewRow(FromReader As System.Data.IDataReader) As System.Data.DataRow
+    Public Function NewRow(FromReader As System.Data.IDataReader) As TMemRow
+        NewRow = Me.NewRow()
         With NewRow
             .BeginEdit()
             For Each orgRow As DataRow In FromReader.GetSchemaTable.Rows
