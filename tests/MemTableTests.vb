@@ -55,6 +55,13 @@ Public Class MemTableTests
         Assert.ThrowsAny(Of Exception)(Sub() r("age") = "many")
         r("age") = 3
         Assert.Equal(3, r("age", DataRowVersion.Current))
+        ' the null check runs over the row's columns, outside an edit too
+        Dim check = GetType(TMemRow).GetMethod("CheckNullConstraints", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        t.Columns("name").AllowDBNull = False
+        r("name") = DBNull.Value
+        Assert.IsType(Of NoNullAllowedException)(Assert.Throws(Of Reflection.TargetInvocationException)(Function() check.Invoke(r, Nothing)).InnerException)
+        r("name") = "Al"
+        check.Invoke(r, Nothing)
         t.Columns("city").ReadOnly = True
         Assert.Throws(Of ReadOnlyException)(Sub() t.Rows.Find(4).ItemArray = New Object() {4, "Andreas", 30})
 

@@ -608,7 +608,7 @@ Public Class TMemRow
 	''' </summary>
 	Friend Sub CheckNullConstraints()
 		If (_nullConstraintViolation = True) Then
-			For i As Integer = 0 To proposed.Length - 1
+			For i As Integer = 0 To _table.Columns.Count - 1
 				If (Me.Item(i) Is DBNull.Value And Not _table.Columns(i).AllowDBNull) Then
 					Throw New NoNullAllowedException()
 				End If
