@@ -78,6 +78,9 @@ Public Class MemTableTests
         n.ItemArray = New Object() {6, "Eve", 25, "Ulm"}
         Dim c = t.Clone()
         Assert.Equal("Eve", c.ImportRow(n, True)("name"))
+        ' a row's values go over to a table of the same columns
+        c.Rows.Add(t.Rows.Find(1).ItemArray)
+        Assert.Equal("Anna", c.Rows.Find(1)("name"))
 
         Dim d As New DataTable
         d.Columns.Add("id", GetType(Integer))

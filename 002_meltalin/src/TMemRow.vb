@@ -21,7 +21,7 @@ Public Class TMemRow
 
 	Protected Friend Sub New(ByVal builder As TMemRowBuilder)
 		_table = builder.Table
-		proposed = New Object(_table.Columns.Count) {}
+		proposed = New Object(_table.Columns.Count - 1) {}
 		For i As Integer = 0 To _table.Columns.Count - 1
 			proposed(i) = DBNull.Value
 		Next
@@ -166,7 +166,7 @@ Public Class TMemRow
 			If RowState = DataRowState.Deleted Then Throw New DeletedRowInaccessibleException
 
 			Dim v As Object()
-			v = New Object(_table.Columns.Count) {}
+			v = New Object(_table.Columns.Count - 1) {}
 			Dim curVal As Object = Nothing
 			' Missing trailing entries count as Nothing. With three columns and a one-item array,
 			' columns 1 and 2 get default handling. Every value is converted before BeginEdit, so
@@ -356,7 +356,7 @@ Public Class TMemRow
 		End Select
 		' original is copied from current, not shared with it, so later edits do not change it.
 		If original Is Nothing Then
-			original = New Object(_table.Columns.Count) {}
+			original = New Object(_table.Columns.Count - 1) {}
 		End If
 		Array.Copy(current, original, _table.Columns.Count)
 	End Sub
@@ -366,7 +366,7 @@ Public Class TMemRow
 		' Only a missing proposed set is rebuilt from current, so a nested BeginEdit or a detached
 		' row keeps its pending values.
 		If Not Me.HasVersion(DataRowVersion.Proposed) Then
-			proposed = New Object(_table.Columns.Count) {}
+			proposed = New Object(_table.Columns.Count - 1) {}
 			Array.Copy(current, proposed, current.Length)
 		End If
 		editing = True
@@ -510,7 +510,7 @@ Public Class TMemRow
 		' current is restored in place from original, and the replaced values are passed to
 		' ChangedDataRow as a rollback.
 		If original IsNot Nothing Then
-			Dim hold As Object() = New Object(_table.Columns.Count) {}
+			Dim hold As Object() = New Object(_table.Columns.Count - 1) {}
 			Array.Copy(current, hold, _table.Columns.Count)
 
 			Array.Copy(original, current, _table.Columns.Count)
@@ -564,7 +564,7 @@ Public Class TMemRow
 				' Original version
 				If HasVersion(DataRowVersion.Original) Then
 					If row.original Is Nothing Then
-						row.original = New Object(row.Table.Columns.Count) {}
+						row.original = New Object(row.Table.Columns.Count - 1) {}
 					End If
 					row.original(findIndex) = row.SetColumnValue(original(i), findIndex)
 				End If
@@ -572,7 +572,7 @@ Public Class TMemRow
 				' Current version
 				If HasVersion(DataRowVersion.Current) Then
 					If row.current Is Nothing Then
-						row.current = New Object(row.Table.Columns.Count) {}
+						row.current = New Object(row.Table.Columns.Count - 1) {}
 					End If
 					row.current(findIndex) = row.SetColumnValue(current(i), findIndex)
 				End If
@@ -580,7 +580,7 @@ Public Class TMemRow
 				' Proposed version
 				If HasVersion(DataRowVersion.Proposed) Then
 					If row.proposed Is Nothing Then
-						row.proposed = New Object(row.Table.Columns.Count) {}
+						row.proposed = New Object(row.Table.Columns.Count - 1) {}
 					End If
 					row.proposed(findIndex) = row.SetColumnValue(proposed(i), findIndex)
 				End If
