@@ -81,6 +81,11 @@ Public Class MemTableTests
         ' a row's values go over to a table of the same columns
         c.Rows.Add(t.Rows.Find(1).ItemArray)
         Assert.Equal("Anna", c.Rows.Find(1)("name"))
+        ' copies take the values of a read-only column as well
+        t.Columns("id").ReadOnly = True
+        t.Rows.Find(3)("age") = 41
+        Assert.Equal(41, t.Copy().Rows.Find(3)("age"))
+        Assert.Equal(41, t.GetChanges().Rows.Find(3)("age"))
 
         Dim d As New DataTable
         d.Columns.Add("id", GetType(Integer))

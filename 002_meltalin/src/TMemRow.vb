@@ -554,6 +554,9 @@ Public Class TMemRow
 		If row Is Nothing Then Throw New ArgumentNullException("row")
 		If row Is Me Then Throw New ArgumentException("'row' is the same as this object")
 
+		' Copying is no edit of the target row, so its read-only columns take the values as well.
+		Dim hasParentCollection As Boolean = row._hasParentCollection
+		row._hasParentCollection = False
 		Dim columnsPrototype As TMemColumnCollection = Table.Columns
 		Dim i As Integer
 		For i = 0 To columnsPrototype.Count - 1
@@ -590,6 +593,7 @@ Public Class TMemRow
 				If row.current IsNot Nothing Then row(findIndex) = row.current(findIndex)
 			End If
 		Next
+		row._hasParentCollection = hasParentCollection
 		row._rowState = RowState
 	End Sub
 
