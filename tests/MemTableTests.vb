@@ -38,6 +38,10 @@ Public Class MemTableTests
         t.Rows.Find(3)("age") = 41
         Assert.Equal(41, t.Rows.Find(3)("age"))
         Assert.Equal(DataRowState.Modified, t.Rows.Find(3).RowState)
+        ' a cancelled edit leaves the earlier change to be saved
+        Dim r = t.Rows.Find(3)
+        r.BeginEdit() : r("age") = 50 : r.CancelEdit()
+        Assert.Equal(DataRowState.Modified, r.RowState)
 
         t.Rows.Remove(t.Rows.Find(2))
         Assert.Null(t.Rows.Find(2))

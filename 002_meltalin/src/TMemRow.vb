@@ -377,7 +377,6 @@ Public Class TMemRow
 
 		If Me.HasVersion(DataRowVersion.Proposed) Then
 			proposed = Nothing
-			If Me.RowState = Data.DataRowState.Modified Then _rowState = DataRowState.Unchanged
 		End If
 	End Sub
 
