@@ -1024,7 +1024,9 @@ Public Class TMemTable
             ' the newly added columns.
             FillSchema(DbReader)
             If NoFill = False Then
+                Rows = Me.Rows.Count
                 Fill(DbReader)
+                Rows = Me.Rows.Count - Rows
             End If
 
         Finally
