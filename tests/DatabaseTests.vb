@@ -112,6 +112,9 @@ Public Class DatabaseTests
         Dim a(0) As DictionaryEntry
         h.CopyTo(a, 0)
         Assert.Equal("1.5", a(0).Value)
+        ' looked up by column names, a key after the removed row is still found
+        h.Add("Neu", "2")
+        Assert.Equal("2", New TDBConfigHashTable(c, "K", "V").Item("Neu"))
     End Sub
 
     <Fact>

@@ -90,7 +90,7 @@ Namespace db
             Else
                 ' The scan is linear, and the first row whose key matches wins.
                 For Each nr As DataRow In Table.Rows
-                    If nr(KeyColumn) = Key Then
+                    If nr.RowState <> DataRowState.Deleted AndAlso nr(KeyColumn) = Key Then
                         r = nr
                         Exit For
                     End If
