@@ -198,6 +198,9 @@ Public Class DatabaseTests
         t.LoadDataRow(New Object() {2, "Bob"}, False)
         t.LoadDataRow(New Object() {3, DBNull.Value}, False)
         Assert.Throws(Of SqlClient.SqlException)(Function() t.Update())
+        ' the web-only Update takes an array of row collections and writes each row in them
+        CType(t.Find(2), IDataRow)("Name") = "Bo"
+        Assert.Throws(Of SqlClient.SqlException)(Sub() t.Updater.Update(New ICollection() {New DataRow() {t.Find(2)}}))
         db.LogFile.Close()
         Assert.Equal("", IO.File.ReadAllText(log))
         Assert.Equal(DataRowState.Unchanged, t.Find(1).RowState)

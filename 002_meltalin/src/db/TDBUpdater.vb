@@ -162,8 +162,10 @@ Public Class TDBUpdater
         dbup.UpdateInternal(Rows)
     End Sub
     Private Sub UpdateInternal(ByVal Rows() As ICollection)
-        For Each row As IDataRow In Rows
-            UpdateInternal(row)
+        For Each c As ICollection In Rows
+            For Each row As IDataRow In c
+                UpdateInternal(row)
+            Next
         Next
     End Sub
 
