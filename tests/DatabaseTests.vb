@@ -201,6 +201,13 @@ Public Class DatabaseTests
         ' the web-only Update takes an array of row collections and writes each row in them
         CType(t.Find(2), IDataRow)("Name") = "Bo"
         Assert.Throws(Of SqlClient.SqlException)(Sub() t.Updater.Update(New ICollection() {New DataRow() {t.Find(2)}}))
+        ' an insert into an empty query result goes to the database
+        Dim e As New DataTable
+        e.Columns.Add("ID", GetType(Integer)) : e.Columns.Add("Name", GetType(String))
+        e.PrimaryKey = New DataColumn() {e.Columns("ID")}
+        Dim oq As New Backward.TOldQuery(db)
+        oq.Assign(e)
+        Assert.Throws(Of SqlClient.SqlException)(Sub() oq.InsertRecord(New TSortedList From {{"Name", "Ann"}}))
         db.LogFile.Close()
         Assert.Equal("", IO.File.ReadAllText(log))
         Assert.Equal(DataRowState.Unchanged, t.Find(1).RowState)

@@ -215,7 +215,7 @@ Public Class TOldQuery
         Dim Query As New TOldQuery(DataBase)
         SQLBuilder.Tables.Add(TableName)
         SQLBuilder.Where.Add(PrimaryKeyName & "=:PRIMARY_KEY_" & PrimaryKeyName)
-        Query.ParamByName("PRIMARY_KEY_" & PrimaryKeyName).asInteger = FieldByName(PrimaryKeyName).Value
+        If Not EOF Then Query.ParamByName("PRIMARY_KEY_" & PrimaryKeyName).asInteger = FieldByName(PrimaryKeyName).Value
         For i = 0 To RowDic.Count - 1
             f = (FieldByName(RowDic.KeyByIndex(i)))
             If PrimaryKeyName <> f.FieldName Then
