@@ -106,7 +106,8 @@ Public Class ScriptFaultTests
 
     <Fact>
     Public Sub UnknownTypeInADeclarationIsACompileErrorAtTheType()
-        For Each Lines In {({"WriteLine('x');", "var q as Nosuch;"}), ({"class K {", "  var f as Nosuch; }", "WriteLine('start');"})}
+        For Each Lines In {({"WriteLine('x');", "var q as Nosuch;"}), ({"class K {", "  var f as Nosuch; }", "WriteLine('start');"}),
+                           ({"class K {", "  function F() as Nosuch { } }"})}
             Dim o As New ScriptingTests.TTestOutput
             Dim comp As New TCodeCompiler
             comp.CreateCode(comp.GetTokens(String.Join(vbLf, Lines)).IncludeTokens, o)

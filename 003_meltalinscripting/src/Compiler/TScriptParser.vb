@@ -944,6 +944,8 @@ Public Class TScriptParser
         'Definition der Funktion lesen, diese sind existent.
         Dim Start As TCodeToken = CurrentToken.NextToken
         Dim [cObj] As TScriptObjectMemberCustom = ReadCall()
+        ' ReadCall has written the error for an unknown parameter or result type.
+        If [cObj] Is Nothing Then Exit Sub
 
         'CallBegin definieren.
         Dim cbExp As New meltalin.scripting.Commands.TCodeCommandCallBegin(Start, [cObj])
