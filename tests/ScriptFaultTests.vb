@@ -43,6 +43,11 @@ Public Class ScriptFaultTests
             "function Count() { while (true) { n = n + 1; if (n > 2) { exit function; } } WriteLine('skipped'); }",
             "Count();",
             "WriteLine('n=' & n);"}))
+        ' A function called before its header, behind one that exits early.
+        Assert.Equal("2" & vbCrLf, Run({
+            "WriteLine(B());",
+            "function A() { exit function; }",
+            "function B() as Integer { return 2; }"}))
     End Sub
 
     <Fact>

@@ -166,7 +166,8 @@ Public Class TScriptParser
             End If
 
             'Call
-            If (Token.Token = ECodeToken.kwCall OrElse (Token.Token = ECodeToken.kwPublic AndAlso Token.NextTokenIs(ECodeToken.kwCall))) Then
+            ' The function keyword of an exit function statement is no header.
+            If ((Token.Token = ECodeToken.kwCall AndAlso (Token.LastToken Is Nothing OrElse Token.LastToken.Token <> ECodeToken.kwExit)) OrElse (Token.Token = ECodeToken.kwPublic AndAlso Token.NextTokenIs(ECodeToken.kwCall))) Then
                 'Found new Function
                 ReadCall()
                 Continue While
