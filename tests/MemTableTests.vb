@@ -106,6 +106,10 @@ Public Class MemTableTests
         Assert.Equal(New Integer() {4, 1}, Ids(t.Select("age >= 18 AND name LIKE 'A%'", "age DESC")))
         Assert.Equal(New Integer() {4, 1, 3, 5}, Ids(t.Select("age >= 18", "name")))
         Assert.Equal(New Integer() {5, 1, 3, 2, 4}, Ids(t.Select("", "city, id")))
+        ' sum and max pass over a null cell
+        t.Rows.Find(3)("age") = DBNull.Value
+        Assert.Equal(30, t.SelectMax("age"))
+        Assert.Equal(83, t.SelectSum("age"))
 
         Assert.Throws(Of SyntaxErrorException)(Function() TExpressionElement.ValidateExpression("(age >= 18"))
         Assert.Throws(Of SyntaxErrorException)(Function() TExpressionElement.ValidateExpression("name = 'A"))

@@ -1095,7 +1095,7 @@ Public Class TMemTable
         For Each dr As TMemRow In Rows
             ' CInt rounds each value before adding, with ties going to the even number. For
             ' example, 1.5 and 2.5 both become 2, giving a sum of 4.
-            CountOfRows += CInt(dr.Item(Column))
+            If Not IsDBNull(dr.Item(Column)) Then CountOfRows += CInt(dr.Item(Column))
         Next
         Return CountOfRows
     End Function
@@ -1180,7 +1180,7 @@ Public Class TMemTable
         For Each Row As TMemRow In Me.Rows
             ' The maximum starts at 0, so an empty table or one with only negative values returns
             ' 0.
-            If Row.RowState <> DataRowState.Deleted Then Result = Math.Max(CInt(Row(Column)), Result)
+            If Row.RowState <> DataRowState.Deleted AndAlso Not IsDBNull(Row(Column)) Then Result = Math.Max(CInt(Row(Column)), Result)
         Next
         Return Result
     End Function

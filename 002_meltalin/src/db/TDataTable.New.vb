@@ -127,7 +127,7 @@ Partial Public Class TDataTable
         ' Starting at 0 means an empty table, or one holding only negative values, yields 0.
         Dim r As Integer = 0
         For Each Row As System.Data.DataRow In Rows
-            If Not meltalinFunctions.StateActive(Row.RowState, DataRowState.Deleted) Then
+            If Not meltalinFunctions.StateActive(Row.RowState, DataRowState.Deleted) AndAlso Not IsDBNull(Row(Column)) Then
                 r = Math.Max(Row(Column), r)
             End If
         Next
@@ -146,7 +146,7 @@ Partial Public Class TDataTable
         ' An empty collection yields 0. A total beyond Integer range throws OverflowException.
         SelectSum = 0
         For Each Row As IDataRow In Rows
-            SelectSum += Row(Column)
+            If Not IsDBNull(Row(Column)) Then SelectSum += Row(Column)
         Next
     End Function
 
