@@ -90,6 +90,13 @@ Public Class MemTableTests
         t.Rows.Find(3)("age") = 41
         Assert.Equal(41, t.Copy().Rows.Find(3)("age"))
         Assert.Equal(41, t.GetChanges().Rows.Find(3)("age"))
+        ' rows go into a table without a primary key, accepted
+        Dim k = t.Clone()
+        k.PrimaryKey = New TMemColumn() {}
+        k.ImportRows(t, True)
+        Assert.Equal(5, k.Select().Length)
+        Assert.Equal(41, k.Rows(2)("age"))
+        Assert.Equal(DataRowState.Unchanged, k.Rows(2).RowState)
 
         Dim d As New DataTable
         d.Columns.Add("id", GetType(Integer))

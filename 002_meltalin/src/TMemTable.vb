@@ -942,9 +942,9 @@ Public Class TMemTable
         Try
             AcquireWriterLock()
             Me.ImportRow(Row)
-            ' The added copy is found through its primary-key values, because ImportRow returns
-            ' the source row and not the new one.
-            ImportedRow = Me.Rows.Find(GetKeyValues(Row))
+            ' The added copy is the last row of the collection, because ImportRow returns the
+            ' source row and not the new one.
+            ImportedRow = Me.Rows(Me.Rows.Count - 1)
             If AcceptChanges Then ImportedRow.AcceptChanges()
         Finally
             ReleaseWriterLock()
