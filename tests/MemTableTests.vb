@@ -113,6 +113,7 @@ Public Class MemTableTests
         Assert.Equal(New Integer() {4, 1}, Ids(t.Select("age >= 18 AND name LIKE 'A%'", "age DESC")))
         Assert.Equal(New Integer() {4, 1, 3, 5}, Ids(t.Select("age >= 18", "name")))
         Assert.Equal(New Integer() {5, 1, 3, 2, 4}, Ids(t.Select("", "city, id")))
+        Assert.Equal(New Integer() {1, 2}, Ids(t.Select("id < 3", Nothing)))
         ' sum and max pass over a null cell
         t.Rows.Find(3)("age") = DBNull.Value
         Assert.Equal(30, t.SelectMax("age"))

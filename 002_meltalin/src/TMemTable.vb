@@ -543,7 +543,7 @@ Public Class TMemTable
         rc = DirectCast(selectedRows.ToArray(GetType(TMemRow)), TMemRow())
 
         ' Only do additional processing if the sort criteria is not null or empty
-        If Not (sort Is Nothing) And Not (sort.Equals(String.Empty)) Then
+        If Not (sort Is Nothing) AndAlso Not (sort.Equals(String.Empty)) Then
             'Parse the sort string. The result is an array of 
             'SortableColumn objects.
             Dim sortColumns As SortableColumn() = Nothing
