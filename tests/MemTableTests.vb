@@ -150,6 +150,9 @@ Public Class MemTableTests
         t.Rows.Add(2) : t.Rows.Add(4) : t.Rows.Add(6)
         ' standard deviation and variance of 2, 4, 6 are 2 and 4
         Assert.Equal(3, t.Select("Stdev(v) = 2 AND Var(v) = 4").Length)
+        ' a null value is left out of the divisor as well
+        t.Rows.Add(DBNull.Value)
+        Assert.Equal(4, t.Select("Stdev(v) = 2 AND Var(v) = 4").Length)
     End Sub
 
     <Fact>

@@ -49,6 +49,7 @@ Namespace DataExpression
             Dim average As Double = 0
             Dim r As Double = 0
             Dim d As Double = 0
+            Dim n As Integer = 0
             Dim value As Object
 
             ' The average is used only when it comes back as a Double, as Avg gives it for the
@@ -61,7 +62,7 @@ Namespace DataExpression
                 For i As Integer = 0 To rows.Length - 1
                     value = exp.Result(rows(i))
 
-                    ' Null and DBNull values add nothing to the sum.
+                    ' Null and DBNull values add nothing to the sum and are not counted.
                     If value Is Nothing OrElse value Is DBNull.Value Then
                         Continue For
                     End If
@@ -79,13 +80,14 @@ Namespace DataExpression
                     End If
 
                     d += r ^ 2
+                    n += 1
                 Next
 
-                ' Sample deviation with an n - 1 divisor. For values 2, 4 and 6 with average 4,
-                ' the squares sum to 4 + 0 + 4 = 8. Then 8 / 2 = 4, and the square root is 2. With
-                ' one row the divisor is 0, so the Double result is NaN or Infinity rather than an
-                ' exception.
-                d /= (rows.Length - 1)
+                ' Sample deviation with an n - 1 divisor, n the values that are not null. For values
+                ' 2, 4 and 6 with average 4, the squares sum to 4 + 0 + 4 = 8. Then 8 / 2 = 4, and the
+                ' square root is 2. With one value the divisor is 0, so the Double result is NaN or
+                ' Infinity rather than an exception.
+                d /= (n - 1)
                 d = Math.Sqrt(d)
             End If
 
@@ -108,6 +110,7 @@ Namespace DataExpression
             Dim average As Double = 0
             Dim r As Double = 0
             Dim d As Double = 0
+            Dim n As Integer = 0
             Dim value As Object
 
             If TypeOf data Is Double Then
@@ -133,11 +136,12 @@ Namespace DataExpression
                     End If
 
                     d += r ^ 2
+                    n += 1
                 Next
 
                 ' Same as the standard deviation without the square root. For 2, 4 and 6 this
                 ' gives 8 / 2 = 4.
-                d /= (rows.Length - 1)
+                d /= (n - 1)
             End If
 
             Return d
