@@ -51,6 +51,16 @@ Public Class ScriptFaultTests
     End Sub
 
     <Fact>
+    Public Sub TypedVariablesWithoutValueStartAtTheTypeDefault()
+        Assert.Equal("[]0 False" & vbCrLf & "0" & vbCrLf & "0" & vbCrLf, Run({
+            "class K { var s as String; var i as Integer; var b as Boolean; function Show() { WriteLine('[' & s & ']' & i & ' ' & b); WriteLine(s.Length); } }",
+            "var k as K = new K();",
+            "k.Show();",
+            "var t as String;",
+            "WriteLine(t.Length);"}))
+    End Sub
+
+    <Fact>
     Public Sub ByRefArgumentKeepsTheValueSetInTheCall()
         Assert.Equal("7" & vbCrLf, Run({
             "function SetIt(byref v as Integer) { v = 7; }",

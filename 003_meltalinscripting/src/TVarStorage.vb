@@ -225,16 +225,16 @@ Public Class TVarStorage
         If hash.Contains(Name) Then
             Throw New Exception("Es exitiert schon eine Variable mit den Namen '" & Name & "'")
         End If
-        If Value Is Nothing Then
-            If Type Is GetType(String) Then Value = ""
-            If Type Is GetType(Integer) Then Value = CInt(0)
-            If Type Is GetType(Double) Then Value = CDbl(0)
-            If Type Is GetType(Date) Then Value = Date.FromOADate(0)
-            If Type Is GetType(Boolean) Then Value = CBool(0)
-            If Type Is GetType(Byte) Then Value = CByte(0)
-            If Type Is GetType(Char) Then Value = ChrW(0)
-            If Type Is GetType(Int16) Then Value = CShort(0)
-            If Type Is GetType(Int64) Then Value = CLng(0)
+        If Value Is Nothing AndAlso Type IsNot Nothing Then
+            If Type.TypeNative Is GetType(String) Then Value = ""
+            If Type.TypeNative Is GetType(Integer) Then Value = CInt(0)
+            If Type.TypeNative Is GetType(Double) Then Value = CDbl(0)
+            If Type.TypeNative Is GetType(Date) Then Value = Date.FromOADate(0)
+            If Type.TypeNative Is GetType(Boolean) Then Value = CBool(0)
+            If Type.TypeNative Is GetType(Byte) Then Value = CByte(0)
+            If Type.TypeNative Is GetType(Char) Then Value = ChrW(0)
+            If Type.TypeNative Is GetType(Int16) Then Value = CShort(0)
+            If Type.TypeNative Is GetType(Int64) Then Value = CLng(0)
         End If
         Dim e As New TVarStorageEntry(Name, Value, Type)
         hash.Add(Name, e)
