@@ -34,6 +34,12 @@ Public Class ScriptFaultTests
             "return 5;",
             "function Twice(a) as Integer { return a * 2; }"}, ctx))
         Assert.Equal(5, GlobalResult(ctx))
+        ' Like an Object, an untyped parameter has no default member to call with parentheses.
+        Dim o As New ScriptingTests.TTestOutput
+        Dim comp As New TCodeCompiler
+        comp.CreateCode(comp.GetTokens("function F(a) { WriteLine(a(0)); }").IncludeTokens, o)
+        Assert.True(comp.HasError)
+        Assert.Contains("Objekt hat keine Standardeigenschaft (Line: 1, Column: 27,", o.Text.ToString)
     End Sub
 
     <Fact>

@@ -1418,7 +1418,9 @@ Public Class TScriptParser
 
                     If Script.DefinedVariables.IsDeclared(Tok.Value) Then
                         'Standardeigenschaft der Variablen
-                        Dim cls As TScriptObjectClass = Script.FindClass(Script.DefinedVariables.GetEntry(Tok.Value).Type.Name)
+                        ' An untyped variable (a parameter without type) is an Object, as in TVarStorage.Set.
+                        Dim VarType As TScriptObjectClass = Script.DefinedVariables.GetEntry(Tok.Value).Type
+                        Dim cls As TScriptObjectClass = Script.FindClass(If(VarType Is Nothing, "Object", VarType.Name))
                         Dim member As TScriptObjectMember = cls.GetDefaultMember(args)
                         If member Is Nothing Then
                             WriteError("Objekt hat keine Standardeigenschaft", Tok)
