@@ -40,6 +40,9 @@ Public Class MeltalinCollectionsTests
         System.IO.File.WriteAllText(Path.ChangeExtension(File, ".tmp"), New String("x"c, 5000))
         meltalinFunctions.StringSaveToFileSecure(File, List.ToString(True))
         Assert.Equal(List.ToString(False), TDataNodeList.FromFile(File).ToString(False))
+        ' the file is free again once read, so it can be written over
+        System.IO.File.WriteAllText(File, "name='new';")
+        Assert.Equal("new", TDataNodeList.FromFile(File)("name").Value)
         Assert.Throws(Of Exception)(Sub() List.Add("name"))
         Assert.Throws(Of Exception)(Sub() List("servers").Items.Rename("backup", "primary"))
     End Sub

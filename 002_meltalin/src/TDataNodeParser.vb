@@ -621,6 +621,7 @@ Public Class TDataNodeParser
         Dim fs As IO.FileStream = IO.File.OpenRead(FileName)
         Dim b(fs.Length - 1) As Byte
         fs.Read(b, 0, fs.Length)
+        fs.Close()
         Return FromString(CVert.BufferToString(b))
     End Function
 
