@@ -181,6 +181,8 @@ Public Class MiscTests
         Dim wide = TTextWidth.GetWidth("ii WWW ii", "DejaVu Sans", "12", 400)
         Assert.True(narrow.X > 0)
         Assert.True(wide.X > narrow.X)
+        ' an empty color text gives the default color
+        Assert.Equal(0, meltalinFunctions.GetColorFromExpression("").ToArgb())
     End Sub
 
     <Fact>

@@ -901,7 +901,7 @@ Public Module meltalinFunctions
                 'Default
                 Return Color.FromArgb(0)
             End Try
-        ElseIf Expression(0) = "#" Then
+        ElseIf Left(Expression, 1) = "#" Then
             Try
                 If Expression.Length <> 7 Then Return Color.FromArgb(CInt(Mid(Expression, 2)))
                 Dim rot As Integer = HexToDec(Mid(Expression, 2, 2))
