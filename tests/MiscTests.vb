@@ -215,5 +215,10 @@ Public Class MiscTests
         ' An open generic type's static fields hold no value: only a closed type counts them.
         Assert.Equal(0, New TObjectSize().GetSizeOfType(GetType(SampleCache(Of ))))
         Assert.Equal(4, New TObjectSize().GetSizeOfType(GetType(SampleCache(Of Integer))))
+        ' A filtered object counts as a reference: 8 + (8 + 10 + 4 + 1) + 4.
+        Dim sizer As New TObjectSize With {.MaxLevel = 2}
+        Dim skipped As New SampleFields
+        sizer.AddFilterObject(skipped)
+        Assert.Equal(35, sizer.GetSize(New Object() {New SampleFields, skipped}))
     End Sub
 End Class

@@ -247,7 +247,7 @@ Public Class TObjectSize
         FilterTyp.Add(t, Nothing)
     End Sub
 
-    Public Sub AddFilterObject(ByVal t As Type)
-        FilterObject.Add(t, Nothing)
+    Public Sub AddFilterObject(ByVal obj As Object)
+        FilterObject.Add(obj, Nothing)
     End Sub
 End Class
