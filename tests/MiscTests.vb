@@ -176,6 +176,14 @@ Public Class MiscTests
         Assert.Null(args("missing"))
         Assert.Equal("&lt; means <", HttpUtil.HtmlDecode(HttpUtil.HtmlEncode("&lt; means <")))
         Assert.Equal("C:\\dir\\\nit&#39;s<\/script>", HttpUtil.JsString("C:\dir\" & vbLf & "it's</script>"))
+        Dim culture As Globalization.CultureInfo = Thread.CurrentThread.CurrentCulture
+        Try
+            Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Assert.Equal(New Object() {"1.50", "-2e3", "1.5", "1234.5", "31", "0"},
+                         Array.ConvertAll(New String() {"1.50", "-2e3", "1,5", "1.234,5", "&H1F", "x"}, Function(t) HttpUtil.JsNumber(t)))
+        Finally
+            Thread.CurrentThread.CurrentCulture = culture
+        End Try
 
         Dim narrow = TTextWidth.GetWidth("ii", "DejaVu Sans", "12", 400)
         Dim wide = TTextWidth.GetWidth("ii WWW ii", "DejaVu Sans", "12", 400)

@@ -66,9 +66,12 @@ Public Class HttpUtil
     End Function
 
     Public Shared Function JsNumber(ByVal jsStr As String) As Object
-        ' Non-numeric text, including Nothing, becomes "0"; numeric text passes through unchanged.
+        ' Non-numeric text, including Nothing, becomes "0"; text that is already a script number
+        ' passes through unchanged, other numeric text (a decimal comma, thousands separators, hex)
+        ' is written with the invariant culture.
         If IsNumeric(jsStr) Then
-            Return jsStr
+            If Double.TryParse(jsStr, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, Nothing) Then Return jsStr
+            Return CDbl(jsStr).ToString("R", Globalization.CultureInfo.InvariantCulture)
         Else
             Return "0"
         End If
