@@ -87,6 +87,17 @@ Public Class NetworkTests
         ' Close stops listening: the end point can be taken again.
         TNetTcpChannel.Create(ep, PacketSize).Close()
 
+        ' A created channel that reads before any peer has connected waits for the peer.
+        serverChannel = TNetTcpChannel.Create(ep, PacketSize)
+        Dim server As New TServer(serverChannel)
+        Dim received = Task.Run(AddressOf server.Receive)
+        Assert.False(received.Wait(200), "the server read before any peer connected")
+        clientChannel = TNetTcpChannel.Open(ep, PacketSize)
+        Assert.True(New TNetClient(New TNetTransaction(clientChannel, PacketSize)).Ping() >= 0)
+        Assert.True(received.Wait(10000))
+        clientChannel.Close()
+        serverChannel.Close()
+
         ' Nothing listens on a fresh free port: opening it fails with the socket's error.
         Assert.Throws(Of SocketException)(Sub() TNetTcpChannel.Open(New IPEndPoint(IPAddress.Loopback, FreePort()), PacketSize))
     End Sub

@@ -16,6 +16,8 @@ Namespace Network
 
         Dim SyncRoot As New Object
         Dim Closed As Boolean
+        ' Set once the channel has its stream (or is closed): a created channel gets it when a peer connects.
+        Dim Connected As New System.Threading.ManualResetEvent(False)
 
         Private Sub New(ByVal EndPoint As System.Net.IPEndPoint, ByVal PacketSize As Integer, ByVal Create As Boolean)
             _MaxPacketSize = PacketSize
@@ -29,6 +31,7 @@ Namespace Network
                 Client = New TcpClient()
                 Client.Connect(EndPoint)
                 Stream = Client.GetStream
+                Connected.Set()
             End If
         End Sub
 
@@ -52,6 +55,7 @@ Namespace Network
                     If Client IsNot Nothing Then Client.Close()
                     Client = NewClient
                     Stream = NewClient.GetStream
+                    Connected.Set()
                 End SyncLock
             Loop
         End Sub
@@ -69,6 +73,7 @@ Namespace Network
                 Closed = True
                 If Listener IsNot Nothing Then Listener.Stop()
                 If Client IsNot Nothing Then Client.Close()
+                Connected.Set()
             End SyncLock
         End Sub
 
@@ -96,6 +101,7 @@ Namespace Network
 
         Private Sub Write(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer) Implements INetChannelWriter.Write
             Dim S As NetworkStream
+            Connected.WaitOne()
             SyncLock SyncRoot
                 S = Stream
             End SyncLock
@@ -114,6 +120,7 @@ Namespace Network
 
         Private Function Read(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer) As Integer Implements INetChannelReader.Read
             Dim S As NetworkStream
+            Connected.WaitOne()
             SyncLock SyncRoot
                 S = Stream
             End SyncLock
