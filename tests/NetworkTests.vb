@@ -116,5 +116,20 @@ Public Class NetworkTests
             End Try
         Loop
         PingAndCall(serverChannel, clientChannel)
+
+        ' A peer at another address (as on another machine) pings a created channel and gets its answer.
+        Dim serverEnd As New IPEndPoint(IPAddress.Loopback, FreePort())
+        serverChannel = TNetUdpChannel.Create(serverEnd, PacketSize)
+        Dim server As New TServer(serverChannel)
+        Dim received = Task.Run(AddressOf server.Receive)
+        Using peer As New UdpClient(New IPEndPoint(IPAddress.Parse("127.0.0.2"), 0))
+            peer.Client.ReceiveTimeout = 10000
+            Dim ping = BitConverter.GetBytes(1).Concat({CByte(ENetMessageTyp.Ping)}).ToArray
+            peer.Send(ping, ping.Length, serverEnd)
+            Dim from As IPEndPoint = Nothing
+            Assert.Equal(BitConverter.GetBytes(1).Concat({CByte(ENetMessageTyp.PingResult)}), peer.Receive(from))
+        End Using
+        Assert.True(received.Wait(10000))
+        serverChannel.Close()
     End Sub
 End Class

@@ -11,16 +11,17 @@ Namespace Network
 
         Dim Client As UdpClient
         Dim RemoteEndPoint As System.Net.IPEndPoint
+        Dim Created As Boolean
 
         Dim Listener As TcpListener
 
         Private Sub New(ByVal EndPoint As System.Net.IPEndPoint, ByVal PacketSize As Integer, ByVal Create As Boolean)
             _MaxPacketSize = PacketSize
             If Create Then
+                Created = True
                 Client = New UdpClient(EndPoint)
-
+                ' Not connected: Read takes the peer from each datagram; until the first, it is taken to be at the next port.
                 RemoteEndPoint = New System.Net.IPEndPoint(EndPoint.Address, EndPoint.Port + 1)
-                Client.Connect(RemoteEndPoint)
             Else
                 Client = New UdpClient(New System.Net.IPEndPoint(System.Net.IPAddress.Any, EndPoint.Port + 1))
                 Client.Connect(EndPoint)
@@ -63,7 +64,11 @@ Namespace Network
         End Property
 
         Private Sub Write(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer) Implements INetChannelWriter.Write
-            Client.Client.Send(buffer, offset, count, SocketFlags.None)
+            If Created Then
+                Client.Client.SendTo(buffer, offset, count, SocketFlags.None, RemoteEndPoint)
+            Else
+                Client.Client.Send(buffer, offset, count, SocketFlags.None)
+            End If
         End Sub
 
         Private Sub CloseReader() Implements INetChannelReader.Close
