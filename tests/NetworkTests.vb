@@ -8,9 +8,15 @@ Public Class NetworkTests
     Private Const PacketSize As Integer = 4096
 
     ' The server side: function 1 joins its two arguments and answers with a cookie, function 3 gives
-    ' back the request cookie and extra request stream, any other throws.
+    ' back the request cookie and extra request stream, function 4 sends its argument as extra response
+    ' stream, any other throws.
     Private Shared Function Serve(ByVal ClassID As Short, ByVal FunctionID As Short, ByVal Args As Object(), ByVal RequestCookie As Object, ByRef ResponseCookie As Object, ByVal ExtraRequestStream As Stream, ByVal ExtraResponseStream As Stream) As Object
         If FunctionID = 3 Then Return RequestCookie & New StreamReader(ExtraRequestStream).ReadToEnd
+        If FunctionID = 4 Then
+            Dim data = Text.Encoding.UTF8.GetBytes(CStr(Args(0)))
+            ExtraResponseStream.Write(data, 0, data.Length)
+            Return Nothing
+        End If
         If FunctionID <> 1 Then Throw New InvalidOperationException("no function " & FunctionID)
         ResponseCookie = "served " & ClassID
         Return CStr(Args(0)) & CStr(Args(1))
@@ -33,6 +39,16 @@ Public Class NetworkTests
         End Sub
         Public Sub Receive()
             TryReceive()
+        End Sub
+    End Class
+
+    ' A stream whose writes wait until Release is set, so its reader stops in the middle.
+    Private Class TSlowStream
+        Inherits MemoryStream
+        Public Release As New Threading.ManualResetEvent(False)
+        Public Overrides Sub Write(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer)
+            Release.WaitOne(10000)
+            MyBase.Write(buffer, offset, count)
         End Sub
     End Class
 
@@ -130,6 +146,24 @@ Public Class NetworkTests
             Assert.Equal(BitConverter.GetBytes(1).Concat({CByte(ENetMessageTyp.PingResult)}), peer.Receive(from))
         End Using
         Assert.True(received.Wait(10000))
+
+        ' A client that receives on its own thread (or the thread pool) gets a whole answer although the
+        ' server pings it while the caller is still reading that answer.
+        Dim x As New String("x"c, 3 * PacketSize)
+        clientChannel = TNetUdpChannel.Open(serverEnd, PacketSize)
+        For Each UseThreadPool In {False, True}
+            Dim client As New TNetClient(New TNetTransaction(clientChannel, PacketSize))
+            client.StartReceiving(UseThreadPool)
+            Dim slow As New TSlowStream
+            Dim answer = Task.Run(Function() client.CallFunction(7, 4, New Object() {x}, Nothing, Nothing, Nothing, slow))
+            Assert.True(Task.Run(AddressOf server.Receive).Wait(10000))
+            Assert.True(Task.Run(Function() server.Ping()).Wait(10000), "the receiving client did not answer the ping")
+            slow.Release.Set()
+            Assert.True(answer.Wait(10000))
+            Assert.Equal(x, Text.Encoding.UTF8.GetString(slow.ToArray))
+            client.StopReceiving()
+        Next
+        clientChannel.Close()
         serverChannel.Close()
     End Sub
 End Class

@@ -166,13 +166,14 @@ Namespace Network
         End Sub
 
         Protected Sub TryReceive()
-
-            _Transaction.Read(ReceiveStream)
+            ' Each message gets its own stream, as the caller or a pool worker may still read the last one.
+            Dim ms As New MemoryStream
+            _Transaction.Read(ms)
 
             If UseThreadPool Then
-                System.Threading.ThreadPool.UnsafeQueueUserWorkItem(AddressOf MessageReceivedThreadPool, ReceiveStream)
+                System.Threading.ThreadPool.UnsafeQueueUserWorkItem(AddressOf MessageReceivedThreadPool, ms)
             Else
-                MessageReceived(ReceiveStream)
+                MessageReceived(ms)
             End If
 
         End Sub
@@ -183,6 +184,7 @@ Namespace Network
 
         Protected Friend Sub MessageReceived(ByVal ms As MemoryStream)
             Dim MessageTypy = CType(ms.ReadByte(), ENetMessageTyp)
+            Dim ReceiveReader As New TSerializationReader(ms)
             Select Case MessageTypy
                 Case ENetMessageTyp.Ping
                     ClearStream(ResultStream)
@@ -207,8 +209,8 @@ Namespace Network
                     FunctionID = ReceiveReader.GetShort
                     Args = ReceiveReader.GetArray(TypeCode.Object)
 
-                    Dim RequestExtraStream As New MemoryStream(LimitToRemaining(ReceiveStream, ReceiveReader.GetInteger))
-                    CopyStreamData(ReceiveStream, RequestExtraStream)
+                    Dim RequestExtraStream As New MemoryStream(LimitToRemaining(ms, ReceiveReader.GetInteger))
+                    CopyStreamData(ms, RequestExtraStream)
                     RequestExtraStream.Position = 0
 
                     Dim ResponseExtraStream As New MemoryStream
@@ -237,6 +239,10 @@ Namespace Network
 
                 Case ENetMessageTyp.CallFunctionResponse
                     If _Transaction.IsFastIpcRequest Then Exit Sub
+                    ' The caller reads the response from ReceiveStream, from its start.
+                    ClearStream(ReceiveStream)
+                    CopyStreamData(ms, ReceiveStream)
+                    ReceiveStream.Position = 0
                     If IsReceiving Then
                         ReceiveWaiter.Set()
                     End If

@@ -53,8 +53,7 @@ Namespace Network
 
         ''' <summary>
         ''' Reads one whole message into ms (cleared first) and sets its position to 0. ms is touched
-        ''' only once the message is complete, as a receiving thread waits here with the stream that
-        ''' the calling thread may still be reading.
+        ''' only once the message is complete.
         ''' </summary>
         Public Sub Read(ByVal ms As MemoryStream)
             Dim Frame As New MemoryStream
