@@ -153,6 +153,8 @@ Public Class NetworkTests
         clientChannel = TNetUdpChannel.Open(serverEnd, PacketSize)
         For Each UseThreadPool In {False, True}
             Dim client As New TNetClient(New TNetTransaction(clientChannel, PacketSize))
+            ' A ping before receiving leaves no answer behind for the first receiving call.
+            Assert.True(Exchange(server, Function() client.Ping()) >= 0)
             client.StartReceiving(UseThreadPool)
             Dim slow As New TSlowStream
             Dim answer = Task.Run(Function() client.CallFunction(7, 4, New Object() {x}, Nothing, Nothing, Nothing, slow))

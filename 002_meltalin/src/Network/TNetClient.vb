@@ -192,7 +192,7 @@ Namespace Network
                     _Transaction.Write(ResultStream)
 
                 Case ENetMessageTyp.PingResult
-                    If Not _Transaction.IsFastIpcRequest Then
+                    If IsReceiving AndAlso Not _Transaction.IsFastIpcRequest Then
                         ReceiveWaiter.Set()
                     End If
 
