@@ -77,6 +77,10 @@ Public Class NetworkTests
         ' The handler reads the extra request stream from its start and gets the cookie set before.
         Dim extra As New MemoryStream(Text.Encoding.UTF8.GetBytes("data"))
         Assert.Equal("c data", Exchange(server, Function() client.CallFunction(7, 3, Nothing, "c ", cookie, extra, Nothing)))
+        ' An extra request stream that was just written is sent whole, as its length says.
+        extra = New MemoryStream
+        extra.Write(Text.Encoding.UTF8.GetBytes("data"), 0, 4)
+        Assert.Equal("c data", Exchange(server, Function() client.CallFunction(7, 3, Nothing, "c ", cookie, extra, Nothing)))
         client.SetCookie("set")
         Assert.Equal("set", Exchange(server, Function() client.CallFunction(7, 3, Nothing)))
         ' A procedure reaches the server with its arguments (function 1 throws without them).

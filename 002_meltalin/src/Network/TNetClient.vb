@@ -105,6 +105,7 @@ Namespace Network
                 RequestWriter.WriteInteger(0)
             Else
                 RequestWriter.WriteInteger(ExtraRequestStream.Length)
+                ExtraRequestStream.Position = 0
                 CopyStreamData(ExtraRequestStream, RequestStream)
             End If
             SendRequestAndWaitForResponse(RequestStream)
