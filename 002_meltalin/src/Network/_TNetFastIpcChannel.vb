@@ -95,7 +95,7 @@ Namespace Network
         End Property
 
         Private Sub Write(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer) Implements INetChannelWriter.Write
-            View.Write(buffer, HeaderSize)
+            View.Write(buffer.Skip(offset).Take(count).ToArray, HeaderSize)
             Dim ret = User32.PostThreadMessage(RemoteThreadID, MsgDataAviable, AppDomain.GetCurrentThreadId, 0)
             WaitForMessage()
         End Sub
@@ -272,7 +272,7 @@ Namespace Network
 
 
         Public Sub Write(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer) Implements INetChannelWriter.Write
-            View.Write(buffer, HeaderSize)
+            View.Write(buffer.Skip(offset).Take(count).ToArray, HeaderSize)
             If ReceivedMessage.lParam <> 1 Then
                 Dim ret = User32.PostThreadMessage(RemoteThreadID, MsgDataAviable, 0, 0)
             Else
