@@ -392,7 +392,7 @@ Namespace Network
         End Property
 
         Public Sub Write(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer) Implements INetChannelWriter.Write
-            View.Write(buffer, HeaderSize)
+            View.Write(buffer.Skip(offset).Take(count).ToArray, HeaderSize)
             If IsLastPacket Then
                 IsLastPacket = False
                 Dim ret = User32.PostThreadMessage(RemoteThreadID, MsgDataAviable, AppDomain.GetCurrentThreadId, 1)
