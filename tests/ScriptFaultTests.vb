@@ -22,6 +22,17 @@ Public Class ScriptFaultTests
         Return o.Text.ToString
     End Function
 
+    ''' <summary>
+    ''' Compiles the lines, which must fail; gives the errors written.
+    ''' </summary>
+    Private Shared Function CompileErrors(Lines As String()) As String
+        Dim o As New ScriptingTests.TTestOutput
+        Dim comp As New TCodeCompiler
+        comp.CreateCode(comp.GetTokens(String.Join(vbLf, Lines)).IncludeTokens, o)
+        Assert.True(comp.HasError)
+        Return o.Text.ToString
+    End Function
+
     Private Shared Function GlobalResult(ctx As TScriptContext) As Object
         Return ctx.GlobalVarStorage.Get("GlobalResult", ctx.Output)
     End Function
@@ -35,11 +46,7 @@ Public Class ScriptFaultTests
             "function Twice(a) as Integer { return a * 2; }"}, ctx))
         Assert.Equal(5, GlobalResult(ctx))
         ' Like an Object, an untyped parameter has no default member to call with parentheses.
-        Dim o As New ScriptingTests.TTestOutput
-        Dim comp As New TCodeCompiler
-        comp.CreateCode(comp.GetTokens("function F(a) { WriteLine(a(0)); }").IncludeTokens, o)
-        Assert.True(comp.HasError)
-        Assert.Contains("Objekt hat keine Standardeigenschaft (Line: 1, Column: 27,", o.Text.ToString)
+        Assert.Contains("Objekt hat keine Standardeigenschaft (Line: 1, Column: 27,", CompileErrors({"function F(a) { WriteLine(a(0)); }"}))
     End Sub
 
     <Fact>
@@ -129,11 +136,7 @@ Public Class ScriptFaultTests
     Public Sub UnknownTypeInADeclarationIsACompileErrorAtTheType()
         For Each Lines In {({"WriteLine('x');", "var q as Nosuch;"}), ({"class K {", "  var f as Nosuch; }", "WriteLine('start');"}),
                            ({"class K {", "  function F() as Nosuch { } }"})}
-            Dim o As New ScriptingTests.TTestOutput
-            Dim comp As New TCodeCompiler
-            comp.CreateCode(comp.GetTokens(String.Join(vbLf, Lines)).IncludeTokens, o)
-            Assert.True(comp.HasError)
-            Assert.Contains("Type 'Nosuch' not found (Line: 2, Column: " & (Lines(1).IndexOf("Nosuch") + 1) & ",", o.Text.ToString)
+            Assert.Contains("Type 'Nosuch' not found (Line: 2, Column: " & (Lines(1).IndexOf("Nosuch") + 1) & ",", CompileErrors(Lines))
         Next
     End Sub
 
